@@ -1,0 +1,6 @@
+namespace FoxCentral.Web.DataServices.Entities;
+
+public interface IEntityUpdateService<in TModel>
+{
+    Task UpdateEntity(TModel viewModel);
+}

@@ -1,0 +1,6 @@
+namespace FoxCentral.Web.Helpers;
+
+public interface IBotVersionHelper
+{
+    bool DoesBotVersionMeetMinimumVersionRequirement(string botVersion);
+}

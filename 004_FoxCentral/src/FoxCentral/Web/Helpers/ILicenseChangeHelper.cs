@@ -1,0 +1,10 @@
+namespace FoxCentral.Web.Helpers;
+
+public interface ILicenseChangeHelper
+{
+    Task HandleEnterpriseToBotEdition();
+    Task HandleEnterpriseToStandardEdition();
+    Task HandleStandardToBotEdition();
+    Task DetectAndHandleLicenseChange();
+    Task UpdateLicenseEdition();
+}

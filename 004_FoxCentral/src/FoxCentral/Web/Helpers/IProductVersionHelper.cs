@@ -1,0 +1,7 @@
+namespace FoxCentral.Web.Helpers;
+
+public interface IProductVersionHelper
+{
+    Task UpdateRpacVersion();
+    Task UpdateRpabVersion();
+}

@@ -1,0 +1,7 @@
+namespace FoxCentral.Web.Helpers;
+
+public interface IRootAdminCheckingHelper
+{
+    bool EnsureAdminUsersExistInDB();
+    bool EnsureAdminUsersConfiguredInAppSettings();
+}

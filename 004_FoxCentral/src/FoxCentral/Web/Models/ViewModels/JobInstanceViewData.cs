@@ -1,0 +1,9 @@
+namespace FoxCentral.Web.Models.ViewModels
+{
+    public class JobInstanceViewData
+    {
+        public int Errors { get; set; }
+
+        public string Status { get; set; }
+    }
+}

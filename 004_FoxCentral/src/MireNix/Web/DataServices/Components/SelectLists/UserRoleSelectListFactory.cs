@@ -1,0 +1,26 @@
+using System;
+using System.Collections.Generic;
+using MireNix.Domain;
+using Microsoft.AspNetCore.Mvc.Rendering;
+
+namespace MireNix.Web.DataServices.Components.SelectLists
+{
+    /// <summary>
+    /// Offers one item per UserRole name, using the name as both text and value, in enum
+    /// declaration order.
+    /// </summary>
+    public class UserRoleSelectListFactory : IUserRoleSelectListFactory
+    {
+        public List<SelectListItem> SelectItemList { get; }
+
+        public UserRoleSelectListFactory()
+        {
+            SelectItemList = new List<SelectListItem>();
+            string[] userRoles = Enum.GetNames(typeof(UserRole));
+            for (int i = 0; i < userRoles.Length; i++)
+            {
+                SelectItemList.Insert(i, new SelectListItem(userRoles[i], userRoles[i]));
+            }
+        }
+    }
+}

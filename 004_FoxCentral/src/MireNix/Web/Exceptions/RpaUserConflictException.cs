@@ -1,0 +1,19 @@
+using System;
+
+namespace MireNix.Web.Exceptions
+{
+  /// <summary>
+  /// Raised when a user conflicts with one that already exists.
+  /// </summary>
+  public class RpaUserConflictException : Exception
+  {
+    public RpaUserConflictException()
+    { }
+
+    public RpaUserConflictException(string message) : base(message)
+    { }
+
+    public RpaUserConflictException(string message, Exception innerException) : base(message, innerException)
+    { }
+  }
+}

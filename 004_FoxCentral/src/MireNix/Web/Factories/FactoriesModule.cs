@@ -1,0 +1,9 @@
+namespace MireNix.Web.Factories
+{
+    /// <summary>
+    /// This class is empty and registers nothing.
+    /// </summary>
+    public class FactoriesModule
+    {
+    }
+}

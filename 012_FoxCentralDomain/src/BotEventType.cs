@@ -1,0 +1,20 @@
+namespace FoxCentral.Domain
+{
+    /// <summary>
+    /// Implicit values from zero; keep the order stable if the number is stored or sent.
+    /// </summary>
+    public enum BotEventType
+    {
+        Connected,
+        Paused,
+        Continued,
+        Terminated,
+        PreTaskCompleted,
+        PostTaskCompleted,
+        PreTaskStarted,
+        PostTaskStarted,
+        Stopped,
+        Warning,
+        Error,
+    }
+}

@@ -1,0 +1,14 @@
+namespace FoxCentral.Domain
+{
+    /// <summary>
+    /// Implicit values from zero; keep the order stable if the number is stored or sent.
+    /// </summary>
+    public enum CVariableDataType
+    {
+        Str,
+        Int,
+        Dbl,
+        Dat,
+        Bln,
+    }
+}

@@ -1,0 +1,14 @@
+namespace FoxCentral.Domain
+{
+    /// <summary>
+    /// Combines two choices, encrypted or not and in memory or on the file system, into one value;
+    /// implicit values from zero.
+    /// </summary>
+    public enum FileType
+    {
+        UnencryptedBytes,
+        EncryptedBytes,
+        UnencryptedFileSystem,
+        EncryptedFileSystem
+    }
+}

@@ -1,0 +1,15 @@
+namespace FoxCentral.Domain
+{
+    /// <summary>
+    /// Implicit values from zero; keep the order stable if the number is stored or sent.
+    /// </summary>
+    public enum JobInstanceEventType
+    {
+        Continued,
+        Canceled,
+        Paused,
+        Completed,
+        Terminated,
+        Failed,
+    }
+}

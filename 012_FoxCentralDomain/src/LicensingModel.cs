@@ -1,0 +1,14 @@
+namespace FoxCentral.Domain
+{
+    /// <summary>
+    /// Implicit values from zero with Unknown first, so an unset value reads as Unknown.
+    /// </summary>
+    public enum LicensingModel
+    {
+        Unknown,
+        Concurrent,
+        NamedUser,
+        Botflow,
+        BotRole,
+    }
+}

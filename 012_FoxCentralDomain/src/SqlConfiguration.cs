@@ -1,0 +1,12 @@
+namespace FoxCentral.Domain
+{
+    /// <summary>
+    /// Zero means not configured, so a default value reads as unconfigured.
+    /// </summary>
+    public enum SqlConfiguration
+    {
+        NotConfigured,
+        SqlExpress,
+        SqlServer,
+    }
+}

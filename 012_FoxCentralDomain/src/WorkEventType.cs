@@ -1,0 +1,16 @@
+namespace FoxCentral.Domain
+{
+    /// <summary>
+    /// Implicit values from zero; keep the order stable if the number is stored or sent.
+    /// </summary>
+    public enum WorkEventType
+    {
+        Started,
+        Completed,
+        Failed,
+        Continued,
+        Paused,
+        Terminated,
+        Stopped
+    }
+}

@@ -1,0 +1,14 @@
+using System;
+
+namespace FoxCentral.Infrastructure.Exceptions
+{
+	/// <summary>
+	/// Carries no message; the type alone tells what failed.
+	/// </summary>
+	public class LicenseActivationException : Exception
+	{
+		public LicenseActivationException() {
+
+		}
+	}
+}

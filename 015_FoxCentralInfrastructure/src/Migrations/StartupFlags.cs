@@ -1,0 +1,1062 @@
+using System;
+using Microsoft.EntityFrameworkCore;
+using Microsoft.EntityFrameworkCore.Infrastructure;
+using Microsoft.EntityFrameworkCore.Metadata;
+
+#nullable disable
+
+namespace FoxCentral.Infrastructure.Migrations
+{
+    /// <summary>
+    /// The DbContext attribute binds this migration to FoxCentralContext. The Migration attribute's
+    /// id is what gets written to the migrations history table. Migrations are applied in order of
+    /// this id string, so renaming it makes the database treat this as a new, unapplied migration
+    /// and run AddColumn a second time, which fails because the column already exists.
+    /// </summary>
+    [DbContext(typeof(DAL.FoxCentralContext))]
+    [Microsoft.EntityFrameworkCore.Migrations.Migration("20211222210533_StartupFlags")]
+    public class StartupFlags : Microsoft.EntityFrameworkCore.Migrations.Migration
+    {
+        /// <summary>
+        /// Up adds only the one column. All the tables listed in the snapshot below already exist
+        /// at this point.
+        /// </summary>
+        protected override void Up(Microsoft.EntityFrameworkCore.Migrations.MigrationBuilder migrationBuilder)
+        {
+            // Adding a NOT NULL column to a table that may already hold rows needs a default.
+            // Without defaultValue 0, SQL Server would reject the ALTER on a non-empty
+            // ApplicationState table. With it, every existing row reads StartupFlags = 0 after the
+            // upgrade, so code reading this column must treat 0 as the state for an installation
+            // that has never set any flag.
+            migrationBuilder.AddColumn<int>(
+                name: "StartupFlags",
+                table: "ApplicationState",
+                nullable: false,
+                defaultValue: 0);
+        }
+
+        /// <summary>
+        /// Down reverses Up exactly and leaves every other table untouched.
+        /// </summary>
+        protected override void Down(Microsoft.EntityFrameworkCore.Migrations.MigrationBuilder migrationBuilder)
+        {
+            // Dropping the column discards every stored value. Running Up again afterwards does
+            // not bring them back: all rows return as 0, whatever they held before the downgrade.
+            migrationBuilder.DropColumn(
+                name: "StartupFlags",
+                table: "ApplicationState");
+        }
+
+        /// <summary>
+        /// This is the snapshot of the whole model as it stands after Up. The tooling compares the
+        /// next model change against it, not against the live database. An edit here, such as
+        /// removing StartupFlags, would make the next generated migration add or drop things that
+        /// the database already has or lacks. It must stay in step with Up.
+        /// </summary>
+        protected override void BuildTargetModel(ModelBuilder modelBuilder)
+        {
+            // These annotations are model-wide metadata. The identity strategy set here is the
+            // default for every int key below that is marked ValueGeneratedOnAdd, so such keys are
+            // filled in by SQL Server on insert and must not be set by the application.
+            modelBuilder
+                .HasAnnotation("ProductVersion", "2.2.6-servicing-10079")
+                .HasAnnotation("Relational:MaxIdentifierLength", 128)
+                .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+            modelBuilder.Entity("FoxCentral.Domain.AccessRequest", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<string>("RequestMessage");
+
+                    b.Property<int>("UserId");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("UserId");
+
+                    b.ToTable("AccessRequest");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.ApplicationState", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("LicenseEditionId");
+
+                    // This must match the column added in Up: an int, not nullable, and 0 for rows
+                    // that existed before the change.
+                    b.Property<int>("StartupFlags");
+
+                    b.Property<bool>("UpdatedBotflowName");
+
+                    b.Property<bool>("UseApplicationName");
+
+                    b.HasKey("Id");
+
+                    b.ToTable("ApplicationState");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.AutoGeneratedCertificate", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<string>("Thumbprint");
+
+                    b.HasKey("Id");
+
+                    b.ToTable("AutoGeneratedCertificates");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.Bot", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<bool>("AccessRequested");
+
+                    b.Property<string>("AddedBy");
+
+                    b.Property<DateTimeOffset>("DateAdded");
+
+                    b.Property<bool>("Enabled");
+
+                    b.Property<string>("MachineName");
+
+                    b.Property<string>("Name");
+
+                    b.Property<bool>("NeedsUpgrade");
+
+                    b.Property<bool>("ResetRequired");
+
+                    b.Property<string>("UserName");
+
+                    b.Property<string>("Version");
+
+                    b.HasKey("Id");
+
+                    b.ToTable("Bots");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.BotActivity", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("BotId");
+
+                    b.Property<DateTimeOffset>("FirstSeen");
+
+                    b.Property<DateTimeOffset>("LastSeen");
+
+                    b.HasKey("Id");
+
+                    // The unique index allows at most one BotActivity per bot. A second row with
+                    // the same BotId is rejected by the database, so FirstSeen and LastSeen must
+                    // be updated in place, never appended.
+                    b.HasIndex("BotId")
+                        .IsUnique();
+
+                    b.ToTable("BotActivities");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.BotEvent", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("BotEventType");
+
+                    b.Property<int>("BotId");
+
+                    b.Property<int>("FoxEventId");
+
+                    b.Property<int>("JobInstanceId");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("BotId");
+
+                    b.HasIndex("FoxEventId");
+
+                    b.HasIndex("JobInstanceId");
+
+                    b.ToTable("BotEvents");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.BotJob", b =>
+                {
+                    b.Property<int>("BotId");
+
+                    b.Property<int>("JobId");
+
+                    // The composite key means a bot and job pair can appear only once. Adding the
+                    // same pairing twice fails on insert rather than creating a duplicate link.
+                    b.HasKey("BotId", "JobId");
+
+                    b.HasIndex("JobId");
+
+                    b.ToTable("BotJob");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.BotMachine", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("JobId");
+
+                    b.Property<string>("MachineName");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("JobId");
+
+                    b.ToTable("BotMachine");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.CertificateCache", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<string>("Certificate");
+
+                    b.Property<int>("CertificateType");
+
+                    // LastSync is a DateTime, not a DateTimeOffset like most timestamps here. No
+                    // offset is stored, so callers must agree on which clock the value uses.
+                    b.Property<DateTime>("LastSync");
+
+                    b.HasKey("Id");
+
+                    b.ToTable("CertificateCache");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.ColumnOption", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("ColumnIndex");
+
+                    b.Property<string>("ColumnName");
+
+                    b.Property<string>("DataFormat");
+
+                    b.Property<int>("DataType");
+
+                    b.Property<int?>("JobDataId");
+
+                    b.Property<bool>("Selected");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("JobDataId");
+
+                    b.ToTable("ColumnOption");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.File", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int?>("ContentId");
+
+                    b.Property<string>("FileName");
+
+                    b.Property<int>("FileType");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("ContentId");
+
+                    b.ToTable("Files");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.FileContent", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    // Bytes has no length limit in this model, so SQL Server maps it to
+                    // varbinary(max).
+                    b.Property<byte[]>("Bytes");
+
+                    b.Property<string>("NetworkFileLocation");
+
+                    b.HasKey("Id");
+
+                    b.ToTable("FileContent");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.FoxCentralUser", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<bool>("Enabled");
+
+                    b.Property<int>("Role");
+
+                    b.Property<string>("UserName");
+
+                    b.HasKey("Id");
+
+                    // This index is not unique, so the database allows two users with the same
+                    // UserName. Any uniqueness must be enforced by the application.
+                    b.HasIndex("UserName");
+
+                    b.ToTable("FoxCentralUsers");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.FoxEvent", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<DateTimeOffset>("EventTime");
+
+                    b.Property<string>("Message");
+
+                    b.HasKey("Id");
+
+                    b.ToTable("FoxEvents");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.InputVariable", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("Culture");
+
+                    b.Property<int>("DataType");
+
+                    b.Property<string>("Description");
+
+                    b.Property<bool>("InputVarRequired");
+
+                    b.Property<bool>("InputVariable");
+
+                    b.Property<int>("JobInstanceId");
+
+                    b.Property<string>("JsonSerializedValue");
+
+                    b.Property<string>("Name");
+
+                    b.Property<string>("Notes");
+
+                    b.Property<bool>("OutputVariable");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("JobInstanceId");
+
+                    b.ToTable("InputVariables");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.Job", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<bool>("AllDesignersAllowed");
+
+                    b.Property<bool>("AllParticipantsAllowed");
+
+                    b.Property<bool>("AllowManualStart");
+
+                    b.Property<bool>("CreatedInRazorAndNeedsToBeUpdated");
+
+                    b.Property<int?>("DataSetId");
+
+                    b.Property<string>("DatasetFilePath");
+
+                    b.Property<string>("Description");
+
+                    b.Property<string>("EditedBy");
+
+                    b.Property<bool>("IsDeleted");
+
+                    b.Property<DateTimeOffset>("LastEdited");
+
+                    b.Property<string>("Name");
+
+                    b.Property<bool>("NameUpdated");
+
+                    b.Property<bool>("ParallelJob");
+
+                    b.Property<int>("ProjectId");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("DataSetId");
+
+                    b.HasIndex("ProjectId");
+
+                    b.ToTable("Jobs");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobBotflowUser", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("JobId");
+
+                    b.Property<int>("UserId");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("JobId");
+
+                    b.HasIndex("UserId");
+
+                    b.ToTable("JobBotflowUser");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobData", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int?>("DataFileId");
+
+                    b.Property<string>("DataSetTitle");
+
+                    b.Property<bool>("HasHeaders");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("DataFileId");
+
+                    b.ToTable("JobData");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobInstance", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<DateTimeOffset>("CreatedTimestamp");
+
+                    // As a concurrency token, the original FailedCount goes into the WHERE clause
+                    // of each UPDATE to a JobInstance. If another writer changed the count first,
+                    // no row matches and SaveChanges throws DbUpdateConcurrencyException instead
+                    // of silently losing one of the increments.
+                    b.Property<int>("FailedCount")
+                        .IsConcurrencyToken();
+
+                    b.Property<bool>("HasDataset");
+
+                    b.Property<bool>("IsDeleted");
+
+                    b.Property<int>("JobId");
+
+                    b.Property<DateTimeOffset?>("JobPublishedTimestamp");
+
+                    b.Property<string>("Name");
+
+                    b.Property<string>("NwcCallbackUri");
+
+                    b.Property<string>("NwcCorrelationId");
+
+                    // TerminatedCount is also a concurrency token. An update that touches either
+                    // counter fails if either one changed underneath it, so callers need to reload
+                    // the entity and retry.
+                    b.Property<int>("TerminatedCount")
+                        .IsConcurrencyToken();
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("JobId");
+
+                    b.ToTable("JobInstances");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobInstanceBot", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int?>("BotId");
+
+                    b.Property<int>("JobInstanceId");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("BotId");
+
+                    b.HasIndex("JobInstanceId");
+
+                    b.ToTable("JobInstanceBot");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobInstanceEvent", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("FoxEventId");
+
+                    b.Property<int>("JobInstanceId");
+
+                    b.Property<int>("Status");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("FoxEventId");
+
+                    b.HasIndex("JobInstanceId");
+
+                    b.ToTable("JobInstanceEvents");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.NwcCallbackEvent", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("AttemptNumber");
+
+                    b.Property<int>("FoxEventId");
+
+                    b.Property<int>("JobInstanceId");
+
+                    b.Property<string>("ResponseReasonMessage");
+
+                    b.Property<string>("ResponseStatusCode");
+
+                    b.Property<bool>("UserInitiated");
+
+                    b.Property<bool>("WasSuccessful");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("FoxEventId");
+
+                    b.HasIndex("JobInstanceId");
+
+                    b.ToTable("NwcCallbackEvents");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.OutputVariable", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("Culture");
+
+                    b.Property<int>("DataType");
+
+                    b.Property<string>("Description");
+
+                    b.Property<bool>("InputVarRequired");
+
+                    b.Property<bool>("InputVariable");
+
+                    b.Property<int>("JobInstanceId");
+
+                    b.Property<string>("JsonSerializedValue");
+
+                    b.Property<string>("Name");
+
+                    b.Property<string>("Notes");
+
+                    b.Property<bool>("OutputVariable");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("JobInstanceId");
+
+                    b.ToTable("OutputVariables");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.Project", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<string>("BotflowSignature");
+
+                    b.Property<int>("FileId");
+
+                    b.Property<bool>("IsDeleted");
+
+                    b.Property<bool>("IsPublished");
+
+                    b.Property<DateTimeOffset?>("LastPublished");
+
+                    b.Property<int?>("UserId");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("FileId");
+
+                    b.HasIndex("UserId");
+
+                    b.ToTable("Projects");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.ResultData", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int?>("DataFileRowId");
+
+                    b.Property<int>("JobInstanceId");
+
+                    b.Property<string>("RowDataJson");
+
+                    b.Property<int>("WorkItemId");
+
+                    b.HasKey("Id");
+
+                    // ResultData declares no relationships or indexes. JobInstanceId, WorkItemId
+                    // and DataFileRowId are plain columns, so the database checks none of them,
+                    // and cascades from JobInstance or WorkItem leave these rows in place.
+                    b.ToTable("ResultData");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.Schedule", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<string>("DaysOfWeek");
+
+                    b.Property<DateTimeOffset?>("EndDate");
+
+                    // ExactRuns is nullable, so a schedule with no run count stores null rather
+                    // than 0.
+                    b.Property<int?>("ExactRuns");
+
+                    b.Property<int>("Interval");
+
+                    b.Property<int>("IntervalType");
+
+                    b.Property<bool>("IsConfigured");
+
+                    b.Property<bool>("IsRecurring");
+
+                    b.Property<int>("JobId");
+
+                    b.Property<DateTimeOffset>("StartDate");
+
+                    b.Property<string>("TimeZoneId");
+
+                    b.Property<int>("UntilType");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("JobId");
+
+                    b.ToTable("Schedules");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.UserEvent", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("FoxEventId");
+
+                    b.Property<string>("HttpMethod");
+
+                    b.Property<long>("LoadTime");
+
+                    b.Property<string>("PageUrl");
+
+                    b.Property<int>("UserId");
+
+                    b.Property<string>("UserIpAddress");
+
+                    b.Property<string>("UserMachineName");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("FoxEventId");
+
+                    b.HasIndex("UserId");
+
+                    b.ToTable("UserEvents");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.WorkEvent", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("BotId");
+
+                    b.Property<int>("FoxEventId");
+
+                    b.Property<int?>("ResultDataId");
+
+                    b.Property<int>("Status");
+
+                    b.Property<int>("WorkItemId");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("BotId");
+
+                    b.HasIndex("FoxEventId");
+
+                    b.HasIndex("ResultDataId");
+
+                    b.HasIndex("WorkItemId");
+
+                    b.ToTable("WorkEvents");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.WorkItem", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int?>("BotId");
+
+                    b.Property<int?>("DataFileRowId");
+
+                    b.Property<int>("JobInstanceId");
+
+                    b.Property<string>("RowDataJson");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("JobInstanceId");
+
+                    b.ToTable("WorkItems");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.WorkItemEvent", b =>
+                {
+                    b.Property<int>("Id")
+                        .ValueGeneratedOnAdd()
+                        .HasAnnotation("SqlServer:ValueGenerationStrategy", Microsoft.EntityFrameworkCore.Metadata.SqlServerValueGenerationStrategy.IdentityColumn);
+
+                    b.Property<int>("FoxEventId");
+
+                    b.Property<int>("Status");
+
+                    b.Property<int?>("WorkItemId");
+
+                    b.HasKey("Id");
+
+                    b.HasIndex("FoxEventId");
+
+                    b.HasIndex("WorkItemId");
+
+                    b.ToTable("WorkItemEvents");
+                });
+
+            // The relationships follow only after all entity types are declared, because each
+            // HasOne names an entity type defined above.
+            modelBuilder.Entity("FoxCentral.Domain.AccessRequest", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.FoxCentralUser", "User")
+                        .WithMany("AccessRequests")
+                        .HasForeignKey("UserId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.BotActivity", b =>
+                {
+                    // This is a one-to-one relationship with the foreign key on BotActivity.
+                    // Deleting a Bot cascades to remove its activity row.
+                    b.HasOne("FoxCentral.Domain.Bot", "Bot")
+                        .WithOne("BotActivity")
+                        .HasForeignKey("FoxCentral.Domain.BotActivity", "BotId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.BotEvent", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.Bot", "Bot")
+                        .WithMany("BotEvents")
+                        .HasForeignKey("BotId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    // FoxEvent is referenced here without a collection on FoxEvent. The link is
+                    // navigable only from BotEvent.
+                    b.HasOne("FoxCentral.Domain.FoxEvent", "FoxEvent")
+                        .WithMany()
+                        .HasForeignKey("FoxEventId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    // BotEvent rows cascade from Bot, FoxEvent and JobInstance alike. Deleting any
+                    // one of the three parents removes the event.
+                    b.HasOne("FoxCentral.Domain.JobInstance", "JobInstance")
+                        .WithMany()
+                        .HasForeignKey("JobInstanceId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.BotJob", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.Bot", "Bot")
+                        .WithMany("Jobs")
+                        .HasForeignKey("BotId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    b.HasOne("FoxCentral.Domain.Job", "Job")
+                        .WithMany("Bots")
+                        .HasForeignKey("JobId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.BotMachine", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.Job", "Job")
+                        .WithMany("BotMachines")
+                        .HasForeignKey("JobId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.ColumnOption", b =>
+                {
+                    // JobDataId is nullable but still cascades. Options with no JobData stay,
+                    // while those attached to a deleted JobData go with it.
+                    b.HasOne("FoxCentral.Domain.JobData", "JobData")
+                        .WithMany("ColumnOptions")
+                        .HasForeignKey("JobDataId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.File", b =>
+                {
+                    // No OnDelete is given and ContentId is nullable, so this relationship is
+                    // optional. The database does not cascade here: deleting FileContent that is
+                    // still referenced is refused unless EF has loaded the Files and nulled their
+                    // ContentId first.
+                    b.HasOne("FoxCentral.Domain.FileContent", "Content")
+                        .WithMany()
+                        .HasForeignKey("ContentId");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.InputVariable", b =>
+                {
+                    // There is no navigation back from InputVariable, only the collection on
+                    // JobInstance. Variables are deleted along with their instance.
+                    b.HasOne("FoxCentral.Domain.JobInstance")
+                        .WithMany("InputVariables")
+                        .HasForeignKey("JobInstanceId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.Job", b =>
+                {
+                    // The relationship is optional through nullable DataSetId and has no cascade.
+                    // A JobData still used by a Job cannot simply be deleted at the database
+                    // level; loaded Jobs get their DataSetId cleared first.
+                    b.HasOne("FoxCentral.Domain.JobData", "Data")
+                        .WithMany("Jobs")
+                        .HasForeignKey("DataSetId");
+
+                    b.HasOne("FoxCentral.Domain.Project", "Project")
+                        .WithMany("Jobs")
+                        .HasForeignKey("ProjectId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobBotflowUser", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.Job", "Job")
+                        .WithMany("JobBotflowUsers")
+                        .HasForeignKey("JobId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    b.HasOne("FoxCentral.Domain.FoxCentralUser", "User")
+                        .WithMany()
+                        .HasForeignKey("UserId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobData", b =>
+                {
+                    // The relationship is optional through nullable DataFileId. Deleting the File
+                    // does not remove the JobData that points at it.
+                    b.HasOne("FoxCentral.Domain.File", "DataFile")
+                        .WithMany()
+                        .HasForeignKey("DataFileId");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobInstance", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.Job", "Job")
+                        .WithMany("Instances")
+                        .HasForeignKey("JobId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobInstanceBot", b =>
+                {
+                    // BotId is nullable here, so an assignment row may have no bot. Deleting a Bot
+                    // does not cascade to these rows.
+                    b.HasOne("FoxCentral.Domain.Bot", "Bot")
+                        .WithMany()
+                        .HasForeignKey("BotId");
+
+                    b.HasOne("FoxCentral.Domain.JobInstance", "JobInstance")
+                        .WithMany("JobInstanceBots")
+                        .HasForeignKey("JobInstanceId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.JobInstanceEvent", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.FoxEvent", "FoxEvent")
+                        .WithMany()
+                        .HasForeignKey("FoxEventId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    b.HasOne("FoxCentral.Domain.JobInstance", "JobInstance")
+                        .WithMany("JobInstanceEvents")
+                        .HasForeignKey("JobInstanceId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.NwcCallbackEvent", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.FoxEvent", "FoxEvent")
+                        .WithMany()
+                        .HasForeignKey("FoxEventId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    b.HasOne("FoxCentral.Domain.JobInstance", "JobInstance")
+                        .WithMany("NwcCallbackEvents")
+                        .HasForeignKey("JobInstanceId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.OutputVariable", b =>
+                {
+                    // As with InputVariables, there is no reverse navigation, and the rows are
+                    // deleted with their JobInstance.
+                    b.HasOne("FoxCentral.Domain.JobInstance")
+                        .WithMany("OutputVariables")
+                        .HasForeignKey("JobInstanceId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.Project", b =>
+                {
+                    // The cascade chain here is long. Deleting a File removes its Projects, which
+                    // removes their Jobs, then JobInstances, then WorkItems, then their
+                    // WorkEvents. One file delete can clear a large part of the run history.
+                    b.HasOne("FoxCentral.Domain.File", "File")
+                        .WithMany("Projects")
+                        .HasForeignKey("FileId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    // Project.UserId is optional and has no cascade, so removing a user does not
+                    // delete their projects. Only a null UserId is allowed, not a dangling one.
+                    b.HasOne("FoxCentral.Domain.FoxCentralUser", "User")
+                        .WithMany()
+                        .HasForeignKey("UserId");
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.Schedule", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.Job", "Job")
+                        .WithMany("Schedules")
+                        .HasForeignKey("JobId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.UserEvent", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.FoxEvent", "FoxEvent")
+                        .WithMany()
+                        .HasForeignKey("FoxEventId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    b.HasOne("FoxCentral.Domain.FoxCentralUser", "User")
+                        .WithMany("UserEvents")
+                        .HasForeignKey("UserId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.WorkEvent", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.Bot", "Bot")
+                        .WithMany("WorkEvents")
+                        .HasForeignKey("BotId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    b.HasOne("FoxCentral.Domain.FoxEvent", "FoxEvent")
+                        .WithMany()
+                        .HasForeignKey("FoxEventId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    // ResultDataId is optional and has no cascade. A ResultData row that a
+                    // WorkEvent still references cannot be deleted by the database alone.
+                    b.HasOne("FoxCentral.Domain.ResultData", "ResultData")
+                        .WithMany()
+                        .HasForeignKey("ResultDataId");
+
+                    b.HasOne("FoxCentral.Domain.WorkItem", "WorkItem")
+                        .WithMany("WorkEvents")
+                        .HasForeignKey("WorkItemId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.WorkItem", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.JobInstance", "JobInstance")
+                        .WithMany("WorkItems")
+                        .HasForeignKey("JobInstanceId")
+                        .OnDelete(DeleteBehavior.Cascade);
+                });
+
+            modelBuilder.Entity("FoxCentral.Domain.WorkItemEvent", b =>
+                {
+                    b.HasOne("FoxCentral.Domain.FoxEvent", "FoxEvent")
+                        .WithMany()
+                        .HasForeignKey("FoxEventId")
+                        .OnDelete(DeleteBehavior.Cascade);
+
+                    // WorkItemId is nullable with no cascade. Unlike WorkEvent, a WorkItemEvent is
+                    // not removed with its WorkItem.
+                    b.HasOne("FoxCentral.Domain.WorkItem", "WorkItem")
+                        .WithMany()
+                        .HasForeignKey("WorkItemId");
+                });
+        }
+    }
+}

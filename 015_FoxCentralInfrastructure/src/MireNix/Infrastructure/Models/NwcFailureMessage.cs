@@ -1,0 +1,13 @@
+using Newtonsoft.Json;
+
+namespace MireNix.Infrastructure.Models
+{
+    public class NwcFailureMessage
+    {
+        /// <summary>
+        /// Binds the JSON "error" field; stays null when the field is absent.
+        /// </summary>
+        [JsonProperty("error")]
+        public string? Error { get; set; }
+    }
+}
