@@ -8,7 +8,12 @@ namespace FoxCentral.Integration.Models
         Int,
         Boolean,
         DateTimeOffset,
-        Decimal
+        Decimal,
+        STRING = String,
+        INTEGER = Int,
+        BOOLEAN = Boolean,
+        DATETIME = DateTimeOffset,
+        DECIMAL = Decimal
     }
 
     public class CRecordValue

@@ -5,7 +5,7 @@ using System.Diagnostics;
 using System.Reflection;
 using System.Threading;
 using Newtonsoft.Json;
-using MireNix.Integration.Models;
+using FoxCentral.Integration.Models;
 
 namespace NorroVex
 {
