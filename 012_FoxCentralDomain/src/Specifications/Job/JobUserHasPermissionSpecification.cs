@@ -11,9 +11,9 @@ namespace FoxCentral.Domain.Specifications.Job
     /// </summary>
     public class JobUserHasPermissionSpecification : Specification<FoxCentral.Domain.Job>
     {
-        readonly FoxCentralUser user;
+        readonly Domain.FoxCentralUser user;
 
-        public JobUserHasPermissionSpecification(FoxCentralUser user)
+        public JobUserHasPermissionSpecification(Domain.FoxCentralUser user)
         {
             // A null user is rejected; the role and id are read each time the expression is
             // evaluated.

@@ -10,5 +10,9 @@ namespace FoxCentral.Domain.Specifications.JobInstance
     public class JobInstanceHasActiveWorkItemsSpecification : Specification<FoxCentral.Domain.JobInstance>
     {
         readonly WorkItemIsActiveSpecification activeWorkItemSpec = new WorkItemIsActiveSpecification();
+
+        public override Expression<Func<FoxCentral.Domain.JobInstance, bool>> ToExpression() =>
+            (jobInstance) =>
+                jobInstance.WorkItems.AsQueryable().Any(activeWorkItemSpec.ToExpression());
     }
 }
