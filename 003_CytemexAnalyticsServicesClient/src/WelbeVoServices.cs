@@ -1,9 +1,9 @@
 using Cytemex.Analytics.Services.Client.Configuration;
 using Cytemex.Analytics.Services.Client.Providers.Keys;
-using Cytemex.Analytics.Services.Client.Providers.Random;
+using Cytemex.Analytics.Services.Client.Providers;
 using Cytemex.Analytics.Services.Client.Utilities;
 using Cytemex.Analytics.Services.Client.Validators;
-using Cytemex.Analytics.Services.Common.Constants;
+using static Cytemex.Analytics.Services.Common.Constants;
 using Cytemex.Analytics.Services.Common.Contracts;
 using Cytemex.Analytics.Services.Common.Exceptions;
 using Cytemex.Analytics.Services.Common.Models;
@@ -96,7 +96,7 @@ namespace Cytemex.Analytics.Services.Client
             {
                 try
                 {
-                    return StorageProvider.GetValue(StorageKeys.IssuingServer);
+                    return StorageProvider.GetValue(StorageKeys.ApiServer);
                 }
                 catch
                 {
@@ -107,7 +107,7 @@ namespace Cytemex.Analytics.Services.Client
             internal set
             {
                 Guard.ArgumentNotNullOrWhiteSpace(nameof(value), value);
-                StorageProvider.SetValue(StorageKeys.IssuingServer, value);
+                StorageProvider.SetValue(StorageKeys.ApiServer, value);
             }
         }
 

@@ -1,7 +1,7 @@
 using Microsoft.Extensions.Logging;
 using Cytemex.Analytics.Services.Client.Extensions;
 using Cytemex.Analytics.Services.Client.Validators;
-using Cytemex.Analytics.Services.Common.Constants;
+using static Cytemex.Analytics.Services.Common.Constants;
 using Cytemex.Analytics.Services.Common.Contracts;
 using Cytemex.Analytics.Services.Common.Strategies;
 

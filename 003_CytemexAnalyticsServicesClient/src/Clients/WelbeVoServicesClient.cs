@@ -1,7 +1,7 @@
 using Cytemex.Analytics.Services.Common.Contracts;
 using Cytemex.Analytics.Services.Common.Models;
 using Cytemex.Analytics.Services.Client.Validators;
-using Cytemex.Analytics.Services.Common.Constants;
+using static Cytemex.Analytics.Services.Common.Constants;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;

@@ -9,7 +9,7 @@ namespace Cytemex.Analytics.Services.Client.Extensions
         /// Returns a path with a unique name of the form "&lt;32 hex guid&gt;_&lt;random
         /// name&gt;.&lt;extension&gt;" inside folderPath.
         /// </summary>
-        public static string GetRandomFileLocation(string folderPath, string extension)
+        public static string GetRandomFileLocation(this string folderPath, string extension)
         {
             Guard.ArgumentNotNullOrWhiteSpace(nameof(folderPath), folderPath);
             Guard.ArgumentNotNullOrWhiteSpace(nameof(extension), extension);

@@ -227,7 +227,7 @@ namespace Cytemex.Analytics.Services.Client.Services
 
                         // The folder is requested again for each new file.
                         string folderLocation = this.eventDataLocationProvider
-                                        .GetFolderLocation(initializing: true);
+                                        .GetFolderLocation(createIfNotExists: true);
                         file = this.CreateNewFile(folderLocation);
 
                         this.logger.LogDebug("Creating new file: {0}", file.Name);

@@ -13,6 +13,8 @@ namespace Cytemex.Analytics.Services.Common.Enums
         /// <summary>
         /// Event hub sas token type
         /// </summary>
-        EventHub = 1
+        EventHub = 1,
+        StorageSasToken = BlobStorage,
+        EventHubSasToken = EventHub
 	}
 }

@@ -12,6 +12,7 @@ namespace Cytemex.Analytics.Services.Common.Strategies
 		/// <summary>
 		/// Represents the policy where one retry will occur before sending or receiving HTTP events.
 		/// </summary>
-		RetryOnce = 1
+		RetryOnce = 1,
+		Exponential = Default
 	}
 }
