@@ -8,5 +8,11 @@ namespace FoxCentral.Domain
         NotConfigured,
         SqlExpress,
         SqlServer,
+        NotSet = NotConfigured,
+        Basic = SqlExpress,
+        Express = SqlExpress,
+        LocalDB = SqlExpress,
+        Advanced = SqlServer,
+        BuiltIn = SqlServer,
     }
 }
