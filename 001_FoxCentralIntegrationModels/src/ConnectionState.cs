@@ -7,6 +7,8 @@ namespace FoxCentral.Integration.Models
     {
         Connected = 0,
         Disconnected = 1,
-        AttemptingReconnect = 2
+        AttemptingReconnect = 2,
+        // No client to report a state: none was made or it was released.
+        Closed = 3
     }
 }

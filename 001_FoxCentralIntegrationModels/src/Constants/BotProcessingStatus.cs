@@ -8,6 +8,23 @@ namespace FoxCentral.Integration.Models.Constants {
         PreTask,
         PostTask,
         Paused,
-        Error
+        Error,
+        // Other names the bot and RPA Central use for the states above.
+        Available = Idle,
+        Ready = Idle,
+        NotValid = Idle,
+        Busy = Working,
+        Active = Working,
+        WorkItemStarted = Working,
+        RunningBotflow = Working,
+        PreTaskStarted = PreTask,
+        PostTaskStarted = PostTask,
+        Inactive = Paused,
+        Stopped = Error + 1,
+        Finished,
+        PreTaskCompleted,
+        RunningBotflowCancelled,
+        RunningInitMessages,
+        RunningStartupCommands
     }
 }
