@@ -19,8 +19,9 @@ namespace Foxtrot64
 		private long mlngStartTime;
 		private long mlngStopTime;
 
-		[DllImport("Kernel32.dll")] private static extern bool QueryPerformanceCounter(out long lpPerformanceCount);
-		[DllImport("Kernel32.dll")] private static extern bool QueryPerformanceFrequency(out long lpFrequency);
+		// The performance counter is read through Stopwatch, which has it on Windows and Mono alike.
+		private static bool QueryPerformanceCounter(out long lpPerformanceCount) { lpPerformanceCount = System.Diagnostics.Stopwatch.GetTimestamp(); return true; }
+		private static bool QueryPerformanceFrequency(out long lpFrequency) { lpFrequency = System.Diagnostics.Stopwatch.Frequency; return System.Diagnostics.Stopwatch.IsHighResolution; }
 
 		public CHighPerformanceTimer()
 		{
