@@ -45,5 +45,8 @@ namespace FoxCentral.Domain
         BotRemovedFromBotflow,
         BotflowUnpublishedDueToLicense,
         BotRoleUpdated,
+        RpaCentralBotRemovedFromJob = BotRemovedFromBotflow,
+        RpaCentralJobNameUnpublished = BotflowUnpublishedDueToLicense,
+        RpaCentralChangeUserBotRole = BotRoleDemoted,
     }
 }

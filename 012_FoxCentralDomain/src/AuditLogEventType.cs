@@ -11,6 +11,7 @@ namespace FoxCentral.Domain
         Alert,
         Warning,
         Unknown,
+        Security,
         
     }
 }

@@ -11,5 +11,6 @@ namespace FoxCentral.Domain
         Unattended,
         DeveloperAndUnattended,
         AttendedAndUnattended,
+        DeveloperAndAttendedAndUnattended,
     }
 }

@@ -7,5 +7,7 @@ namespace FoxCentral.Domain
     {
         KeyProtectCertificate,
         KeyUnprotectCertificate,
+        KeyProtect = KeyProtectCertificate,
+        KeyUnprotect = KeyUnprotectCertificate,
     }
 }

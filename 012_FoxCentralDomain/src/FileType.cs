@@ -9,6 +9,8 @@ namespace FoxCentral.Domain
         UnencryptedBytes,
         EncryptedBytes,
         UnencryptedFileSystem,
-        EncryptedFileSystem
+        EncryptedFileSystem,
+        NewBotfile,
+        OldBotfile
     }
 }

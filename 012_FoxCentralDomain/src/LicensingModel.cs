@@ -10,5 +10,6 @@ namespace FoxCentral.Domain
         NamedUser,
         Botflow,
         BotRole,
+        Site,
     }
 }

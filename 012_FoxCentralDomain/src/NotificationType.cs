@@ -8,5 +8,6 @@ namespace FoxCentral.Domain
         Information,
         Warning,
         Error,
+        Info = Information,
     }
 }

@@ -8,5 +8,6 @@ namespace FoxCentral.Domain
         Designer,
         Administrator,
         Participant,
+        Admin = Administrator,
     }
 }

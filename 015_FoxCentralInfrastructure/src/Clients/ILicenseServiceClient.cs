@@ -2,7 +2,6 @@ using System.Net;
 using FoxCentral.Infrastructure.DTOs.LicenseApi.BotflowEvents;
 using FoxCentral.Infrastructure.DTOs.LicenseApi.BotRole;
 using FoxCentral.Infrastructure.DTOs.LicenseApi.EncryptionCertificates;
-using FoxCentral.Infrastructure.DTOs.LicenseApi.Extensions;
 using FoxCentral.Infrastructure.DTOs.LicenseApi.ProductKeys;
 using FoxCentral.Infrastructure.DTOs.LicenseApi.VersionInformation;
 

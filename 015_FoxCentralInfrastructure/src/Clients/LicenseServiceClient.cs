@@ -176,7 +176,7 @@ public class LicenseServiceClient : ILicenseServiceClient
 		string currentDomain = string.Empty;
 		try
 		{
-			currentDomain = Domain.GetComputerDomain().Name;
+			currentDomain = System.DirectoryServices.ActiveDirectory.Domain.GetComputerDomain().Name;
 		}
 		catch (ActiveDirectoryServerDownException ex)
 		{

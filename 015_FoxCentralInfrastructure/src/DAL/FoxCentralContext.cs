@@ -5,6 +5,8 @@ using Microsoft.EntityFrameworkCore;
 
 namespace FoxCentral.Infrastructure.DAL
 {
+    using Settings = FoxCentral.Domain.Settings;
+
     /// <summary>
     /// Fox Central database.
     /// </summary>

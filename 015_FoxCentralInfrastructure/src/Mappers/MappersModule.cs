@@ -3,6 +3,7 @@ using FoxCentral.Infrastructure.DTOs.LicenseApi.EncryptionCertificates;
 using FoxCentral.Infrastructure.DTOs.LicenseApi.ProductKeys;
 using FoxCentral.Infrastructure.Models;
 using FoxCentral.Domain;
+using ProductKey = FoxCentral.Infrastructure.DTOs.LicenseApi.ProductKeys.ProductKey;
 using System.Security.Cryptography.X509Certificates;
 
 namespace FoxCentral.Infrastructure.Mappers

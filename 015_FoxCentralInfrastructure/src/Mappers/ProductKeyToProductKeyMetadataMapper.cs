@@ -1,5 +1,6 @@
 using FoxCentral.Infrastructure.DTOs.LicenseApi.ProductKeys;
 using FoxCentral.Domain;
+using ProductKey = FoxCentral.Infrastructure.DTOs.LicenseApi.ProductKeys.ProductKey;
 
 namespace FoxCentral.Infrastructure.Mappers
 {

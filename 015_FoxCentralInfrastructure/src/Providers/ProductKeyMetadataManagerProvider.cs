@@ -9,6 +9,7 @@ using FoxCentral.Infrastructure.Mappers;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Logging;
 using FoxCentral.Infrastructure.DAL;
+using ProductKey = FoxCentral.Infrastructure.DTOs.LicenseApi.ProductKeys.ProductKey;
 
 namespace FoxCentral.Infrastructure.Providers;
 

@@ -44,7 +44,7 @@ public interface ILicenseRulesService
     /// feature check does not have to be an edition check.
     /// </summary>
     bool IsBotEdition();
-    (string productId, string productVersion) GetLicenseEntitlement();
+    (string Entitlement, string Value) GetLicenseEntitlement();
     bool IsStandardEdition();
     bool IsEnterpriseEdition();
     bool IsEnterpriseFeatureAllowed();

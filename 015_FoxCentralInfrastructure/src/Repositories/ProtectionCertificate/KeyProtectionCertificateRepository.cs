@@ -13,6 +13,13 @@ public interface IKeyProtectionCertificateRepository
 }
 
 /// <summary>
+/// Remote source of key-protection certificates (the licensing server).
+/// </summary>
+public interface IRemoteKeyProtectionCertificateRepository : IKeyProtectionCertificateRepository
+{
+}
+
+/// <summary>
 /// Local store that also accepts added and removed certificates; removal takes a list, while adding
 /// takes any number of arguments.
 /// </summary>

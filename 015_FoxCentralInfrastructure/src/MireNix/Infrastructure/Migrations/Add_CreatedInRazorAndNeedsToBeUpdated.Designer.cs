@@ -1,13 +1,13 @@
 using System;
-using MireNix.Infrastructure.DAL;
+using FoxCentral.Infrastructure.DAL;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.EntityFrameworkCore.Infrastructure;
 using Microsoft.EntityFrameworkCore.Metadata;
 using Microsoft.EntityFrameworkCore.Migrations;
 
-namespace MireNix.Infrastructure.Migrations
+namespace FoxCentral.Infrastructure.Migrations
 {
-    [DbContext(typeof(MireNixContext))]
+    [DbContext(typeof(FoxCentralContext))]
     [Migration("20201109194056_Add_CreatedInRazorAndNeedsToBeUpdated")]
     partial class Add_CreatedInRazorAndNeedsToBeUpdated
     {

@@ -1,6 +1,6 @@
 using Microsoft.EntityFrameworkCore.Migrations;
 
-namespace MireNix.Infrastructure.Migrations
+namespace FoxCentral.Infrastructure.Migrations
 {
 #pragma warning disable S101 // Types should be named in PascalCase
     public partial class Add_CreatedInRazorAndNeedsToBeUpdated : Migration

@@ -1,6 +1,6 @@
 using Newtonsoft.Json;
 
-namespace MireNix.Infrastructure.Models
+namespace FoxCentral.Infrastructure.Models
 {
     public class NwcFailureMessage
     {

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Security.Cryptography.X509Certificates;
 
-namespace MireNix.Infrastructure.Models
+namespace FoxCentral.Infrastructure.Models
 {
     /// <summary>
     /// Represents the set of certificates that will be used to protect data at rest per the Azure security requirement.

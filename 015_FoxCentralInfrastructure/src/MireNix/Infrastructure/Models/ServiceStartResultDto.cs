@@ -1,4 +1,4 @@
-namespace MireNix.Infrastructure.Models
+namespace FoxCentral.Infrastructure.Models
 {
     public class ServiceStartResultDto
     {

@@ -1,7 +1,7 @@
 using Autofac;
-using MireNix.Infrastructure.Mappers;
+using FoxCentral.Infrastructure.Mappers;
 
-namespace MireNix.Infrastructure.Providers
+namespace FoxCentral.Infrastructure.Providers
 {
     public class ProvidersModule : Module
     {

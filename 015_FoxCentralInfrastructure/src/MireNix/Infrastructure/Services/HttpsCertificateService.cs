@@ -1,4 +1,4 @@
-using MireNix.Infrastructure.DAL;
+using FoxCentral.Infrastructure.DAL;
 using System;
 using System.Collections.Generic;
 using System.DirectoryServices.ActiveDirectory;
@@ -17,11 +17,11 @@ using System.Text.RegularExpressions;
 using System.Xml.Linq;
 using Microsoft.Extensions.Logging;
 using Microsoft.AspNetCore.Http;
-using MireNix.Domain.Dtos;
+using FoxCentral.Domain.Dtos;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Configuration;
 
-namespace MireNix.Infrastructure.Services
+namespace FoxCentral.Infrastructure.Services
 {
     public class HttpsCertificateService : IHttpsCertificateService
     {

@@ -1,16 +1,16 @@
-using MireNix.Domain;
-using MireNix.Infrastructure.DAL;
-using MireNix.Infrastructure.Providers;
+using FoxCentral.Domain;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Infrastructure.Providers;
 using Microsoft.EntityFrameworkCore;
 
-namespace MireNix.Infrastructure.Services
+namespace FoxCentral.Infrastructure.Services
 {
     public class LicenseRulesService : ILicenseRulesService
     {
         private readonly IProductKeyMetadataAccessor licenseMetadataProvider;
-        private readonly MireNixContext dbContext;
+        private readonly FoxCentralContext dbContext;
 
-        public LicenseRulesService(IProductKeyMetadataAccessor licenseMetadataProvider, MireNixContext dbContext)
+        public LicenseRulesService(IProductKeyMetadataAccessor licenseMetadataProvider, FoxCentralContext dbContext)
         {
             this.licenseMetadataProvider = licenseMetadataProvider ?? throw new ArgumentNullException(nameof(licenseMetadataProvider));
             this.dbContext = dbContext ?? throw new ArgumentNullException(nameof(dbContext));
