@@ -85,15 +85,16 @@ namespace FOXDiag
 		}
 
 		/// <summary>
-		/// The form the callers use with bNewLine:= and intThreadId:=. Each line is written on a
-		/// line of its own, so bNewLine changes nothing.
+		/// The form the callers use with bNewLine:= and intThreadId:= (always by name; bNewLine is
+		/// nullable so that a positional call with a bool there keeps to the overload below). Each
+		/// line is written on a line of its own, so bNewLine changes nothing.
 		/// </summary>
 		public void AddTraceItem(MethodBase objMethodBase, string strDetail,
 			[Optional, DefaultParameterValue(0)] int iLoop,
 			[Optional, DefaultParameterValue(0)] int iTimeOut,
 			[Optional, DefaultParameterValue(false)] bool bError,
 			[Optional, DefaultParameterValue(genmTraceLineColor.None)] genmTraceLineColor iLineColor,
-			bool bNewLine,
+			bool? bNewLine,
 			int intThreadId = -1)
 		{
 			AddTraceItem(objMethodBase, strDetail, iLoop, iTimeOut, bError, iLineColor, true, false, intThreadId);
