@@ -62,7 +62,9 @@ namespace FOXEnum
 		PostTask = 13,
 		mgenmRPACentralWorkItemRunCopyFoxProject = 14,
 		mgenmRPACentralWorkItemRunSkipped = 15,
-		wirsCompleteWithErrors = 16
+		Skipping = mgenmRPACentralWorkItemRunSkipped,
+		wirsCompleteWithErrors = 16,
+		LoadingOptions = 17
 	}
 
 	/// <summary>
