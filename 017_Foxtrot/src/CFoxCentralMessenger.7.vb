@@ -44,10 +44,10 @@ Partial Public Class CFoxCentralMessenger
             If Not mobjDiag Is Nothing Then
                 If mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "=========================STARTING WORKITEM " & objWorkItemEvent.WorkItemId & "=========================", , , , genmTraceLineColor.Green)
             End If
-            Dim objBotRecord As CRecord
+            Dim objBotRecord As FOXTechRPABot.CRecord
             ' A fresh record replaces the previous item's record. If the DataRow is missing or its
             ' conversion fails, the workflow runs with an empty record rather than stale data.
-            mobjFOXTechRPARecord = New CRecord
+            mobjFOXTechRPARecord = New FOXTechRPABot.CRecord
             ' Abort details are cleared for each item so that an earlier failure's task, action
             ' and error text are not reported against this one.
             mintCurrentWorkItemID = objWorkItemEvent.WorkItemId

@@ -35,7 +35,7 @@ Partial Public Class CFoxCentralMessenger
                                  ByVal intItemID As Integer,
                                  Optional ByVal strWorkValue As String = "",
                                  Optional ByVal lstOutputVars As List(Of NorroVex.CVar) = Nothing,
-                                 Optional ByVal recRecord As IEnumerable(Of CRecord) = Nothing
+                                 Optional ByVal recRecord As IEnumerable(Of FoxCentral.Integration.Models.CRecord) = Nothing
                                  )
 
         ' This is read before any Await, so every trace line of this call carries the thread that
