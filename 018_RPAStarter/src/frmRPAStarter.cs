@@ -1138,7 +1138,8 @@ namespace RPAStarter
             string strAppDirectory = string.Empty;
             try
             {
-                mstrCommand = Environment.CommandLine;
+                // The program's name and its arguments: the path Mono puts first holds slashes.
+                mstrCommand = AppDomain.CurrentDomain.FriendlyName + " " + string.Join(" ", Environment.GetCommandLineArgs(), 1, Environment.GetCommandLineArgs().Length - 1);
                 if (!string.IsNullOrWhiteSpace(mstrCommand))
                 {
                     // First split off the command
