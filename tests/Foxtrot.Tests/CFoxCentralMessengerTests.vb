@@ -19,12 +19,17 @@ Public Class CFoxCentralMessengerTests
     modFoxtrotMain.HandleEngineEvents(objMessenger, objProject)
     objMessenger.FoxCentralBaseUrl = objHub.Url
     objMessenger.ConnectToRPAClient()
+    WaitConnected(objMessenger, objHub)
+    Return objMessenger
+  End Function
+
+  Private Shared Sub WaitConnected(ByVal objMessenger As CFoxCentralMessenger, ByVal objHub As CTestFoxHub)
     For intWait As Integer = 1 To 150
-      If objMessenger.IsConnected Then Return objMessenger
+      If objMessenger.FoxCentralBaseUrl = objHub.Url AndAlso objMessenger.IsConnected Then Exit Sub
       Thread.Sleep(100)
     Next
-    Throw New TimeoutException("The bot did not connect")
-  End Function
+    Throw New TimeoutException("The bot did not connect to " & objHub.Url)
+  End Sub
 
   Private Shared Function Compress(ByVal strJson As String) As String
     Using objStream As New MemoryStream
@@ -93,6 +98,18 @@ Public Class CFoxCentralMessengerTests
       Assert.Equal(CInt(FoxCentral.Integration.Models.Constants.BotProcessingStatus.Busy), objUpdate.Value(Of Integer)("status"))
       Assert.Equal(9, objUpdate.Value(Of Integer)("workItemId"))
       Assert.Equal(DateTimeOffset.Parse("2026-01-02T03:04:05+00:00"), objUpdate("updateRequest")("requestTime").ToObject(Of DateTimeOffset)())
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub RestartWithNewUrlMovesTheBotThere()
+    Using objHub As New CTestFoxHub, objNewHub As New CTestFoxHub
+      Dim objMessenger As CFoxCentralMessenger = StartBot(objHub)
+      objHub.Send("RestartRpaCentral", New JObject From {{"NewRpaHostingUrl", objNewHub.Url}})
+      WaitConnected(objMessenger, objNewHub)
+
+      objNewHub.Send("StatusUpdateRequest", New JObject From {{"RequestTime", "2026-01-02T03:04:05+00:00"}})
+      objNewHub.NextCall("StatusUpdateEmitted")
     End Using
   End Sub
 
