@@ -13,7 +13,9 @@ namespace FoxCentral.Integration.Models
         INTEGER = Int,
         BOOLEAN = Boolean,
         DATETIME = DateTimeOffset,
-        DECIMAL = Decimal
+        DECIMAL = Decimal,
+        Number = Decimal,
+        Datetime = DateTimeOffset
     }
 
     public class CRecordValue
