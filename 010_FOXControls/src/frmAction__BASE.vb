@@ -14,7 +14,7 @@ Public Class frmAction__BASE
     Protected mobjSession As FOXSession.CSession = Nothing
     Protected mobjDiag As FOXDiag.CDiag = Nothing
 
-    Private ReadOnly mpnlButtons As New Panel With {.Dock = DockStyle.Bottom, .Height = 40}
+    Private ReadOnly mpnlButtons As New Panel With {.Dock = DockStyle.Bottom, .Height = 40, .BackColor = SystemColors.Control}
     Private WithEvents mbtnOK As New Button With {.Text = "OK", .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
     Private WithEvents mbtnCancel As New Button With {.Text = "Cancel", .Anchor = AnchorStyles.Top Or AnchorStyles.Right, .DialogResult = DialogResult.Cancel}
 
