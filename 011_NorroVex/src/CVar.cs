@@ -69,7 +69,18 @@ namespace NorroVex
             Danish_DK = 500,
             Italian_IT = 600,
             Slovak_SK = 700,
-            Swedish_SE = 800
+            Swedish_SE = 800,
+            genmcINVARIANT = 900,
+            genmcTURKISH = 1000,
+            genmcTURKEY = 1001,
+            genmcJAPANESE = 1100,
+            genmcJAPAN = 1101,
+            genmcCHINA = 1200,
+            genmcDEFAULT = System,
+            genmcENGLISH = English_US,
+            genmcSPANISH = Spanish_ES,
+            genmcFRENCH = French_FR,
+            genmcGERMAN = German_DE
         }
 
         /// <summary>
@@ -88,7 +99,17 @@ namespace NorroVex
             Int = 7,
             Sng = 8,
             Byt = 9,
-            File = 10
+            File = 10,
+            genmdt_Unknown = Unknown,
+            genmdt_String = Str,
+            genmdt_Long = Lng,
+            genmdt_Decimal = Dbl,
+            genmdt_DateTime = Dat,
+            genmdt_Boolean = Bln,
+            genmdt_Image = Image,
+            genmdt_Integer = Int,
+            genmdt_Single = Sng,
+            genmdt_Byte = Byt
         }
 
         #endregion

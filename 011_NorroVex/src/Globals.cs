@@ -31,7 +31,16 @@ namespace NorroVex
         ExtraColumns = 5,
         DataTypeMismatch = 6,
         ImportFailure = 7,
-        FileTypeMismatch = 8
+        FileTypeMismatch = 8,
+        ColumnCountDifference = 9,
+        ColumnIndexDifference = 10,
+        None = Unknown,
+        MinimumFileRequirement = MissingFile,
+        ColumnHeaderDifference = ColHeaderMismatch,
+        MoreColumnsInFile = ExtraColumns,
+        FewerColumnsInFile = MissingColumns,
+        ErrorLoadingFile = ImportFailure,
+        InvalidFileType = FileTypeMismatch
     }
 
     /// <summary>

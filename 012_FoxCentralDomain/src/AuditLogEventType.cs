@@ -12,6 +12,15 @@ namespace FoxCentral.Domain
         Warning,
         Unknown,
         Security,
+        Admin,
+        Activity,
+        LicenseEnforcement,
+        Create,
+        Update,
+        Delete,
+        View,
+        SignIn,
+        Informational = Information,
         
     }
 }

@@ -16,5 +16,16 @@ namespace FoxCentral.Domain
         Stopped,
         Warning,
         Error,
+        Idle,
+        AccessRequested,
+        Healthy,
+        Running,
+        InitializingSucceeded,
+        Cancelled = Terminated,
+        Resumed = Continued,
+        ExitStandby = Continued,
+        PreStart = PreTaskStarted,
+        PostStart = PostTaskStarted,
+        PreTaskComplete = PreTaskCompleted,
     }
 }

@@ -12,5 +12,8 @@ namespace FoxCentral.Domain
         DeveloperAndUnattended,
         AttendedAndUnattended,
         DeveloperAndAttendedAndUnattended,
+        None = Unassigned,
+        Developer_Unattended = DeveloperAndUnattended,
+        Attended_Unattended = AttendedAndUnattended,
     }
 }

@@ -10,5 +10,14 @@ namespace FoxCentral.Domain
         Dbl,
         Dat,
         Bln,
+        String = Str,
+        Text = Str,
+        Integer = Int,
+        Number = Int,
+        Double = Dbl,
+        Decimal = Dbl,
+        DateTime = Dat,
+        Bool = Bln,
+        Boolean = Bln,
     }
 }

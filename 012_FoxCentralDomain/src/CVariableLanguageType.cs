@@ -16,5 +16,11 @@ namespace FoxCentral.Domain
         Italian = 7,
         EnglishUK = 8,
         Slovak = 9,
+        Invariant,
+        Turkish,
+        TurkeyTurkish,
+        Japanese,
+        Chinese,
+        Default = System,
     }
 }

@@ -11,6 +11,8 @@ namespace FoxCentral.Domain
         UnencryptedFileSystem,
         EncryptedFileSystem,
         NewBotfile,
-        OldBotfile
+        OldBotfile,
+        Encrypted_Text = EncryptedBytes,
+        Encrypted_Excel = EncryptedFileSystem
     }
 }

@@ -11,5 +11,14 @@ namespace FoxCentral.Domain
         Completed,
         Terminated,
         Failed,
+        Queued,
+        Running,
+        Stopped,
+        FinishedEarly,
+        UserTerminated,
+        ProcessKill,
+        Started = Running,
+        Stoped = Stopped,
+        Cancelled = Canceled,
     }
 }

@@ -11,5 +11,10 @@ namespace FoxCentral.Domain
         Botflow,
         BotRole,
         Site,
+        Task,
+        Consumption,
+        DurableRobot,
+        LegacySingleTenant,
+        PayGo,
     }
 }

@@ -15,6 +15,11 @@ namespace FoxCentral.Domain
 
 
         [Display(Name = "Exact Runs")]
-        ExactRuns
+        ExactRuns,
+        UntilNow = Forever,
+        UntilDate = UntilEndDate,
+        Date = UntilEndDate,
+        FixedRuns = ExactRuns,
+        Number = ExactRuns
     }
 }

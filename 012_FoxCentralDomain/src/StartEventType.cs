@@ -7,6 +7,7 @@ namespace FoxCentral.Domain
     {
         Manual,
         Scheduled,
-        NewFile
+        NewFile,
+        Schedule = Scheduled
     }
 }

@@ -11,6 +11,20 @@ namespace FoxCentral.Domain
         Continued,
         Paused,
         Terminated,
-        Stopped
+        Stopped,
+        New,
+        Skipped,
+        Created = New,
+        Resumed = Continued,
+        Resume = Continued,
+        Start = Started,
+        Success = Completed,
+        End = Completed,
+        Suspend = Paused,
+        Terminate = Terminated,
+        Cancelled = Terminated,
+        Failure = Failed,
+        Error = Failed,
+        Finished = Stopped
     }
 }

@@ -26,6 +26,11 @@ namespace FoxCentral.Specification
             return specification.ToExpression();
         }
 
+        public static implicit operator Func<T, bool>(Specification<T> specification)
+        {
+            return specification.IsSatisfiedBy;
+        }
+
         private sealed class AndSpecification : Specification<T>
         {
             private readonly Specification<T> left;

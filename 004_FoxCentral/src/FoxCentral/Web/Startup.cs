@@ -4,7 +4,7 @@ using System.Runtime.Versioning;
 using System.Security.AccessControl;
 using Autofac;
 using Autofac.Extensions.DependencyInjection;
-using FoxCentral.CsvReader;
+using MireNix.CsvReader;
 using FoxCentral.Domain;
 using FoxCentral.Infrastructure.Authentication;
 using FoxCentral.Infrastructure.Common.Helpers;

@@ -32,7 +32,7 @@ public class WebModule : Module
     /// </summary>
     protected override void Load(ContainerBuilder builder)
     {
-        builder.RegisterModule<FoxCentral.CsvReader.CsvReaderModule>();
+        builder.RegisterModule<MireNix.CsvReader.CsvReaderModule>();
         builder.RegisterModule<CommonModule>();
         builder.RegisterModule<InfrastructureModule>();
         builder.RegisterModule<SystemJobsModule>();

@@ -1,9 +1,9 @@
 using Autofac;
-using MireNix.Infrastructure.Authentication;
-using MireNix.Web.Extensions;
-using MireNix.Web.Helpers;
-using MireNix.Web.Middleware;
-using MireNix.Web.Services;
+using FoxCentral.Infrastructure.Authentication;
+using FoxCentral.Web.Extensions;
+using FoxCentral.Web.Helpers;
+using FoxCentral.Web.Middleware;
+using FoxCentral.Web.Services;
 using Microsoft.AspNetCore.Builder;
 using Microsoft.AspNetCore.Http.Features;
 using Microsoft.AspNetCore.Routing;
@@ -14,7 +14,7 @@ using Microsoft.Extensions.Logging;
 using Microsoft.FeatureManagement;
 using System;
 
-namespace MireNix.Web
+namespace FoxCentral.Web
 {
     public class NoLicenseStartup
     {

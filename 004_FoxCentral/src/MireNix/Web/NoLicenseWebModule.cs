@@ -1,22 +1,22 @@
 using Autofac;
-using MireNix.Infrastructure;
-using MireNix.Infrastructure.Authentication;
-using MireNix.Infrastructure.Common;
-using MireNix.Infrastructure.Common.Wrappers;
-using MireNix.Infrastructure.Configuration;
-using MireNix.Infrastructure.Repositories;
-using MireNix.Web.Analytics;
-using MireNix.Web.BackgroundServices;
-using MireNix.Web.Configuration;
-using MireNix.Web.Filters;
-using MireNix.Web.Helpers;
-using MireNix.Web.Mappers;
-using MireNix.Web.Providers;
-using MireNix.Web.Services;
-using MireNix.Web.SignalR;
-using MireNix.Web.StateManagement;
+using FoxCentral.Infrastructure;
+using FoxCentral.Infrastructure.Authentication;
+using FoxCentral.Infrastructure.Common;
+using FoxCentral.Infrastructure.Common.Wrappers;
+using FoxCentral.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Repositories;
+using FoxCentral.Web.Analytics;
+using FoxCentral.Web.BackgroundServices;
+using FoxCentral.Web.Configuration;
+using FoxCentral.Web.Filters;
+using FoxCentral.Web.Helpers;
+using FoxCentral.Web.Mappers;
+using FoxCentral.Web.Providers;
+using FoxCentral.Web.Services;
+using FoxCentral.Web.SignalR;
+using FoxCentral.Web.StateManagement;
 
-namespace MireNix.Web
+namespace FoxCentral.Web
 {
     public class NoLicenseWebModule : Module
     {

@@ -1,6 +1,6 @@
-using MireNix.Infrastructure.Common.Providers;
-using MireNix.Infrastructure.Providers;
-using MireNix.Web.Helpers;
+using FoxCentral.Infrastructure.Common.Providers;
+using FoxCentral.Infrastructure.Providers;
+using FoxCentral.Web.Helpers;
 using Microsoft.AspNetCore.Hosting;
 using Microsoft.AspNetCore.Server.HttpSys;
 using Microsoft.Extensions.Configuration;
@@ -11,7 +11,7 @@ using System.IO;
 using System.Reflection;
 using System.Runtime.Versioning;
 
-namespace MireNix.Web
+namespace FoxCentral.Web
 {
     [ExcludeFromCodeCoverage]
     public class Program

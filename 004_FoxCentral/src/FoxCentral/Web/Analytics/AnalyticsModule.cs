@@ -37,7 +37,7 @@ namespace FoxCentral.Web.Analytics
             builder.RegisterType<AnalyticsService>().As<IAnalyticsService>();
 
             // Register analytics domain service.
-            builder.RegisterType<Domain>().As<IDomain>();
+            builder.RegisterType<FoxCentral.Infrastructure.Authentication.Domain>().As<IDomain>();
 
             // Register nas client factory.
             builder.RegisterType<AnalyticsServicesClientFactory>().As<IAnalyticsServicesClientFactory>();

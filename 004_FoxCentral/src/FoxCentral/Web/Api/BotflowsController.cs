@@ -166,7 +166,7 @@ namespace FoxCentral.Web.Api
 
                 var (isRegularBot, isQueueBot, isMigrationBot) = datasetHelper.GetJobMetadataFlags(botflowData);
                 var userFullName = jobBotflowHelper.GetFullname(username);
-                await this.encryptedFilesCoordinator.UpdateProjectFileAsync(botflowId, botflowData, userFullName, isRegularBot, versionComment, blnFirstSave, strBotVersionNumber, isQueueBot: isQueueBot, isMigrationBot: isMigrationBot);
+                await this.encryptedFilesCoordinator.UpdateProjectFileAsync(botflowId, botflowData, userFullName, isRegularBot, versionComment, blnFirstSave, strBotVersionNumber, hasSteps: isQueueBot, hasInputVariables: isMigrationBot);
                 return NoContent();
             }
         }

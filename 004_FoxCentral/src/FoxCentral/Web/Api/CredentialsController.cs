@@ -1,11 +1,9 @@
 using FoxCentral.Domain;
-using FoxCentral.Domain.AuditLog;
 using FoxCentral.Domain.ErrorHandling;
 using FoxCentral.Infrastructure.Common;
 using FoxCentral.Infrastructure.DAL;
 using FoxCentral.Infrastructure.Mappers;
 using FoxCentral.Infrastructure.Services;
-using FoxCentral.Infrastructure.Services.Implementation;
 using FoxCentral.Web.Api;
 using FoxCentral.Web.Controllers;
 using FoxCentral.Web.Models.Dtos;

@@ -1,6 +1,6 @@
 using FoxCentral.Domain;
 using FoxCentral.Domain.Dtos;
-using FoxCentral.Domain.Specifications.AuditLog;
+using FoxCentral.Domain.Specifications.AuditLogEvents;
 using FoxCentral.Infrastructure.Clients;
 using FoxCentral.Infrastructure.Common.Helpers;
 using FoxCentral.Infrastructure.Common.Providers;

@@ -47,7 +47,8 @@ public enum QueuedJobInstanceStatus
     Paused,
     Terminated,
     Stopped,
-    Completed
+    Completed,
+    Pending = Queued
 }
 
 public enum RpaErrorCode

@@ -2173,9 +2173,9 @@ namespace FoxCentral.Web.Coordinators
                                                         .Include(x => x.InputVariables)
                                                         .Include(x => x.WorkItems)
                                                         .Include(x => x.JobInstanceEvents)
-                                                        .Where(new JobInstanceHasDatasetSpecification(HasDataset: true))
+                                                        .Where(new JobInstanceHasDatasetSpecification(hasDataset: true))
                                                         .Where(new JobInstanceHasNoWorkItemSpecification())
-                                                        .Where(new JobInstanceIsDeletedSpecification(IsDeleted: false))
+                                                        .Where(new JobInstanceIsDeletedSpecification(isDeleted: false))
                                                         .Where(new JobInstanceHasNoEventsSpecification())
                                                         .ToListAsync())
             {

@@ -43,7 +43,7 @@ namespace FoxCentral.Web.Helpers
             // Only the serverless robot feature row is read. When it is absent or its value is not
             // numeric, the durable model is used.
             EditionFeature? serverlessFeature = this.dbContext.EditionFeatures
-                .Where(x => x.FeatureId == (int)Permission.ServerlessRobot)
+                .Where(x => x.FeatureId == FeatureId.LicensingModel)
                 .FirstOrDefault();
 
             LicensingModel licensingModel;

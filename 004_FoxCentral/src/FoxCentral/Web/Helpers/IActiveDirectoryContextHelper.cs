@@ -8,7 +8,7 @@ namespace FoxCentral.Web.Helpers;
 /// </summary>
 public interface IActiveDirectoryContextHelper
 {
-    (string, string) GetUserFullName(string username);
+    (string FirstName, string LastName) GetUserFullName(string username);
     UserInfoDto GetUserInfo(string username);
     UserInfoDto GetUserInfo(string username, PrincipalContext principalContext);
 }

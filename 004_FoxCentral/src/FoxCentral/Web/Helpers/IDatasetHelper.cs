@@ -17,7 +17,7 @@ public interface IDatasetHelper
     bool IsDatasetRequired(string botflowContents);
     bool IsDatasetRequired(object botflow);
     bool IsDatasetRequired(byte[] botflow);
-    (bool, bool, bool) GetJobMetadataFlags(byte[] botflow);
+    (bool RequiresDataset, bool HasSteps, bool HasInputVariables) GetJobMetadataFlags(byte[] botflow);
     IEnumerable<IEnumerable<CRecord>> GetDatasetRecords(string datasetFilePath, string unprotectedBotflowContent,
         out string errorMessage);
 }

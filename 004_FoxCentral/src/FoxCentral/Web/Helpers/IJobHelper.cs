@@ -18,7 +18,7 @@ public interface IJobHelper
     JobInstance CreateJobInstance(Job job, string callbackUri, string correlationId,
         IEnumerable<InputVariable> inputVariables, IEnumerable<int> allowedBotIds, bool hasDataset, string originator);
     bool HasActiveWorkItems(JobInstance instance);
-    WorkEvent CreateWorkEvent(int botId, int workItemId, WorkEventType status, string message,
+    WorkEvent CreateWorkEvent(int botId, int workItemId, WorkEventType status, string message = null,
         ResultData? resultData = null);
     bool IsActiveWorkItem(WorkItem workItemWithWorkEvents);
     IEnumerable<EnabledBotDto> ExtractBotDtos(IEnumerable<Bot> bots);

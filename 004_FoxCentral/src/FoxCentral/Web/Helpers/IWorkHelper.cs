@@ -8,7 +8,7 @@ namespace FoxCentral.Web.Helpers;
 
 public interface IWorkHelper
 {
-    IList<WorkItem> BuildWorkItems(JobInstance jobInstance, IEnumerable<IEnumerable<CRecord>> datasetRecords);
+    IList<WorkItem> BuildWorkItems(JobInstance jobInstance, IEnumerable<IEnumerable<CRecord>> datasetRecords = null);
     QueuedWorkItem BuildQueuedWorkItem(WorkItemDto workItemDto, HashSet<int> legalBotsHashSet, bool isPaused = false);
     QueuedJobInstance BuildAndEnqueueJobInstance(int jobInstanceId, bool isParallel, IEnumerable<int> workItemIds,
         HashSet<int> legalBotIds, IList<InputVariable> input, int jobId);

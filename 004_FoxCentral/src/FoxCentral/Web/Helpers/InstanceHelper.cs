@@ -1,9 +1,7 @@
 using FoxCentral.Domain;
-using FoxCentral.Domain.Helpers;
 using FoxCentral.Domain.Specifications.Bots;
 using FoxCentral.Infrastructure.DAL;
 using FoxCentral.Web.BackgroundServices;
-using FoxCentral.Web.Hubs;
 using FoxCentral.Web.Models;
 using FoxCentral.Web.Models.Dtos;
 

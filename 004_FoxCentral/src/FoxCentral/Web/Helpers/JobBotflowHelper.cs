@@ -345,7 +345,7 @@ public class JobBotflowHelper : BaseContextFactory, IJobBotflowHelper
 
         foreach (var schedule in job.Schedules)
         {
-            if (this.scheduleHelper.ValidateSchedule(schedule) != ScheduleValidation.OK)
+            if (this.scheduleHelper.ValidateSchedule(schedule) != Constants.ConfigureScheduleStatus.Configured)
             {
                 throw new InvalidOperationException("JobBotflow needs all schedules to be configured");
             }

@@ -306,7 +306,7 @@ namespace FoxCentral.Web.Helpers
             return instance.WorkItems.Any(workItem => IsActiveWorkItem(workItem));
         }
 
-        public WorkEvent CreateWorkEvent(int botId, int workItemId, WorkEventType status, string message, ResultData? resultData = null)
+        public WorkEvent CreateWorkEvent(int botId, int workItemId, WorkEventType status, string message = null, ResultData? resultData = null)
         {
             var workEvent = new WorkEvent
             {

@@ -32,7 +32,7 @@ namespace FoxCentral.Web.Mappers
             
             // Any DTO type without a listed match, including values added later, is stored as
             // Unknown.
-            var auditLogEventType = auditLogEventDto.Type switch
+            var auditLogEventType = (Models.Dtos.AuditLogEventType)auditLogEventDto.Type switch
             {
                 Models.Dtos.AuditLogEventType.Create => Domain.AuditLogEventType.Create,
                 Models.Dtos.AuditLogEventType.Update => Domain.AuditLogEventType.Update,

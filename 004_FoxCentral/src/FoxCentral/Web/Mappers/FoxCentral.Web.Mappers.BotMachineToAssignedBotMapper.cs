@@ -1,6 +1,6 @@
 using FoxCentral.Domain;
 using FoxCentral.Infrastructure.Mappers;
-using FoxCentral.Web.Constants.BotMachines;
+using static FoxCentral.Web.Constants.BotMachines;
 using FoxCentral.Web.Models.ViewModels;
 
 namespace FoxCentral.Web.Mappers

@@ -1,5 +1,4 @@
 using FoxCentral.Domain;
-using FoxCentral.Infrastructure.Common.Extensions;
 using FoxCentral.Infrastructure.Mappers;
 using FoxCentral.Web.Helpers;
 using FoxCentral.Web.Models.ViewModels;

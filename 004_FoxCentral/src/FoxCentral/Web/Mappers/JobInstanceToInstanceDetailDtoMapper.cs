@@ -1,6 +1,5 @@
 using FoxCentral.Domain;
 using FoxCentral.Domain.Dtos;
-using FoxCentral.Infrastructure.Common.Extensions;
 using FoxCentral.Web.Helpers;
 using FoxCentral.Web.Models.Dtos;
 using FoxCentral.Web.Services;

@@ -1,5 +1,4 @@
 using FoxCentral.Domain;
-using FoxCentral.Infrastructure.Common.Extensions;
 using FoxCentral.Web.Models.Dtos;
 using FoxCentral.Web.Helpers;
 using FoxCentral.Domain.Dtos;

@@ -1,5 +1,4 @@
 using FoxCentral.Domain;
-using FoxCentral.Infrastructure.Common.Extensions;
 using FoxCentral.Infrastructure.Mappers;
 using FoxCentral.Infrastructure.Services;
 using FoxCentral.Web.Helpers;

@@ -154,7 +154,7 @@ namespace FoxCentral.Web.Projections
                     })
                     .Where(workItemDto => !workItemDto.WorkEvents.Any() ||
                         workItemDto.WorkEvents.OrderByDescending(ev => ev.FoxEvent.EventTime).First().Status ==
-                                          BotEventType.Manual)
+                                          WorkEventType.Paused)
             };
 
         /// <summary>

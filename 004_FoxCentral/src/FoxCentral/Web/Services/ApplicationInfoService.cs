@@ -1,6 +1,5 @@
 using FoxCentral.Domain;
 using FoxCentral.Domain.Dtos;
-using FoxCentral.Domain.Specifications.Common;
 using FoxCentral.Domain.Specifications.Job;
 using FoxCentral.Infrastructure.Common.Helpers;
 using FoxCentral.Infrastructure.Common.Providers;

@@ -17,6 +17,7 @@ using FoxCentral.Web.Models;
 using FoxCentral.Web.Models.Dtos;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.VisualBasic;
+using AuditLogEventType = FoxCentral.Domain.AuditLogEventType;
 
 namespace FoxCentral.Web.Services
 {
@@ -701,7 +702,7 @@ namespace FoxCentral.Web.Services
                     )
                 )
                 using (Stream rs = await response.Content.ReadAsStreamAsync())
-                using (var fs = File.Create(tempFilePath))
+                using (var fs = System.IO.File.Create(tempFilePath))
                 {
                     if (false == response.IsSuccessStatusCode)
                     {

@@ -1,6 +1,4 @@
 using FoxCentral.Domain;
-using FoxCentral.Infrastructure.Common.Exceptions;
-using FoxCentral.Integration.Models.Exceptions;
 using FoxCentral.Web.Models.Dtos;
 using FoxCentral.Web.Models.ViewModels;
 using System.Net;

@@ -21,6 +21,6 @@ namespace FoxCentral.Web.Services
         /// <summary>
         /// Returns two strings for the instance's input or output data, chosen by the flag.
         /// </summary>
-        Task<(string, string)> GetInstanceData(int instanceId, bool isInput);
+        Task<(string Content, string FileName)> GetInstanceData(int instanceId, bool isInput);
     }
 }

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using FoxCentral.Domain;
-using FoxCentral.Domain.Enums;
 using FoxCentral.Domain.Specifications.JobInstance;
 using FoxCentral.Domain.Specifications.WorkItem;
 using FoxCentral.Infrastructure.DAL;

@@ -1121,7 +1121,7 @@ namespace FoxCentral.Web.Services
         {
             var projectsForBotflowToUpdate = await this.dbContext.Jobs.Include(job => job.Project)
                 .Where(new JobIsNotDeletedSpecification())
-                .Where(new JobHasPublishedBotflowSpecification(isPublished: true))
+                .Where(new JobHasPublishedBotflowSpecification(shouldHavePublished: true))
                 .Where(new JobHasNoLastPublishedSpecification())
                 .ToListAsync();
 

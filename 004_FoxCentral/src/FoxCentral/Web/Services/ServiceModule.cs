@@ -1,8 +1,5 @@
 using Autofac;
-using FoxCentral.Domain.Events;
-using FoxCentral.Domain.Settings;
 using FoxCentral.Infrastructure.DAL;
-using FoxCentral.Infrastructure.Dtos;
 using FoxCentral.Infrastructure.Services;
 using FoxCentral.Specification;
 

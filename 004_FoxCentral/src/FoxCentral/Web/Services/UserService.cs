@@ -69,7 +69,7 @@ public class UserService : IUserService
         UserViewModel userViewModel = this.userViewModelMapper.Map(user);
 
         EditionFeature? feature = await this.dbContext.EditionFeatures
-            .FirstOrDefaultAsync(x => x.FeatureId == EditionFeatureCatalog.LicensingModel);
+            .FirstOrDefaultAsync(x => x.FeatureId == FeatureId.LicensingModel);
         // A missing licensing-model row or a value that does not parse as an integer falls back to
         // the enum's default (0), so the profile is still returned with some license model rather
         // than failing.

@@ -5,7 +5,6 @@ using FoxCentral.Infrastructure.DAL;
 using FoxCentral.Infrastructure.Extensions;
 using FoxCentral.Infrastructure.Providers;
 using FoxCentral.Infrastructure.Settings;
-using FoxCentral.Infrastructure.Utilities;
 using FoxCentral.Web.BackgroundServices;
 using FoxCentral.Web.Models;
 using FoxCentral.Web.SignalR;

@@ -1,10 +1,9 @@
-using MireNix.Domain.Dtos;
-using MireNix.Domain.Exceptions;
-using MireNix.Infrastructure.Configuration;
-using MireNix.Infrastructure.Services;
-using MireNix.Web.Models;
-using MireNix.Web.Models.Dtos;
-using MireNix.Web.Services;
+using FoxCentral.Domain.Dtos;
+using FoxCentral.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Services;
+using FoxCentral.Web.Models;
+using FoxCentral.Web.Models.Dtos;
+using FoxCentral.Web.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Http;
 using Microsoft.AspNetCore.Mvc;
@@ -16,7 +15,7 @@ using System.Net.NetworkInformation;
 using System.Threading.Tasks;
 
 
-namespace MireNix.Web.Api
+namespace FoxCentral.Web.Api
 {
     /// <summary>
     /// Both policies must pass: a valid license and the administrator role.

@@ -1,11 +1,11 @@
-using MireNix.Infrastructure.DAL;
+using FoxCentral.Infrastructure.DAL;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Logging;
 using System.Diagnostics.CodeAnalysis;
 
-namespace MireNix.Web.Api
+namespace FoxCentral.Web.Api
 {
     /// <summary>
     /// Operations regarding settings
@@ -16,15 +16,15 @@ namespace MireNix.Web.Api
     [ExcludeFromCodeCoverage]
     public class SettingsController : ControllerBase
     {
-        private readonly MireNixContext mireNixContext;
+        private readonly FoxCentralContext mireNixContext;
         private readonly ILogger<CredentialsController> logger;
-        private readonly MireNix.Web.Services.IAuditLogService auditLogService;
+        private readonly FoxCentral.Web.Services.IAuditLogService auditLogService;
 
         /// <summary>
         /// SettingsController constructor
         /// </summary>
         /// <param name="loggerFactory">ILoggerFactory type that provides optimized delegates for Adding log entries.</param>
-        public SettingsController(MireNixContext mireNixContext, ILoggerFactory loggerFactory)
+        public SettingsController(FoxCentralContext mireNixContext, ILoggerFactory loggerFactory)
         {
             this.mireNixContext = mireNixContext;
             _ = loggerFactory ?? throw new ArgumentNullException(nameof(loggerFactory));

@@ -1,10 +1,10 @@
-using MireNix.Domain;
-using MireNix.Infrastructure.Exceptions;
-using MireNix.Web.Constants;
-using MireNix.Web.Helpers;
-using MireNix.Web.Models.Dtos;
-using MireNix.Web.Models.ViewModels;
-using MireNix.Web.Services;
+using FoxCentral.Domain;
+using FoxCentral.Infrastructure.Exceptions;
+using FoxCentral.Web.Constants;
+using FoxCentral.Web.Helpers;
+using FoxCentral.Web.Models.Dtos;
+using FoxCentral.Web.Models.ViewModels;
+using FoxCentral.Web.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Newtonsoft.Json;
@@ -12,7 +12,7 @@ using System.Diagnostics.CodeAnalysis;
 
 
 
-namespace MireNix.Web.Api
+namespace FoxCentral.Web.Api
 {
     [ApiController]
     [Produces("application/json")]

@@ -1,6 +1,6 @@
 using Autofac;
 
-namespace MireNix.Web.Coordinators
+namespace FoxCentral.Web.Coordinators
 {
     public class CoordinatorsModule : Module
     {

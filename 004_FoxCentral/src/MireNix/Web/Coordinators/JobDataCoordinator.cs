@@ -1,11 +1,11 @@
 using System.Globalization;
-using SdkIntegration = MireNix.Integration.Models;
-using MireNix.Domain;
+using SdkIntegration = FoxCentral.Integration.Models;
+using FoxCentral.Domain;
 using MireNix.CsvReader;
-using MireNix.Web.DataServices.Entities.JobData;
+using FoxCentral.Web.DataServices.Entities.JobData;
 using Microsoft.Extensions.Logging;
 
-namespace MireNix.Web.Coordinators
+namespace FoxCentral.Web.Coordinators
 {
     public class JobDataCoordinator : IJobDataCoordinator
     {

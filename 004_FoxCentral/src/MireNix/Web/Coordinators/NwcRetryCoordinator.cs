@@ -1,21 +1,21 @@
 using System.Threading.Tasks;
-using MireNix.Domain;
-using MireNix.Domain.Dtos;
-using MireNix.Infrastructure.DAL;
-using MireNix.Infrastructure.Settings;
-using MireNix.Web.Mappers;
-using MireNix.Web.Services;
+using FoxCentral.Domain;
+using FoxCentral.Domain.Dtos;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Infrastructure.Settings;
+using FoxCentral.Web.Mappers;
+using FoxCentral.Web.Services;
 using Microsoft.EntityFrameworkCore;
 
-namespace MireNix.Web.Coordinators
+namespace FoxCentral.Web.Coordinators
 {
     public class NwcRetryCoordinator : INwcRetryCoordinator
     {
         private readonly INwcResponseService nwcResponseService;
 
         private readonly NwcCallbackRetrySettings settings;
-        private readonly MireNixContext dbContext;
-        public NwcRetryCoordinator(MireNixContext dbContext, INwcResponseService nwcResponseService, NwcCallbackRetrySettings settings)
+        private readonly FoxCentralContext dbContext;
+        public NwcRetryCoordinator(FoxCentralContext dbContext, INwcResponseService nwcResponseService, NwcCallbackRetrySettings settings)
         {
             this.dbContext = dbContext ?? throw new ArgumentNullException(nameof(dbContext));
             this.nwcResponseService = nwcResponseService ?? throw new ArgumentNullException(nameof(nwcResponseService));

@@ -1,6 +1,6 @@
 using System;
 
-namespace MireNix.Web.Exceptions
+namespace FoxCentral.Web.Exceptions
 {
   /// <summary>
   /// Raised when a user conflicts with one that already exists.

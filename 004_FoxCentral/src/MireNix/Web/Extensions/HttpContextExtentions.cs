@@ -1,7 +1,7 @@
 using System;
 using Microsoft.AspNetCore.Http;
 
-namespace MireNix.Web.Extensions
+namespace FoxCentral.Web.Extensions
 {
     public static class HttpContextExtentions
     {

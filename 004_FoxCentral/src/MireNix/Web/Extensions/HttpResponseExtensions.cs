@@ -2,7 +2,7 @@ using Microsoft.AspNetCore.Http;
 
 using System.Net;
 
-namespace MireNix.Web.Extensions
+namespace FoxCentral.Web.Extensions
 {
     public static class HttpResponseExtensions
     {

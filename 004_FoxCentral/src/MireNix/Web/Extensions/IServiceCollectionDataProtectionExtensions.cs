@@ -1,17 +1,17 @@
-using MireNix.Infrastructure;
-using MireNix.Infrastructure.Common.Helpers;
-using MireNix.Infrastructure.Common.Providers;
-using MireNix.Infrastructure.Common.Settings;
-using MireNix.Infrastructure.Common.Wrappers;
-using MireNix.Infrastructure.DAL;
-using MireNix.Infrastructure.Encryption;
-using MireNix.Infrastructure.Exceptions;
-using MireNix.Infrastructure.Extensions;
-using MireNix.Infrastructure.Factories;
-using MireNix.Infrastructure.Models;
-using MireNix.Infrastructure.Settings;
-using MireNix.Domain;
-using MireNix.Domain.Specifications.Job;
+using FoxCentral.Infrastructure;
+using FoxCentral.Infrastructure.Common.Helpers;
+using FoxCentral.Infrastructure.Common.Providers;
+using FoxCentral.Infrastructure.Common.Settings;
+using FoxCentral.Infrastructure.Common.Wrappers;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Infrastructure.Encryption;
+using FoxCentral.Infrastructure.Exceptions;
+using FoxCentral.Infrastructure.Extensions;
+using FoxCentral.Infrastructure.Factories;
+using FoxCentral.Infrastructure.Models;
+using FoxCentral.Infrastructure.Settings;
+using FoxCentral.Domain;
+using FoxCentral.Domain.Specifications.Job;
 
 using Microsoft.AspNetCore.DataProtection;
 using Microsoft.EntityFrameworkCore;
@@ -27,7 +27,7 @@ using System.Threading.Tasks;
 
 using Microsoft.Extensions.Logging;
 
-namespace MireNix.Web.Extensions
+namespace FoxCentral.Web.Extensions
 {
   public static class IServiceCollectionDataProtectionExtensions
   {
@@ -79,7 +79,7 @@ namespace MireNix.Web.Extensions
 
       var registryPathConfiguration = configuration.GetSection(nameof(RpaRegistryPathConfiguration)).Get<RpaRegistryPathConfiguration>();
       var databaseHelper = new DatabaseHelper(new SqlConfigurationProvider(), new RegistryHelper(registryPathConfiguration, new RegistryWrapper(), new ProductKeyProvider()), loggerFactory);
-      var mireNixContextFactory = new MireNixContextFactory(databaseHelper);
+      var mireNixContextFactory = new FoxCentralContextFactory(databaseHelper);
       // A context built by hand is used because the DI container has not been built yet at this
       // point.
       var mireNixContext = mireNixContextFactory.CreateDbContext(null);

@@ -6,9 +6,9 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.OpenApi.Models;
 
-using MireNix.Infrastructure.Settings;
+using FoxCentral.Infrastructure.Settings;
 
-namespace MireNix.Web.Extensions
+namespace FoxCentral.Web.Extensions
 {
   public static class IServiceCollectionSwaggerExtensions
   {

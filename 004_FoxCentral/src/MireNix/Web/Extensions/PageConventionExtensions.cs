@@ -1,7 +1,7 @@
 using Microsoft.AspNetCore.Mvc.ApplicationModels;
 using Microsoft.Extensions.DependencyInjection;
 
-namespace MireNix.Web.Extensions
+namespace FoxCentral.Web.Extensions
 {
   public static class PageConventionExtensions
   {

@@ -1,4 +1,4 @@
-namespace MireNix.Web.Factories
+namespace FoxCentral.Web.Factories
 {
     /// <summary>
     /// This class is empty and registers nothing.

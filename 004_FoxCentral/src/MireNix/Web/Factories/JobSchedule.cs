@@ -2,7 +2,7 @@ using Quartz;
 using Quartz.Impl;
 using System;
 
-namespace MireNix.Web.Factories
+namespace FoxCentral.Web.Factories
 {
   /// <summary>
   /// Pairs a job type with the cron expression used to schedule it.

@@ -4,7 +4,7 @@ using Quartz.Simpl;
 using Quartz.Spi;
 using System;
 
-namespace MireNix.Web.Factories
+namespace FoxCentral.Web.Factories
 {
     /// <summary>
     /// Quartz jobs come from the DI container, so their lifetime follows their DI registration.

@@ -9,10 +9,10 @@ using Microsoft.AspNetCore.Hosting;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Configuration;
 
-using MireNix.Infrastructure.DAL;
-using MireNix.Domain;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Domain;
 
-namespace MireNix.Web.Filters
+namespace FoxCentral.Web.Filters
 {
     /// <summary>
     /// Runs once while the app pipeline is built, so migrations finish before any request is
@@ -35,7 +35,7 @@ namespace MireNix.Web.Filters
             {
                 try
                 {
-                    if (context is MireNixContext)
+                    if (context is FoxCentralContext)
                     {
                         // This is a destructive option: the database is dropped before it is
                         // migrated.

@@ -5,7 +5,7 @@ using Microsoft.AspNetCore.Hosting;
 
 using ILogger = Microsoft.Extensions.Logging.ILogger;
 
-namespace MireNix.Web.Filters
+namespace FoxCentral.Web.Filters
 {
     public class FiltersModule :Module
     {

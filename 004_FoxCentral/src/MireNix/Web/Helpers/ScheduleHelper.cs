@@ -1,21 +1,21 @@
 using System;
 using System.Linq;
-using MireNix.Domain;
-using MireNix.Infrastructure.DAL;
-using MireNix.Web.Constants;
-using MireNix.Web.Models.Dtos;
-using MireNix.Web.Models.ViewModels;
+using FoxCentral.Domain;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Web.Constants;
+using FoxCentral.Web.Models.Dtos;
+using FoxCentral.Web.Models.ViewModels;
 using Microsoft.Extensions.Logging;
 
 
-namespace MireNix.Web.Helpers
+namespace FoxCentral.Web.Helpers
 {
     public class ScheduleHelper : IScheduleHelper
     {
-        private readonly MireNixContext dbContext;
+        private readonly FoxCentralContext dbContext;
         private readonly ILogger<ScheduleHelper> logger;
 
-        public ScheduleHelper(MireNixContext dbContext, ILoggerFactory loggerFactory)
+        public ScheduleHelper(FoxCentralContext dbContext, ILoggerFactory loggerFactory)
         {
             dbContext = dbContext ?? throw new ArgumentNullException(nameof(dbContext));
             loggerFactory = loggerFactory ?? throw new ArgumentNullException(nameof(loggerFactory));

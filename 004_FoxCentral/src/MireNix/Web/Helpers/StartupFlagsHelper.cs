@@ -1,8 +1,8 @@
 using Microsoft.Extensions.Logging;
 
-using MireNix.Web.Services;
+using FoxCentral.Web.Services;
 
-namespace MireNix.Web.Helpers
+namespace FoxCentral.Web.Helpers
 {
     public class StartupFlagsHelper : IStartupFlagsHelper
     {

@@ -1,11 +1,11 @@
-using MireNix.Domain;
-using MireNix.Web.BackgroundServices;
-using MireNix.Web.Constants;
-using MireNix.Web.Models;
-using MireNix.Domain.Dtos;
-using MireNix.Integration.Models;
+using FoxCentral.Domain;
+using FoxCentral.Web.BackgroundServices;
+using FoxCentral.Web.Constants;
+using FoxCentral.Web.Models;
+using FoxCentral.Domain.Dtos;
+using FoxCentral.Integration.Models;
 
-namespace MireNix.Web.Helpers
+namespace FoxCentral.Web.Helpers
 {
     public class WorkHelper : IWorkHelper
     {

@@ -1,8 +1,8 @@
-using MireNix.Domain;
-using MireNix.Domain.Specifications.AuditLogEvents;
-using MireNix.Infrastructure.DAL;
-using MireNix.Web.Mappers;
-using MireNix.Web.Models.Dtos;
+using FoxCentral.Domain;
+using FoxCentral.Domain.Specifications.AuditLogEvents;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Web.Mappers;
+using FoxCentral.Web.Models.Dtos;
 using Microsoft.EntityFrameworkCore;
 using System;
 using System.Collections.Generic;
@@ -10,7 +10,7 @@ using System.Linq;
 using System.Text;
 using System.Threading.Tasks;
 
-namespace MireNix.Web.Services
+namespace FoxCentral.Web.Services
 {
     /// <summary>
     /// Records audit events from clients and internal sources, purges them by the retention period
@@ -19,9 +19,9 @@ namespace MireNix.Web.Services
     public class AuditLogService : IAuditLogService
     {
         private readonly IAuditLogEventMapper auditLogEventMapper;
-        private readonly MireNixContext dbContext;
+        private readonly FoxCentralContext dbContext;
 
-        public AuditLogService(IAuditLogEventMapper auditLogEventMapper, MireNixContext dbContext)
+        public AuditLogService(IAuditLogEventMapper auditLogEventMapper, FoxCentralContext dbContext)
         {
             this.auditLogEventMapper = auditLogEventMapper ?? throw new ArgumentNullException(nameof(auditLogEventMapper));
             this.dbContext = dbContext ?? throw new ArgumentNullException(nameof(dbContext));

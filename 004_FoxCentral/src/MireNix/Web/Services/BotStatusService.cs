@@ -2,21 +2,21 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using MireNix.Domain;
-using MireNix.Domain.Dtos;
-using MireNix.Infrastructure.DAL;
+using FoxCentral.Domain;
+using FoxCentral.Domain.Dtos;
+using FoxCentral.Infrastructure.DAL;
 using Microsoft.EntityFrameworkCore;
 
-namespace MireNix.Web.Services
+namespace FoxCentral.Web.Services
 {
     /// <summary>
     /// Service for checking the status of bots
     /// </summary>
     public class BotStatusService : IBotStatusService
     {
-        private readonly MireNixContext dbContext;
+        private readonly FoxCentralContext dbContext;
 
-        public BotStatusService(MireNixContext dbContext)
+        public BotStatusService(FoxCentralContext dbContext)
         {
             this.dbContext = dbContext ?? throw new ArgumentNullException(nameof(dbContext));
         }

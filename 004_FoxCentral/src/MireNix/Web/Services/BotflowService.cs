@@ -1,16 +1,16 @@
-using MireNix.Domain;
-using MireNix.Infrastructure.Clients;
-using MireNix.Infrastructure.DAL;
-using MireNix.Infrastructure.DTOs.LicenseApi.BotflowEvents;
-using MireNix.Infrastructure.Mappers;
-using MireNix.Infrastructure.Providers;
-using MireNix.Infrastructure.Services;
-using MireNix.Web.Analytics;
-using MireNix.Web.Helpers;
-using MireNix.Web.Mappers;
-using MireNix.Web.Models.Dtos;
-using MireNix.Web.Models.ViewModels;
-using MireNix.Web.Constants;
+using FoxCentral.Domain;
+using FoxCentral.Infrastructure.Clients;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Infrastructure.DTOs.LicenseApi.BotflowEvents;
+using FoxCentral.Infrastructure.Mappers;
+using FoxCentral.Infrastructure.Providers;
+using FoxCentral.Infrastructure.Services;
+using FoxCentral.Web.Analytics;
+using FoxCentral.Web.Helpers;
+using FoxCentral.Web.Mappers;
+using FoxCentral.Web.Models.Dtos;
+using FoxCentral.Web.Models.ViewModels;
+using FoxCentral.Web.Constants;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Logging;
 using Newtonsoft.Json;
@@ -23,7 +23,7 @@ using System.Text;
 using System.Threading.Tasks;
 using JSchema = Newtonsoft.Json.Schema.JSchema;
 
-namespace MireNix.Web.Services
+namespace FoxCentral.Web.Services
 {
     /// <summary>
     /// Creates uniquely named botflows, builds job input and output schemas from botflow variables,
@@ -31,7 +31,7 @@ namespace MireNix.Web.Services
     /// </summary>
     public class BotflowService : IBotflowService
     {
-        private readonly MireNixContext dbContext;
+        private readonly FoxCentralContext dbContext;
         private readonly IEncryptedFileService encryptedFileService;
         private readonly IMapper<NorroVex.CVar, JSchema> cVarToJSchemaMapper;
         private readonly IMapper<JSchema, JobSchemaDto> jSchematoJobVMMapper;
@@ -43,7 +43,7 @@ namespace MireNix.Web.Services
         private readonly IMapper<BotflowRunDataDto, BotflowRunData> runDataDtoMapper;
         private readonly IAnalyticsClient analyticsClient;
 
-        public BotflowService(MireNixContext dbContext,
+        public BotflowService(FoxCentralContext dbContext,
             IEncryptedFileService encryptedFileService,
             IMapper<NorroVex.CVar, JSchema> cVarToJSchemaMapper,
             IMapper<JSchema, JobSchemaDto> jSchemaToJobVMMapper,

@@ -1,21 +1,21 @@
-using MireNix.Domain;
-using MireNix.Infrastructure.DAL;
-using MireNix.Infrastructure.Exceptions;
-using MireNix.Web.Models.Dtos;
-using MireNix.Web.Models.ViewModels;
+using FoxCentral.Domain;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Infrastructure.Exceptions;
+using FoxCentral.Web.Models.Dtos;
+using FoxCentral.Web.Models.ViewModels;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.EntityFrameworkCore.Storage;
 
-namespace MireNix.Web.Services
+namespace FoxCentral.Web.Services
 {
     public class BotflowVersionService : IBotflowVersionService
     {
-        private readonly MireNixContext dbContext;
+        private readonly FoxCentralContext dbContext;
         private readonly ILogger<BotflowVersionService> logger;
 
         public BotflowVersionService(
-            MireNixContext dbContext,
+            FoxCentralContext dbContext,
             ILogger<BotflowVersionService> logger)
         {
             this.dbContext = dbContext ?? throw new ArgumentNullException(nameof(dbContext));

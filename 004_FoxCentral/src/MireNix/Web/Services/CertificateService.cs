@@ -1,21 +1,21 @@
 using System;
 using System.Threading.Tasks;
-using MireNix.Domain.Dtos;
-using MireNix.Infrastructure.DAL;
-using MireNix.Infrastructure.Services;
-using MireNix.Domain;
+using FoxCentral.Domain.Dtos;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Infrastructure.Services;
+using FoxCentral.Domain;
 using System.Linq;
 using Microsoft.EntityFrameworkCore;
 
-namespace MireNix.Web.Services
+namespace FoxCentral.Web.Services
 {
     public class CertificateService : ICertificateService
     {
-        private readonly MireNixContext rpaContext;
+        private readonly FoxCentralContext rpaContext;
         private readonly IHttpsCertificateService httpsCertificateService;
 
         public CertificateService(
-            MireNixContext rpaContext,
+            FoxCentralContext rpaContext,
             IHttpsCertificateService httpsCertificateService)
         {
             this.rpaContext = rpaContext ?? throw new ArgumentNullException(nameof(rpaContext));

@@ -112,7 +112,7 @@ namespace FoxCentral.Web.Services.Licensing
             // an exception.
             try
             {
-                var current = Domain.GetComputerDomain();
+                var current = System.DirectoryServices.ActiveDirectory.Domain.GetComputerDomain();
                 return current.Name;
             }
             catch

@@ -1,8 +1,8 @@
 using System.Diagnostics.CodeAnalysis;
-using MireNix.Web.DataServices.Components.SelectLists.Bot;
+using FoxCentral.Web.DataServices.Components.SelectLists.Bot;
 using Microsoft.AspNetCore.Mvc.Rendering;
 
-namespace MireNix.Web.DataServices.Comparers
+namespace FoxCentral.Web.DataServices.Comparers
 {
     /// <summary>
     /// Sorts items whose value TryExtractBotId accepts after those it rejects, because false

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 
-namespace MireNix.Web.DataServices.Entities
+namespace FoxCentral.Web.DataServices.Entities
 {
   /// <summary>
   /// A generic create pipeline made of delegates: map, stage, commit, copy back, then post-commit

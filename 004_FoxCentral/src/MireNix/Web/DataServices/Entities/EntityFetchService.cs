@@ -1,7 +1,7 @@
 using System;
 using System.Threading.Tasks;
 
-namespace MireNix.Web.DataServices.Entities
+namespace FoxCentral.Web.DataServices.Entities
 {
   /// <summary>
   /// Loads an entity by key and maps it onto a model the caller provides.

@@ -1,7 +1,7 @@
 using System;
 using System.Threading.Tasks;
 
-namespace MireNix.Web.DataServices.Entities
+namespace FoxCentral.Web.DataServices.Entities
 {
   public class EntityUpdateService<TDataSource, TEntity, TModel> : IEntityUpdateService<TModel>
   {

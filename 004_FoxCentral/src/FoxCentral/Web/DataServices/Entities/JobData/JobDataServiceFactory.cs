@@ -1,3 +1,7 @@
+using FoxCentral.Domain;
+using FoxCentral.Domain.Specifications.JobData;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Web.StateManagement;
 using System.ComponentModel;
 using FoxCentral.Integration.Models;
 using FoxCentral.Web.Helpers;

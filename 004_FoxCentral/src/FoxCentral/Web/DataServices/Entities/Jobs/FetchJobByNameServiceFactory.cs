@@ -1,3 +1,6 @@
+using FoxCentral.Domain.Specifications.Job;
+using FoxCentral.Domain;
+using FoxCentral.Infrastructure.DAL;
 using Microsoft.EntityFrameworkCore;
 
 namespace FoxCentral.Web.DataServices.Entities.Jobs;

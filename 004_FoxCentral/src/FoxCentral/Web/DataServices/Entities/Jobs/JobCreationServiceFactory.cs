@@ -1,3 +1,6 @@
+using FoxCentral.Domain;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Web.StateManagement;
 using FoxCentral.Web.DataServices.Components.SelectLists.Bot;
 using Microsoft.EntityFrameworkCore;
 

@@ -1,3 +1,5 @@
+using FoxCentral.Domain;
+using FoxCentral.Infrastructure.DAL;
 using FoxCentral.Web.DataServices.Components.SelectLists.Bot;
 using Microsoft.EntityFrameworkCore;
 

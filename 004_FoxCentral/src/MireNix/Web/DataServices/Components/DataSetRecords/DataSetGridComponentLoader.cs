@@ -1,19 +1,19 @@
-using MireNix.Infrastructure.DAL;
+using FoxCentral.Infrastructure.DAL;
 using MireNix.CsvReader;
-using MireNix.Web.DataServices.Entities.JobData;
+using FoxCentral.Web.DataServices.Entities.JobData;
 
-namespace MireNix.Web.DataServices.Components.DataSetRecords
+namespace FoxCentral.Web.DataServices.Components.DataSetRecords
 {
     public class DataSetGridComponentLoader : IComponentLoader<IDataSetGridComponent, IJobDataHeadersModel>
     {
-        private readonly MireNixContext context;
-        private readonly Func<MireNixContext, IJobDataViewModel, Task<Stream>> loadDataRowsStream;
+        private readonly FoxCentralContext context;
+        private readonly Func<FoxCentralContext, IJobDataViewModel, Task<Stream>> loadDataRowsStream;
         private readonly Func<Stream, ICsvReader, IEnumerable<IEnumerable<string>>> readCsvStream;
         private readonly ICsvReader csvReader;
 
         public DataSetGridComponentLoader(
-            MireNixContext context,
-            Func<MireNixContext, IJobDataViewModel, Task<Stream>> loadDataRowsStream,
+            FoxCentralContext context,
+            Func<FoxCentralContext, IJobDataViewModel, Task<Stream>> loadDataRowsStream,
             Func<Stream, ICsvReader, IEnumerable<IEnumerable<string>>> readCsvStream,
             ICsvReader csvReader)
         {

@@ -1,10 +1,10 @@
-using MireNix.Infrastructure.DAL;
+using FoxCentral.Infrastructure.DAL;
 using MireNix.CsvReader;
-using MireNix.Web.DataServices.Entities.JobData;
-using MireNix.Domain;
+using FoxCentral.Web.DataServices.Entities.JobData;
+using FoxCentral.Domain;
 using Microsoft.EntityFrameworkCore;
 
-namespace MireNix.Web.DataServices.Components.DataSetRecords
+namespace FoxCentral.Web.DataServices.Components.DataSetRecords
 {
     public static class DataSetGridComponentLoaderFactory
     {
@@ -13,7 +13,7 @@ namespace MireNix.Web.DataServices.Components.DataSetRecords
         /// Wires the loader to the static stream and CSV helpers below, so the loader itself needs
         /// no database or parsing code.
         /// </summary>
-        public static IComponentLoader<IDataSetGridComponent, IJobDataHeadersModel> Build(MireNixContext context, ICsvReader csvReader)
+        public static IComponentLoader<IDataSetGridComponent, IJobDataHeadersModel> Build(FoxCentralContext context, ICsvReader csvReader)
         {
             return new DataSetGridComponentLoader(context, GetDataStream, ReadDataStream, csvReader);
         }
@@ -22,7 +22,7 @@ namespace MireNix.Web.DataServices.Components.DataSetRecords
         /// FirstAsync throws if no JobData matches the id; the returned stream is not disposed
         /// here, so its lifetime passes to the caller.
         /// </summary>
-        public static async Task<Stream> GetDataStream(MireNixContext ctx, IJobDataViewModel vm)
+        public static async Task<Stream> GetDataStream(FoxCentralContext ctx, IJobDataViewModel vm)
         {
             var data = await ctx.JobData
                 .Include(x => x.DataFile)

@@ -1,10 +1,10 @@
 using System.Linq;
 using System.Threading.Tasks;
-using MireNix.Integration.Models;
-using MireNix.Web.DataServices.Components.DataSetRecords;
-using MireNix.Web.DataServices.Entities.JobData;
+using FoxCentral.Integration.Models;
+using FoxCentral.Web.DataServices.Components.DataSetRecords;
+using FoxCentral.Web.DataServices.Entities.JobData;
 
-namespace MireNix.Web.DataServices.Components.JobData;
+namespace FoxCentral.Web.DataServices.Components.JobData;
 
 /// <summary>
 /// Creates one column option per header cell, every column selected and typed String by default.

@@ -1,9 +1,9 @@
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using MireNix.Web.DataServices.Entities.JobData;
+using FoxCentral.Web.DataServices.Entities.JobData;
 using Microsoft.AspNetCore.Mvc.Rendering;
 
-namespace MireNix.Web.DataServices.Components.JobData;
+namespace FoxCentral.Web.DataServices.Components.JobData;
 
 public class
     DataTypeSelectComponentLoader : IComponentLoader<IDataTypeSelectComponent,

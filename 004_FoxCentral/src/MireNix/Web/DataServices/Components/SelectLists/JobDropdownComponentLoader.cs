@@ -1,10 +1,10 @@
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using MireNix.Domain;
-using MireNix.Web.DataServices.Entities.Jobs;
+using FoxCentral.Domain;
+using FoxCentral.Web.DataServices.Entities.Jobs;
 using Microsoft.AspNetCore.Mvc.Rendering;
 
-namespace MireNix.Web.DataServices.Components.SelectLists;
+namespace FoxCentral.Web.DataServices.Components.SelectLists;
 
 /// <summary>
 /// Fills the job form's bot, data set and bot flow dropdowns, marking the entries that match the

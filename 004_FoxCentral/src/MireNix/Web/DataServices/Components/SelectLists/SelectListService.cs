@@ -4,7 +4,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using Microsoft.AspNetCore.Mvc.Rendering;
 
-namespace MireNix.Web.DataServices.Components.SelectLists;
+namespace FoxCentral.Web.DataServices.Components.SelectLists;
 
 /// <summary>
 /// Builds select items in a fixed order: query the source, run entity pre-steps, map each entity to

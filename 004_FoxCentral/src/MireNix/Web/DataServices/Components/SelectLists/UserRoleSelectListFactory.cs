@@ -1,9 +1,9 @@
 using System;
 using System.Collections.Generic;
-using MireNix.Domain;
+using FoxCentral.Domain;
 using Microsoft.AspNetCore.Mvc.Rendering;
 
-namespace MireNix.Web.DataServices.Components.SelectLists
+namespace FoxCentral.Web.DataServices.Components.SelectLists
 {
     /// <summary>
     /// Offers one item per UserRole name, using the name as both text and value, in enum

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Threading.Tasks;
 using Microsoft.AspNetCore.Mvc.Rendering;
 
-namespace MireNix.Web.DataServices.Components.SelectLists;
+namespace FoxCentral.Web.DataServices.Components.SelectLists;
 
 /// <summary>
 /// Wraps an entity select list and sets each item's Selected flag from a per-item predicate against

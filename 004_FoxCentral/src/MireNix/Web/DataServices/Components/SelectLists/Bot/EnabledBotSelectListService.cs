@@ -2,12 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using MireNix.Domain;
-using MireNix.Web.DataServices.Comparers;
+using FoxCentral.Domain;
+using FoxCentral.Web.DataServices.Comparers;
 using Microsoft.AspNetCore.Mvc.Rendering;
 using Microsoft.EntityFrameworkCore;
 
-namespace MireNix.Web.DataServices.Components.SelectLists.Bot;
+namespace FoxCentral.Web.DataServices.Components.SelectLists.Bot;
 
 /// <summary>
 /// Lists enabled bots plus one "Any active" entry per machine that has at least one enabled bot.

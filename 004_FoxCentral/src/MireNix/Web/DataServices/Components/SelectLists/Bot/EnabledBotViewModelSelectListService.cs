@@ -1,7 +1,7 @@
 using System.Linq;
-using MireNix.Web.DataServices.Entities.Jobs;
+using FoxCentral.Web.DataServices.Entities.Jobs;
 
-namespace MireNix.Web.DataServices.Components.SelectLists.Bot;
+namespace FoxCentral.Web.DataServices.Components.SelectLists.Bot;
 
 public class
     EnabledBotViewModelSelectListServiceFactory : IViewModelSelectListServiceFactory

@@ -1,10 +1,10 @@
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using MireNix.Domain;
+using FoxCentral.Domain;
 using Microsoft.EntityFrameworkCore;
 
-namespace MireNix.Web.DataServices.Components.SelectLists.BotFlow;
+namespace FoxCentral.Web.DataServices.Components.SelectLists.BotFlow;
 
 /// <summary>
 /// Only published, non-deleted projects are listed; the item text comes from the attached file.

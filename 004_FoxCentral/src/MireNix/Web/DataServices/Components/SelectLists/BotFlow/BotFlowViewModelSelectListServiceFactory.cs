@@ -1,7 +1,7 @@
-using MireNix.Domain;
-using MireNix.Web.DataServices.Entities.Jobs;
+using FoxCentral.Domain;
+using FoxCentral.Web.DataServices.Entities.Jobs;
 
-namespace MireNix.Web.DataServices.Components.SelectLists.BotFlow;
+namespace FoxCentral.Web.DataServices.Components.SelectLists.BotFlow;
 
 public class BotFlowViewModelSelectListServiceFactory
     : IViewModelSelectListServiceFactory

@@ -1,10 +1,10 @@
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using MireNix.Domain;
+using FoxCentral.Domain;
 using Microsoft.EntityFrameworkCore;
 
-namespace MireNix.Web.DataServices.Components.SelectLists.DataSet;
+namespace FoxCentral.Web.DataServices.Components.SelectLists.DataSet;
 
 /// <summary>
 /// Data set items show the title and submit the numeric Id, with no filtering or extra steps.

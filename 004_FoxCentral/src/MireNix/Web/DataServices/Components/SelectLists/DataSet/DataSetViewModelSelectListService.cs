@@ -1,7 +1,7 @@
-using MireNix.Domain;
-using MireNix.Web.DataServices.Entities.Jobs;
+using FoxCentral.Domain;
+using FoxCentral.Web.DataServices.Entities.Jobs;
 
-namespace MireNix.Web.DataServices.Components.SelectLists.DataSet;
+namespace FoxCentral.Web.DataServices.Components.SelectLists.DataSet;
 
 /// <summary>
 /// Pairs the data set select list with the rule that decides which data set is preselected for a
