@@ -1408,7 +1408,7 @@ namespace RPAStarter
                 }
                 try
                 {
-                    localByName = Process.GetProcessesByName("Foxtrot");
+                    localByName = new CWin32APIHelper().GetProcessesByName("Foxtrot");
                 }
                 catch (Exception expected)
                 {
@@ -1425,7 +1425,7 @@ namespace RPAStarter
                 CWin32APIHelper cWin32APIHelper = new CWin32APIHelper();
                 foreach (Process current in localByName)
                 {
-                    if (current.SessionId == mintSessionID || current.MainWindowTitle.StartsWith(" Cytemex Bot") )
+                    if (current.SessionId == Process.GetCurrentProcess().SessionId || current.MainWindowTitle.StartsWith(" Cytemex Bot") )
                     {
                         blnIsRunning = true;
                         intBotProcID = current.Id;
@@ -1477,7 +1477,7 @@ namespace RPAStarter
                 }
                 try
                 {
-                    localByName = Process.GetProcessesByName("Foxtrot");
+                    localByName = new CWin32APIHelper().GetProcessesByName("Foxtrot");
                 }
                 catch (Exception expected)
                 {
@@ -1495,7 +1495,7 @@ namespace RPAStarter
                 }
                 foreach (Process current in localByName)
                 {
-                    if (current.SessionId == mintSessionID)
+                    if (current.SessionId == Process.GetCurrentProcess().SessionId)
                     {
                         blnIsRunning = true;
                         if (mobjDiag != null)
