@@ -1,12 +1,12 @@
 using Autofac;
-using MireNix.Infrastructure.Common.Wrappers;
-using MireNix.Infrastructure.Configuration;
-using MireNix.Infrastructure.Services;
+using FoxCentral.Infrastructure.Common.Wrappers;
+using FoxCentral.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Services;
 using MireNix.ServiceManager.Configuration;
 using MireNix.ServiceManager.Helpers;
 using MireNix.ServiceManager.Managers;
 using MireNix.ServiceManager.Wrappers;
-using IPowershellConfigurationProvider = MireNix.Infrastructure.Configuration.IPowershellConfigurationProvider;
+using IPowershellConfigurationProvider = FoxCentral.Infrastructure.Configuration.IPowershellConfigurationProvider;
 
 namespace MireNix.ServiceManager;
 
@@ -28,7 +28,7 @@ public class AppModule : Module
         builder.RegisterType<HttpsCertificateService>().As<IHttpsCertificateService>();
         builder.RegisterType<RpaServiceManager>().As<IServiceManager>();
         builder.RegisterType<ServiceControllerWrapper>().As<IServiceControllerWrapper>();
-        builder.RegisterType<RegistryWrapper>().As<IRegistryWrapper>();
+        builder.RegisterModule<WrapperModule>();
         builder.RegisterType<ProcessService>().As<IProcessService>();
         builder.RegisterType<VerifyServiceClientFactory>().As<IVerifyServiceClientFactory>();
         builder.RegisterType<ConfigurationStepManager>().As<IConfigurationStepManager>();

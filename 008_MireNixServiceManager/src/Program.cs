@@ -1,4 +1,4 @@
-using MireNix.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Configuration;
 using MireNix.ServiceManager.Managers;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.DependencyInjection;

@@ -28,7 +28,9 @@ public class Startup
             logging.AddConfiguration(this.Configuration.GetSection("Logging"));
             // Event log settings come from the EventLogSettings section and are null if it is
             // absent.
-            logging.AddEventLog(this.Configuration.GetSection("EventLogSettings").Get<EventLogSettings>());
+            // The Windows event log is not to be had elsewhere: there the log goes to the console.
+            if (OperatingSystem.IsWindows()) logging.AddEventLog(this.Configuration.GetSection("EventLogSettings").Get<EventLogSettings>());
+            else logging.AddConsole();
         });
     }
 

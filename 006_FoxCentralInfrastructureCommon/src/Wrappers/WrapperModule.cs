@@ -7,6 +7,7 @@ public class WrapperModule : Module
   protected override void Load(ContainerBuilder builder)
   {
     // Registered per dependency, so each resolve gets a new wrapper; it holds no state.
-    builder.RegisterType<RegistryWrapper>().As<IRegistryWrapper>();
+    if (OperatingSystem.IsWindows()) builder.RegisterType<RegistryWrapper>().As<IRegistryWrapper>();
+    else builder.RegisterType<FileRegistryWrapper>().As<IRegistryWrapper>();
   }
 }

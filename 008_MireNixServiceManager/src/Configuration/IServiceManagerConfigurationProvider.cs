@@ -1,4 +1,4 @@
-using MireNix.Infrastructure.Common.Settings;
+using FoxCentral.Infrastructure.Common.Settings;
 
 namespace MireNix.ServiceManager.Configuration
 {

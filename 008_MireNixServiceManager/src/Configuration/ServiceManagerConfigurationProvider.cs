@@ -1,5 +1,5 @@
-using MireNix.Infrastructure.Common.Settings;
-using MireNix.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Common.Settings;
+using FoxCentral.Infrastructure.Configuration;
 using Microsoft.Extensions.Configuration;
 
 namespace MireNix.ServiceManager.Configuration

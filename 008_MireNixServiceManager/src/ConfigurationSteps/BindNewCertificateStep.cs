@@ -1,7 +1,7 @@
 using System;
 using System.Net;
-using MireNix.Infrastructure.Configuration;
-using MireNix.Infrastructure.Services;
+using FoxCentral.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Services;
 using Microsoft.Extensions.Logging;
 
 namespace MireNix.ServiceManager.ConfigurationSteps

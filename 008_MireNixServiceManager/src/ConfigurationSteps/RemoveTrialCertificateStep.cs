@@ -1,6 +1,6 @@
 using System.Security.Cryptography.X509Certificates;
-using MireNix.Infrastructure.Configuration;
-using MireNix.Infrastructure.Services;
+using FoxCentral.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Services;
 using Microsoft.Extensions.Logging;
 
 namespace MireNix.ServiceManager.ConfigurationSteps

@@ -1,6 +1,6 @@
 using System;
-using MireNix.Infrastructure.Configuration;
-using MireNix.Infrastructure.Services;
+using FoxCentral.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Services;
 using MireNix.ServiceManager.Helpers;
 using Microsoft.Extensions.Logging;
 

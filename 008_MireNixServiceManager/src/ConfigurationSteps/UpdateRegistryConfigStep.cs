@@ -1,6 +1,6 @@
 using System;
-using MireNix.Infrastructure.Common.Wrappers;
-using MireNix.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Common.Wrappers;
+using FoxCentral.Infrastructure.Configuration;
 using MireNix.ServiceManager.Configuration;
 using Microsoft.Extensions.Logging;
 
@@ -23,7 +23,7 @@ namespace MireNix.ServiceManager.ConfigurationSteps
         private readonly IServiceRestartConfiguration restartConfiguration;
         private readonly IRegistryWrapper registryWrapper;
 
-        private readonly Infrastructure.Common.Settings.RpaRegistryPathConfiguration registryPathConfig;
+        private readonly FoxCentral.Infrastructure.Common.Settings.RpaRegistryPathConfiguration registryPathConfig;
         private readonly ILogger<UpdateRegistryConfigStep> logger;
 
         /// <inheritdoc />

@@ -1,6 +1,6 @@
 using System;
 using System.IO;
-using MireNix.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Configuration;
 using MireNix.ServiceManager.Configuration;
 using MireNix.ServiceManager.ConfigurationSteps;
 using MireNix.ServiceManager.Helpers;

@@ -1,4 +1,4 @@
-using MireNix.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Configuration;
 using MireNix.ServiceManager.Configuration;
 using MireNix.ServiceManager.Helpers;
 using Microsoft.Extensions.Logging;

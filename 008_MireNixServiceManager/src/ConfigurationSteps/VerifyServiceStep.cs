@@ -1,6 +1,6 @@
 using System;
 using System.Net.Http;
-using MireNix.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Configuration;
 using MireNix.ServiceManager.Configuration;
 using Microsoft.Extensions.Logging;
 

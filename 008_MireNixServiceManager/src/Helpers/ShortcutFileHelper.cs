@@ -55,7 +55,7 @@ public partial class ShortcutFileHelper : IShortcutFileHelper
         // The .lnk update runs on an STA thread and is not awaited, so this returns before the
         // file is written.
         var thread = new Thread(() => UpdateLnkAction(filePath, newUrl));
-        thread.SetApartmentState(ApartmentState.STA);
+        if (OperatingSystem.IsWindows()) thread.SetApartmentState(ApartmentState.STA);
         thread.Start();
     }
 

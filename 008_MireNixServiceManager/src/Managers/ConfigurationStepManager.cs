@@ -1,6 +1,6 @@
-using MireNix.Infrastructure.Common.Wrappers;
-using MireNix.Infrastructure.Configuration;
-using MireNix.Infrastructure.Services;
+using FoxCentral.Infrastructure.Common.Wrappers;
+using FoxCentral.Infrastructure.Configuration;
+using FoxCentral.Infrastructure.Services;
 using MireNix.ServiceManager.ConfigurationSteps;
 using MireNix.ServiceManager.Configuration;
 using MireNix.ServiceManager.Helpers;
@@ -121,14 +121,14 @@ namespace MireNix.ServiceManager.Managers
         /// </summary>
         private void BuildSteps()
         {
-            if (this.restartConfig.ServiceManagerSteps.Contains(ServiceManagerStep.ManageWindowsService))
+            if (this.restartConfig.ServiceManagerSteps.Contains(ServiceManagerStep.RestartService))
             {
                 // Stop goes first and Start last so every settings change happens while the
                 // service is down.
                 this.Steps.AddFirst(new StopServiceStep(this.loggerFactory, this.serviceManager));
                 this.Steps.AddLast(new StartServiceStep(this.loggerFactory, this.serviceManager));
             }
-            if (this.restartConfig.ServiceManagerSteps.Contains(ServiceManagerStep.ManageConfigurationSettings))
+            if (this.restartConfig.ServiceManagerSteps.Contains(ServiceManagerStep.UpdateHttpsHosting))
             {
                 // UnbindOld sits right after Stop, or at the head when service management is off.
                 var nextNode = this.Steps.First == null

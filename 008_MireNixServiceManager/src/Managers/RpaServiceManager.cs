@@ -1,4 +1,4 @@
-using MireNix.Infrastructure.Models;
+using FoxCentral.Infrastructure.Models;
 using MireNix.ServiceManager.Configuration;
 using MireNix.ServiceManager.Wrappers;
 using Microsoft.Extensions.Logging;
@@ -32,7 +32,7 @@ public class RpaServiceManager : IServiceManager
 
         if (service.Status == ServiceControllerStatus.Running)
         {
-            return new ServiceStartResultDto(serviceStarted: false, "Service is already running.");
+            return new ServiceStartResultDto(success: false, "Service is already running.");
         }
 
         // ServiceTimeoutMilliseconds is used as is; for example 30000 gives a 30 second wait.
@@ -48,10 +48,10 @@ public class RpaServiceManager : IServiceManager
         {
             // Start failures are reported through the result instead of being thrown.
             logger.LogError($"Failed to start RPA Central: {ex.Message}");
-            return new ServiceStartResultDto(serviceStarted: false, ex.Message);
+            return new ServiceStartResultDto(success: false, ex.Message);
         }
 
-        return new ServiceStartResultDto(serviceStarted: true, $"Success: {config.ServiceName} started.");
+        return new ServiceStartResultDto(success: true, $"Success: {config.ServiceName} started.");
     }
 
     [System.Runtime.Versioning.SupportedOSPlatform("windows")]
@@ -63,7 +63,7 @@ public class RpaServiceManager : IServiceManager
         // returns a failure result.
         if (!service.CanStop)
         {
-            return new ServiceStartResultDto(serviceStarted: false, "Service is not in a stoppable state");
+            return new ServiceStartResultDto(success: false, "Service is not in a stoppable state");
         }
 
         var timeout = TimeSpan.FromMilliseconds(config.ServiceTimeoutMilliseconds);
@@ -78,9 +78,9 @@ public class RpaServiceManager : IServiceManager
         catch (Exception ex)
         {
             logger.LogCritical("There was an issue stopping the service: " + ex.Message + " " + ex.StackTrace, ex);
-            return new ServiceStartResultDto(serviceStarted: false, ex.Message);
+            return new ServiceStartResultDto(success: false, ex.Message);
         }
 
-        return new ServiceStartResultDto(serviceStarted: true, "Success");
+        return new ServiceStartResultDto(success: true, "Success");
     }
 }
