@@ -68,7 +68,7 @@ Public Module modFoxtrotMain
   ''' <summary>
   ''' Points the messenger (and the REST helper) at RPA Central's URL and connects.
   ''' </summary>
-  Private Sub Connect(ByVal strUrl As String)
+  Public Sub Connect(ByVal strUrl As String)
     mblnWasConnected = False
     mobjMessenger.RPACentralHelper = New RPACentralHelper.CRPACentralHelper(strUrl)
     mobjMessenger.FoxCentralBaseUrl = strUrl

@@ -17,8 +17,7 @@ Public Class CFoxCentralMessengerTests
     Dim objProject As New CProject
     objProject.OpenBotflow(Compress("{""Variables"":[]}"))
     modFoxtrotMain.HandleEngineEvents(objMessenger, objProject)
-    objMessenger.FoxCentralBaseUrl = objHub.Url
-    objMessenger.ConnectToRPAClient()
+    modFoxtrotMain.Connect(objHub.Url)
     WaitConnected(objMessenger, objHub)
     Return objMessenger
   End Function
@@ -57,8 +56,7 @@ Public Class CFoxCentralMessengerTests
 
   <Fact>
   Public Sub ReceivedWorkItemIsReportedStartedAndCompleted()
-    Using objHub As New CTestFoxHub
-      StartBot(objHub)
+    Using objHub As New CTestFoxHub, objMessenger As CFoxCentralMessenger = StartBot(objHub)
       objHub.Send("ReceiveWorkItem", WorkItem(5), "5WI-S")
 
       Assert.Equal("[5,""5WI-S""]", objHub.NextCall("WorkItemStarted").ToString(Newtonsoft.Json.Formatting.None))
@@ -72,8 +70,7 @@ Public Class CFoxCentralMessengerTests
 
   <Fact>
   Public Sub PauseWhileRunningIsReportedAndContinueCompletesTheItem()
-    Using objHub As New CTestFoxHub
-      Dim objMessenger As CFoxCentralMessenger = StartBot(objHub)
+    Using objHub As New CTestFoxHub, objMessenger As CFoxCentralMessenger = StartBot(objHub)
       AddHandler objMessenger.RunWorkItem, AddressOf KeepRunning
       objHub.Send("ReceiveWorkItem", WorkItem(7), "7WI-S")
       Assert.True(mobjRunning.Wait(15000))
@@ -87,8 +84,7 @@ Public Class CFoxCentralMessengerTests
 
   <Fact>
   Public Sub StatusRequestWhileRunningAnswersBusyWithTheWorkItem()
-    Using objHub As New CTestFoxHub
-      Dim objMessenger As CFoxCentralMessenger = StartBot(objHub)
+    Using objHub As New CTestFoxHub, objMessenger As CFoxCentralMessenger = StartBot(objHub)
       AddHandler objMessenger.RunWorkItem, AddressOf KeepRunning
       objHub.Send("ReceiveWorkItem", WorkItem(9), "9WI-S")
       Assert.True(mobjRunning.Wait(15000))
@@ -103,13 +99,30 @@ Public Class CFoxCentralMessengerTests
 
   <Fact>
   Public Sub RestartWithNewUrlMovesTheBotThere()
-    Using objHub As New CTestFoxHub, objNewHub As New CTestFoxHub
-      Dim objMessenger As CFoxCentralMessenger = StartBot(objHub)
+    Using objHub As New CTestFoxHub, objNewHub As New CTestFoxHub, objMessenger As CFoxCentralMessenger = StartBot(objHub)
       objHub.Send("RestartRpaCentral", New JObject From {{"NewRpaHostingUrl", objNewHub.Url}})
       WaitConnected(objMessenger, objNewHub)
 
       objNewHub.Send("StatusUpdateRequest", New JObject From {{"RequestTime", "2026-01-02T03:04:05+00:00"}})
       objNewHub.NextCall("StatusUpdateEmitted")
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub PreTaskLoadsTheJobsBotflowAndPostTaskReturnsItsOutputVariable()
+    Using objHub As New CTestFoxHub, objMessenger As CFoxCentralMessenger = StartBot(objHub)
+      Dim strVariables As String = "{""Variables"":[{""RPA_mstrVariableName"":""Total"",""RPA_mvenmVariableDataType"":2,""RPA_mobjVariableValue"":42,""RPA_mblnOutputVariable"":true}]}"
+      objHub.Rest("/api/jobbotflows/3") = "{""id"":3,""name"":""Flow"",""isPublished"":true,""botflowContentId"":11}"
+      objHub.Rest("/api/botflows/11") = New JObject From {{"Botflow", Compress(strVariables)}}.ToString()
+      Dim objTask As New JObject From {{"JobId", 3}, {"JobInstanceId", 20}, {"BotflowId", 11}, {"ProjectFileJson", ""}, {"InputVariables", New JArray}}
+
+      objHub.Send("ReceiveWorkItemPreTask", objTask, "20PreT-S")
+      Assert.Equal("[20,""20PreT-S"",""20PreT-C""]", objHub.NextCall("JobInstancePreTaskCompleted").ToString(Newtonsoft.Json.Formatting.None))
+      objHub.Send("ReceiveWorkItemPostTask", objTask, "20Post-S")
+      Dim objCompleted As JArray = objHub.NextCall("JobInstancePostTaskCompleted")
+      Assert.Equal("20Post-C", objCompleted(2).ToString())
+      Assert.Contains("Total", objCompleted(3).ToString())
+      Assert.Contains("42", objCompleted(3).ToString())
     End Using
   End Sub
 

@@ -22,6 +22,11 @@ Public Class CTestFoxHub
 
   Public ReadOnly Property Url As String
 
+  ''' <summary>
+  ''' Replies of RPA Central's REST API by path.
+  ''' </summary>
+  Public ReadOnly Property Rest As New ConcurrentDictionary(Of String, String)
+
   Public Sub New()
     Dim objPort As New TcpListener(IPAddress.Loopback, 0)
     objPort.Start()
@@ -65,7 +70,9 @@ Public Class CTestFoxHub
   Private Sub Answer(ByVal objContext As HttpListenerContext)
     Dim objRequest As HttpListenerRequest = objContext.Request
     Dim strReply As String = ""
-    If objRequest.Url.AbsolutePath.EndsWith("/negotiate") Then
+    If Rest.ContainsKey(objRequest.Url.AbsolutePath) Then
+      strReply = Rest(objRequest.Url.AbsolutePath)
+    ElseIf objRequest.Url.AbsolutePath.EndsWith("/negotiate") Then
       strReply = "{""negotiateVersion"":1,""connectionId"":""c1"",""connectionToken"":""t1"",""availableTransports"":[{""transport"":""LongPolling"",""transferFormats"":[""Text""]}]}"
     ElseIf objRequest.HttpMethod = "POST" Then
       For Each strMessage As String In New StreamReader(objRequest.InputStream).ReadToEnd().Split({RecordSeparator}, StringSplitOptions.RemoveEmptyEntries)
