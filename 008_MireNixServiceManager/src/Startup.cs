@@ -28,9 +28,9 @@ public class Startup
             logging.AddConfiguration(this.Configuration.GetSection("Logging"));
             // Event log settings come from the EventLogSettings section and are null if it is
             // absent.
-            // The Windows event log is not to be had elsewhere: there the log goes to the console.
+            // Off Windows the event log stand-in writes to the console.
             if (OperatingSystem.IsWindows()) logging.AddEventLog(this.Configuration.GetSection("EventLogSettings").Get<EventLogSettings>());
-            else logging.AddConsole();
+            else logging.AddProvider(new ConsoleEventLogLoggerProvider(this.Configuration.GetSection("EventLogSettings").Get<EventLogSettings>()));
         });
     }
 

@@ -22,7 +22,7 @@ namespace FoxCentral.Infrastructure.Configuration
 
             // Each switch takes the word right after it as its value, so a value starting with
             // "--" would be read as that value.
-            var values = GetValues(args, "--newthumbprint", "--newserviceport", "--newserviceuri", "--oldthumbprint", "--oldserviceport", "--oldserviceipaddress", "--licensekeytype", "--newserviceipaddress");
+            var values = GetValues(args, "--newthumbprint", "--newserviceport", "--newserviceuri", "--oldthumbprint", "--oldserviceport", "--oldserviceipaddress", "--licensekeytype", "--newserviceipaddress", "--oldserviceuri");
 
             if (flags["--restartapp"])
             {
@@ -50,6 +50,7 @@ namespace FoxCentral.Infrastructure.Configuration
 
                 // Old settings
                 OldConfiguration.HttpsCertificateThumbprint = values.TryGetValue("--oldthumbprint", out string oldThumbprint) ? oldThumbprint : null;
+                OldConfiguration.ServiceUrl = values.TryGetValue("--oldserviceuri", out string oldServiceUri) ? oldServiceUri : null;
                 // The old thumbprint may be absent, but the old port and address are required
                 // whenever hosting is updated.
                 if (!values.TryGetValue("--oldserviceport", out string oldServicePort)) throw new ArgumentNullException("--oldserviceport");
@@ -77,6 +78,7 @@ namespace FoxCentral.Infrastructure.Configuration
             TryAddArg(sb, "--newserviceuri", NewConfiguration.ServiceUrl);
 
             TryAddArg(sb, "--oldthumbprint", OldConfiguration.HttpsCertificateThumbprint);
+            TryAddArg(sb, "--oldserviceuri", OldConfiguration.ServiceUrl);
             TryAddArg(sb, "--oldserviceport", OldConfiguration.ServicePort != -1 ? OldConfiguration.ServicePort.ToString() : "");
             TryAddArg(sb, "--oldserviceipaddress", OldConfiguration.ServiceIpAddress != "0" ? OldConfiguration.ServiceIpAddress : "");
             TryAddArg(sb, "--licensekeytype", LicenseKeyType);
