@@ -1,0 +1,54 @@
+using FoxCentral.Domain;
+using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Web.Constants;
+using FoxCentral.Web.Helpers;
+using Microsoft.EntityFrameworkCore;
+using Microsoft.Extensions.Logging.Abstractions;
+using Xunit;
+
+namespace FoxCentral.Web.Tests;
+
+public class ScheduleValidationTests
+{
+    // Validation reads only the schedule; the context is never opened.
+    private static readonly ScheduleHelper Helper = new ScheduleHelper(
+        new FoxCentralContext(new DbContextOptionsBuilder<FoxCentralContext>().UseSqlServer("Server=127.0.0.1;Database=unused").Options),
+        NullLoggerFactory.Instance);
+
+    private static Schedule Weekly(Action<Schedule> change)
+    {
+        var schedule = new Schedule
+        {
+            StartDate = DateTimeOffset.UtcNow.AddDays(1),
+            IsRecurring = true,
+            Interval = 1,
+            IntervalType = RecurrenceInterval.Weeks,
+            DaysOfWeek = "Monday",
+            UntilType = RecurrenceType.UntilEndDate,
+            EndDate = DateTimeOffset.UtcNow.AddDays(30),
+        };
+        change(schedule);
+        return schedule;
+    }
+
+    [Fact]
+    public void WeeklyScheduleWithDaysAndEndDateIsConfigured()
+    {
+        Assert.Equal(ConfigureScheduleStatus.Configured, Helper.ValidateSchedule(Weekly(_ => { })));
+    }
+
+    [Fact]
+    public void StartInThePastIsInvalid()
+    {
+        Assert.Equal(ConfigureScheduleStatus.InvalidStartDate, Helper.ValidateSchedule(Weekly(s => s.StartDate = DateTimeOffset.UtcNow.AddMinutes(-1))));
+    }
+
+    [Fact]
+    public void RecurringRulesAreChecked()
+    {
+        Assert.Equal(ConfigureScheduleStatus.InvalidInterval, Helper.ValidateSchedule(Weekly(s => s.Interval = 0)));
+        Assert.Equal(ConfigureScheduleStatus.InvalidDaysOfWeek, Helper.ValidateSchedule(Weekly(s => s.DaysOfWeek = " ")));
+        Assert.Equal(ConfigureScheduleStatus.InvalidEndDate, Helper.ValidateSchedule(Weekly(s => s.EndDate = s.StartDate.AddDays(-1))));
+        Assert.Equal(ConfigureScheduleStatus.InvalidExactRuns, Helper.ValidateSchedule(Weekly(s => { s.UntilType = RecurrenceType.ExactRuns; s.ExactRuns = 0; })));
+    }
+}
