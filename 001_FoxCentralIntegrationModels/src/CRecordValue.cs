@@ -14,7 +14,7 @@ namespace FoxCentral.Integration.Models
         BOOLEAN = Boolean,
         DATETIME = DateTimeOffset,
         DECIMAL = Decimal,
-        Number = Decimal,
+        Number = Int,
         Datetime = DateTimeOffset
     }
 

@@ -8,6 +8,5 @@ namespace FoxCentral.Domain
         Designer,
         Administrator,
         Participant,
-        Admin = Administrator,
     }
 }

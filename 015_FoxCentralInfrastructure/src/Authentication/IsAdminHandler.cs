@@ -28,7 +28,7 @@ public class IsAdminHandler : AuthorizationHandler<AdminRequirement>
         var user = await this.dbContext.FoxCentralUsers.Where(new UserHasUsernameSpecification(username))
                     .FirstOrDefaultAsync();
 
-        if (user is null || user.Role != UserRole.Admin)
+        if (user is null || user.Role != UserRole.Administrator)
         {
             return;
         }

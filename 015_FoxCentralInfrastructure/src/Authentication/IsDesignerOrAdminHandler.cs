@@ -27,7 +27,7 @@ public class IsDesignerOrAdminHandler : AuthorizationHandler<IsDesignerOrAdminRe
                     .FirstOrDefaultAsync();
 
         // && binds tighter than ||, so this reads as: not Designer and not Admin.
-        if (user is null || !user.Enabled || user.Role != UserRole.Designer && user.Role != UserRole.Admin)
+        if (user is null || !user.Enabled || user.Role != UserRole.Designer && user.Role != UserRole.Administrator)
         {
             return;
         }

@@ -26,7 +26,7 @@ public class IsParticipantOrAdminHandler : AuthorizationHandler<IsParticipantOrA
                     .Where(new UserHasUsernameSpecification(username))
                     .FirstOrDefaultAsync();
 
-        if (user is null || !user.Enabled || (user.Role != UserRole.Participant && user.Role != UserRole.Admin))
+        if (user is null || !user.Enabled || (user.Role != UserRole.Participant && user.Role != UserRole.Administrator))
         {
             return;
         }

@@ -68,7 +68,7 @@ namespace FoxCentral.Web.Api
 
         switch (user.Role)
         {
-          case UserRole.Admin:
+          case UserRole.Administrator:
             this.logger.LogInformation("User is an Admin, Return all Credentials.");
 
             var AdminCredentialList = await this.foxCentralContext.Credentials.Select(c => new CredentialsViewModel
@@ -153,7 +153,7 @@ namespace FoxCentral.Web.Api
 
         switch (user.Role)
         {
-          case UserRole.Admin:
+          case UserRole.Administrator:
             this.logger.LogInformation("User is an Admin, Return all Credentials.");
 
             var AdminCredentialList = await this.foxCentralContext.Credentials.Select(c => new BotCredentialsViewModel
@@ -271,7 +271,7 @@ namespace FoxCentral.Web.Api
 
         switch (user.Role)
         {
-          case UserRole.Admin:
+          case UserRole.Administrator:
             break;
 
           case UserRole.Designer:
@@ -354,7 +354,7 @@ namespace FoxCentral.Web.Api
 
         switch (user.Role)
         {
-          case UserRole.Admin:
+          case UserRole.Administrator:
             this.logger.LogInformation("User is an Admin, Return all Credentials.");
             break;
 

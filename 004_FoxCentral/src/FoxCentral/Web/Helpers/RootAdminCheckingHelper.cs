@@ -56,7 +56,7 @@ namespace FoxCentral.Web.Helpers
                         var foxUser = new FoxCentralUser()
                         {
                             UserName = admin,
-                            Role = UserRole.Admin,
+                            Role = UserRole.Administrator,
                             Enabled = true
                         };
                         context.FoxCentralUsers.Add(foxUser);
@@ -67,17 +67,17 @@ namespace FoxCentral.Web.Helpers
                         continue;
                     }
 
-                    if (user.Role != UserRole.Admin)
+                    if (user.Role != UserRole.Administrator)
                     {
                         // Promoting a user also enables it.
-                        user.Role = UserRole.Admin;
+                        user.Role = UserRole.Administrator;
                         user.Enabled = true;
                         context.Update(user);
                         updated = true;
                         continue;
                     }
 
-                    if (user.Role == UserRole.Admin && !user.Enabled)
+                    if (user.Role == UserRole.Administrator && !user.Enabled)
                     {
                         user.Enabled = true;
                         context.Update(user);

@@ -86,7 +86,7 @@ namespace FoxCentral.Web.Services
             var sqlConfig = registryHelper.GetSqlConfiguration();
             var isAdvancedSqlConfigured = sqlConfigurationProvider.IsAdvancedSqlConfigured();
 
-            if (currentUser is null || !currentUser.IsValid || currentUser.Role != UserRole.Admin)
+            if (currentUser is null || !currentUser.IsValid || currentUser.Role != UserRole.Administrator)
             {
                 var applicationInfoDto = new ApplicationInfoDto
                 {

@@ -377,7 +377,7 @@ public class UserService : IUserService
         {
             // Admin is matched to AllDesignersAllowed; every other non-Administrator role is
             // tested only against the flags shown here, unlike the shared helper below.
-            if (user.Role == UserRole.Admin && job.AllDesignersAllowed)
+            if (user.Role == UserRole.Administrator && job.AllDesignersAllowed)
             {
                 return true;
             }
@@ -440,7 +440,7 @@ public class UserService : IUserService
             return true;
         }
 
-        if (userRole == UserRole.Admin)
+        if (userRole == UserRole.Administrator)
         {
             if (job.AllDesignersAllowed)
             {
