@@ -168,7 +168,7 @@ namespace FoxCentral.Web.Api
             logger.LogInformation("Validating the new license key when updating license key.");
             // The new key is checked before anything is deactivated, so an invalid key leaves the
             // current license untouched. ActivateLicense repeats this lookup later.
-            string? newApiKey = await licenseServiceClient.GetApiKey(licenseDto.LicenseKey!);
+            string? newApiKey = await GetApiKey(licenseDto.LicenseKey!);
 
             if (string.IsNullOrEmpty(newApiKey))
             {
@@ -423,7 +423,7 @@ namespace FoxCentral.Web.Api
         /// </summary>
         private async Task<ActivateDeactivateLicenseResult> ActivateLicense(string licenseKey)
         {
-            string? apiKey = await licenseServiceClient.GetApiKey(licenseKey);
+            string? apiKey = await GetApiKey(licenseKey);
 
             if (string.IsNullOrEmpty(apiKey))
             {
@@ -492,6 +492,22 @@ namespace FoxCentral.Web.Api
                     Succeeded = false,
                     ErrorMessage = string.Empty
                 };
+            }
+        }
+
+        /// <summary>
+        /// A product key that the license service refuses (401/403) counts as an invalid key.
+        /// </summary>
+        private async Task<string?> GetApiKey(string licenseKey)
+        {
+            try
+            {
+                return await licenseServiceClient.GetApiKey(licenseKey);
+            }
+            catch (LicensingApiException exception)
+            {
+                logger.LogWarning(exception.Message);
+                return null;
             }
         }
 
