@@ -25,7 +25,7 @@ public class DatabaseModule : Module
 
                 // The raw configured string passes through the database helper before the options
                 // are built.
-                return new FoxCentralContext(DbOptionUtil.CreateOptions<FoxCentralContext>(context.Resolve<IDatabaseHelper>().GetDbConnectionString("FoxCentralDb", connectionString)));
+                return new FoxCentralContext(DbOptionUtil.CreateOptions<FoxCentralContext>(context.Resolve<IDatabaseHelper>().GetDbConnectionString("FoxCentralDb", connectionString), context.Resolve<IConfiguration>()));
             })
             .As<DbContext>()
             .As<FoxCentralContext>()

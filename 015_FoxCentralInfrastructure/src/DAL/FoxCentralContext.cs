@@ -344,6 +344,19 @@ namespace FoxCentral.Infrastructure.DAL
                     Id = 1,
                     AllowDesignerAccessToRPAC = true
                 });
+
+            // The SQL Server column types the model names (nvarchar(max)) have no PostgreSQL form:
+            // there the provider's own text type stands.
+            if (Database.IsNpgsql())
+            {
+                foreach (var property in modelBuilder.Model.GetEntityTypes().SelectMany(e => e.GetProperties()))
+                {
+                    if (property.GetColumnType()?.StartsWith("nvarchar", System.StringComparison.OrdinalIgnoreCase) == true)
+                    {
+                        property.SetColumnType(null);
+                    }
+                }
+            }
         }
     }
 }

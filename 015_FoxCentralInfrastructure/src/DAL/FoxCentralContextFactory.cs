@@ -1,5 +1,6 @@
 using System;
 using FoxCentral.Infrastructure.Common;
+using FoxCentral.Infrastructure.Common.Autofac;
 using FoxCentral.Infrastructure.Common.Helpers;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.EntityFrameworkCore.Design;
@@ -47,7 +48,7 @@ namespace FoxCentral.Infrastructure.DAL
 
             // Migrations live in the infrastructure assembly, so the tools must be told where to
             // find them.
-            optionsBuilder.UseSqlServer(dbConnectionString, x => { x.MigrationsAssembly("FoxCentral.Infrastructure"); });
+            DbOptionUtil.UseProvider(optionsBuilder, dbConnectionString, Configuration, "FoxCentral.Infrastructure");
 
             return new FoxCentralContext(optionsBuilder.Options);
         }

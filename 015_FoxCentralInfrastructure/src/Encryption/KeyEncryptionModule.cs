@@ -17,7 +17,7 @@ public class KeyEncryptionModule : Module
             {
                 string connectionString = context.Resolve<IConfiguration>().GetConnectionString(DbConnectionStringNames.FoxCentralKeysDb)!;
 
-                return new KeysContext(DbOptionUtil.CreateOptions<KeysContext>(context.Resolve<IDatabaseHelper>().GetDbConnectionString(DbConnectionStringNames.FoxCentralKeysDb, connectionString)));
+                return new KeysContext(DbOptionUtil.CreateOptions<KeysContext>(context.Resolve<IDatabaseHelper>().GetDbConnectionString(DbConnectionStringNames.FoxCentralKeysDb, connectionString), context.Resolve<IConfiguration>()));
             })
             .AsSelf()
             .InstancePerLifetimeScope();

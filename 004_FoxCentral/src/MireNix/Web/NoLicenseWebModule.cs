@@ -8,6 +8,7 @@ using FoxCentral.Infrastructure.Repositories;
 using FoxCentral.Web.Analytics;
 using FoxCentral.Web.BackgroundServices;
 using FoxCentral.Web.Configuration;
+using FoxCentral.Web.Coordinators;
 using FoxCentral.Web.Filters;
 using FoxCentral.Web.Helpers;
 using FoxCentral.Web.Mappers;
@@ -32,6 +33,8 @@ namespace FoxCentral.Web
             builder.RegisterType<NoLicenseBotConnectionLookupService>().As<IBotConnectionLookupService>().SingleInstance();
             
             builder.RegisterModule<HelpersModule>();
+            builder.RegisterModule<CoordinatorsModule>();
+            builder.RegisterModule<MireNix.CsvReader.CsvReaderModule>();
             builder.RegisterModule<RepositoryModule>();
             builder.RegisterModule<AnalyticsModule>();
             

@@ -50,7 +50,7 @@ namespace FoxCentral.Web
                                 Assembly startupAssembly = typeof(Program).Assembly;
                                 builder.AddUserSecrets(startupAssembly, true);
                             })
-                        .UseHttpSys(
+                        .UseHttpSysOrKestrel(
                         options =>
                         {
                             options.Authentication.Schemes = AuthenticationSchemes.NTLM | AuthenticationSchemes.Negotiate;

@@ -134,7 +134,7 @@ namespace RpaCentral.ServiceHost
                 .UseServiceProviderFactory(new AutofacServiceProviderFactory())
                 .ConfigureWebHostDefaults(webBuilder =>
                 {
-                    webBuilder.UseHttpSys(options =>
+                    webBuilder.UseHttpSysOrKestrel(options =>
                     {
                         // Only Windows sign-in is accepted; anonymous requests are turned away by
                         // HTTP.sys.

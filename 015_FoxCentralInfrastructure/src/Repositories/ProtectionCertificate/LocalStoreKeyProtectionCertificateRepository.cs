@@ -11,7 +11,8 @@ namespace FoxCentral.Infrastructure.Repositories.ProtectionCertificate;
 public class LocalStoreKeyProtectionCertificateRepository : ILocalKeyProtectionCertificateRepository
 {
     private const StoreName CertStore = StoreName.Root;
-    private const StoreLocation CertStoreLocation = StoreLocation.LocalMachine;
+    // Off Windows the current user's store (a folder of files) stands in for the machine's.
+    private static readonly StoreLocation CertStoreLocation = OperatingSystem.IsWindows() ? StoreLocation.LocalMachine : StoreLocation.CurrentUser;
 
     public Task<ProtectionCertificates> GetCertificates()
     {

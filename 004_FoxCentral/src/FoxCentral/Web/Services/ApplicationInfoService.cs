@@ -461,6 +461,32 @@ namespace FoxCentral.Web.Services
             await dbContext.SaveChangesAsync();
         }
 
+        /// <summary>
+        /// PostgreSQL's form of the capacity query: the same columns from its own catalog; it has
+        /// no edition cap and shows no volume or log figures to a plain user, so those are null.
+        /// </summary>
+        private const string PostgreSqlCapacitySql = @"
+    SELECT
+        COALESCE(host(inet_server_addr()), 'localhost') AS ""ServerName"",
+        current_database()                             AS ""DatabaseName"",
+        (now() AT TIME ZONE 'utc')                     AS ""CapturedUtc"",
+        version()                                      AS ""Edition"",
+        0                                              AS ""EngineEdition"",
+        0                                              AS ""IsExpressEdition"",
+        0                                              AS ""IsAzureDbOrMi"",
+        round(pg_database_size(current_database()) / 1048576.0, 2) AS ""DataAllocatedMb"",
+        round(pg_database_size(current_database()) / 1048576.0, 2) AS ""DataUsedMb"",
+        NULL::numeric AS ""DataFreeInsideMb"",
+        NULL::numeric AS ""FileUsedPct"",
+        NULL::numeric AS ""DbCapMb"",
+        NULL::numeric AS ""DbCapUsedPct"",
+        NULL::numeric AS ""DataVolumeFreeMb"",
+        NULL::numeric AS ""LogVolumeFreeMb"",
+        NULL::numeric AS ""TotalLogSizeMb"",
+        NULL::numeric AS ""LogUsedMb"",
+        NULL::numeric AS ""LogFreeMb"",
+        NULL::numeric AS ""LogUsedPct"";";
+
         public virtual async Task<DbCapacityOverviewDto> GetCapacityAsync()
         {
             // One batch returns exactly one row of capacity figures. File sizes come in 8 KB
@@ -587,7 +613,8 @@ namespace FoxCentral.Web.Services
                 await conn.OpenAsync();
 
             await using var cmd = conn.CreateCommand();
-            cmd.CommandText = sql;
+            // On PostgreSQL its own form of the query stands beside the T-SQL above.
+            cmd.CommandText = this.dbContext.Database.IsNpgsql() ? PostgreSqlCapacitySql : sql;
             cmd.CommandType = System.Data.CommandType.Text;
 
             // The numeric columns may be DBNull, so "as decimal?" turns them into null.

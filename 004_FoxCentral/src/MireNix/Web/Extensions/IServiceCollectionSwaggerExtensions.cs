@@ -37,7 +37,7 @@ namespace FoxCentral.Web.Extensions
         // IncludeXmlComments needs these XML files next to the binaries at runtime.
         c.IncludeXmlComments(xmlPath);
 
-        xmlFile = "MireNix.Domain.xml";
+        xmlFile = "FoxCentral.Domain.xml";
         xmlPath = Path.Combine(AppContext.BaseDirectory, xmlFile);
         c.IncludeXmlComments(xmlPath);
       });

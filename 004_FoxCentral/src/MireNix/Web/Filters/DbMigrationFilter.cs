@@ -10,6 +10,7 @@ using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Configuration;
 
 using FoxCentral.Infrastructure.DAL;
+using FoxCentral.Infrastructure.Common.Autofac;
 using FoxCentral.Domain;
 
 namespace FoxCentral.Web.Filters
@@ -45,9 +46,11 @@ namespace FoxCentral.Web.Filters
                         }
 
                         // Must run before Migrate(), because migrating creates the history table
-                        // that this check looks for.
-                        var wasFreshInstallation = IsFreshInstall(context);
-                        context.Database.Migrate();
+                        // that this check looks for. The migrations are SQL Server's: on PostgreSQL
+                        // the schema is made from the model on an empty database.
+                        var isPostgreSql = DbOptionUtil.IsPostgreSql(configuration);
+                        var wasFreshInstallation = isPostgreSql ? context.Database.EnsureCreated() : IsFreshInstall(context);
+                        if (!isPostgreSql) context.Database.Migrate();
                         var settings = context.Set<Settings>().FirstOrDefault(s => s.Id == 1);
 
                         if (settings != null)
@@ -70,6 +73,10 @@ namespace FoxCentral.Web.Filters
                                 context.SaveChanges();
                             }
                         }
+                    }
+                    else if (DbOptionUtil.IsPostgreSql(configuration))
+                    {
+                        context.Database.EnsureCreated();
                     }
                     else
                     {

@@ -26,6 +26,12 @@ namespace FoxCentral.Infrastructure.Services
     public class HttpsCertificateService : IHttpsCertificateService
     {
         /// <summary>
+        /// The machine's certificate store; off Windows, where a program can't write the machine's
+        /// personal store, the current user's (a folder of files) stands in for it.
+        /// </summary>
+        private static readonly StoreLocation MachineStoreLocation = OperatingSystem.IsWindows() ? StoreLocation.LocalMachine : StoreLocation.CurrentUser;
+
+        /// <summary>
         /// Arguments are spliced into netsh command lines, so only letters, digits and the
         /// characters found in addresses and thumbprints are allowed. Spaces, quotes and shell
         /// metacharacters never match. The empty string matches.
@@ -104,7 +110,7 @@ namespace FoxCentral.Infrastructure.Services
 
         public void RemoveCertFromLocalMachineStore(string thumbprint, StoreName storeName)
         {
-            using (var store = new X509Store(storeName, StoreLocation.LocalMachine))
+            using (var store = new X509Store(storeName, MachineStoreLocation))
             {
                 store.Open(OpenFlags.ReadWrite);
                 // Every match is removed, not just the first, so duplicates of one thumbprint are
@@ -237,7 +243,7 @@ namespace FoxCentral.Infrastructure.Services
             List<CertificateDto> otherCerts = new List<CertificateDto>();
 
             // Process all certificates in the local machine store
-            using (var store = new X509Store(StoreName.My, StoreLocation.LocalMachine))
+            using (var store = new X509Store(StoreName.My, MachineStoreLocation))
             {
                 store.Open(OpenFlags.ReadOnly);
 
@@ -420,7 +426,7 @@ namespace FoxCentral.Infrastructure.Services
 
         private void AddCertToLocalMachineStore(X509Certificate2 cert, StoreName storeName)
         {
-            using (var store = new X509Store(storeName, StoreLocation.LocalMachine))
+            using (var store = new X509Store(storeName, MachineStoreLocation))
             {
                 store.Open(OpenFlags.ReadWrite);
                 store.Add(cert);
@@ -431,7 +437,7 @@ namespace FoxCentral.Infrastructure.Services
         private bool TryGetCertificateByStore(string thumbprint, StoreName storeName, out X509Certificate2 cert)
         {
             cert = null;
-            using (var store = new X509Store(storeName, StoreLocation.LocalMachine))
+            using (var store = new X509Store(storeName, MachineStoreLocation))
             {
                 store.Open(OpenFlags.ReadOnly);
                 var foundCerts = store.Certificates.Find(X509FindType.FindByThumbprint, thumbprint, validOnly: false);
@@ -448,7 +454,7 @@ namespace FoxCentral.Infrastructure.Services
         private HashSet<string> GetAllThumbprintsInStore(StoreName storeName)
         {
             var thumbprints = new HashSet<string>();
-            using (var store = new X509Store(storeName, StoreLocation.LocalMachine))
+            using (var store = new X509Store(storeName, MachineStoreLocation))
             {
                 store.Open(OpenFlags.ReadOnly);
                 foreach (var cert in store.Certificates)
