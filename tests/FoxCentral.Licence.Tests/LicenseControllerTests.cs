@@ -46,6 +46,19 @@ public class LicenseControllerTests : IClassFixture<LicenceHostFixture>
     }
 
     [Fact]
+    public async Task Activate_with_sql_checks_the_database_before_the_licence()
+    {
+        var before = await RefusedCount();
+
+        var response = await admin.PostAsync("/api/license/activate-with-sql", new StringContent(
+            "{\"licenseKey\":\"ABCDE-12345\",\"useConnectionString\":true}", Encoding.UTF8, "application/json"));
+
+        Assert.Equal(HttpStatusCode.BadRequest, response.StatusCode);
+        Assert.Contains("Failed to validate connection", await response.Content.ReadAsStringAsync());
+        Assert.Equal(before, await RefusedCount());
+    }
+
+    [Fact]
     public async Task Edit_is_refused_as_an_invalid_key()
     {
         var response = await Post("edit", "FGHIJ-67890");
