@@ -717,7 +717,7 @@ namespace FoxCentral.Web
             // Example: Manufacturer "M" and AppName "A" give Software\WOW6432Node\M\A, the 32-bit
             // view of the key under the hive the wrapper writes to.
             var baseKeyPath = $"Software\\WOW6432Node\\{registryPathConfiguration.Manufacturer}\\{registryPathConfiguration.AppName}";
-            IRegistryWrapper registryWrapper = new RegistryWrapper();
+            IRegistryWrapper registryWrapper = OperatingSystem.IsWindows() ? new RegistryWrapper() : new FileRegistryWrapper();
 
             switch (key)
             {

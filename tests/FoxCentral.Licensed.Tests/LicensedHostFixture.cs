@@ -1,0 +1,69 @@
+using System.Reflection;
+using FoxCentral.Domain;
+using FoxCentral.Host.Tests;
+using FoxCentral.Infrastructure.Common.Providers;
+using FoxCentral.Infrastructure.Providers;
+using Microsoft.AspNetCore.Builder;
+using Microsoft.AspNetCore.Hosting.Server;
+using Microsoft.AspNetCore.Hosting.Server.Features;
+using Microsoft.Extensions.Configuration;
+using Microsoft.Extensions.DependencyInjection;
+using Microsoft.Extensions.Hosting;
+using OutsideServersStandIn;
+
+namespace FoxCentral.Licensed.Tests;
+
+/// <summary>
+/// RPA Central's licensed start (Startup, isLicensed: true) in Development with local data
+/// protection, its licence API pointed at the outside servers' stand-in (which refuses) on a free
+/// port. The licence state the licence server would have given is supplied here, by the test's own
+/// code: keys in this fixture's own credential store folder and the product key metadata in the
+/// singleton that holds it.
+/// </summary>
+public class LicensedHostFixture : RpaCentralHostFixture, IAsyncLifetime
+{
+    private WebApplication servers;
+
+    public LicensedHostFixture() : base(true)
+    {
+    }
+
+    /// <summary>The outside servers' stand-in (licence API, NWC receiver, state validation).</summary>
+    public string ServersAddress { get; private set; }
+
+    async Task IAsyncLifetime.InitializeAsync()
+    {
+        Environment.SetEnvironmentVariable("ASPNETCORE_ENVIRONMENT", "Development");
+        Environment.SetEnvironmentVariable("CREDENTIAL_STORE_DIR", Directory.CreateTempSubdirectory("rpac-credentials").FullName);
+        new ProductKeyProvider().SetProductKey("test-product-key");
+        new LicenseAPIKeyProvider().SetAPIKey("test-api-key");
+
+        servers = OutsideServers.Create(new[] { "--urls", "http://127.0.0.1:0" });
+        await servers.StartAsync();
+        ServersAddress = servers.Services.GetRequiredService<IServer>().Features.Get<IServerAddressesFeature>()!.Addresses.First() + "/";
+
+        await InitializeAsync();
+        SetLicence(Host);
+    }
+
+    /// <summary>Gives the host's metadata singleton a valid licence (Enterprise edition unless told otherwise).</summary>
+    public static void SetLicence(IHost host, int editionId = 300)
+    {
+        var accessor = host.Services.GetRequiredService<IProductKeyMetadataAccessor>();
+        typeof(ProductKeyMetadataManagerProvider).GetProperty("ProductKeyInformation", BindingFlags.Instance | BindingFlags.NonPublic)!
+            .SetValue(accessor, new ProductKeyMetadata { IsValid = true, EditionId = editionId });
+    }
+
+    protected override void ConfigureHost(IHostBuilder hostBuilder) =>
+        hostBuilder.ConfigureAppConfiguration(c => c.AddInMemoryCollection(new Dictionary<string, string>
+        {
+            ["Encryption:UseLocal"] = "true",
+            ["LicensingApiSettings:BaseAddress"] = ServersAddress
+        }));
+
+    async Task IAsyncLifetime.DisposeAsync()
+    {
+        await DisposeAsync();
+        await servers.DisposeAsync();
+    }
+}
