@@ -14,9 +14,6 @@ public class DatabaseModule : Module
 {
     protected override void Load(ContainerBuilder builder)
     {
-        // Key encryption is registered here so that resolving the context never lacks its
-        // encryption services.
-        builder.RegisterModule<KeyEncryptionModule>();
         builder.Register(context =>
             {
                 // The null-forgiving operator suppresses the warning only. A missing entry still
@@ -30,5 +27,8 @@ public class DatabaseModule : Module
             .As<DbContext>()
             .As<FoxCentralContext>()
             .InstancePerLifetimeScope();
+        // Key encryption is registered here so that resolving the context never lacks its
+        // encryption services; after the context, so that the central database is made first.
+        builder.RegisterModule<KeyEncryptionModule>();
     }
 }

@@ -20,6 +20,8 @@ public class KeyEncryptionModule : Module
                 return new KeysContext(DbOptionUtil.CreateOptions<KeysContext>(context.Resolve<IDatabaseHelper>().GetDbConnectionString(DbConnectionStringNames.FoxCentralKeysDb, connectionString), context.Resolve<IConfiguration>()));
             })
             .AsSelf()
+            // As a DbContext the start's migration filter makes its database (the keys' table).
+            .As<Microsoft.EntityFrameworkCore.DbContext>()
             .InstancePerLifetimeScope();
     }
 }

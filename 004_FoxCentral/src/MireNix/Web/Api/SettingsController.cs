@@ -232,7 +232,13 @@ namespace FoxCentral.Web.Api
 
                 await mireNixContext.Entry(settings).ReloadAsync();
 
-                if (!allowConcurrentInstances)
+                if (!allowConcurrentInstances && mireNixContext.Database.IsNpgsql())
+                {
+                    // PostgreSQL's form: its names keep their case only when quoted.
+                    await mireNixContext.Database.ExecuteSqlInterpolatedAsync(
+                        $"UPDATE \"Projects\" SET \"AllowMultipleBotflowInstances\" = {false}");
+                }
+                else if (!allowConcurrentInstances)
                 {
                     await mireNixContext.Database.ExecuteSqlInterpolatedAsync(
                         $"UPDATE Projects SET AllowMultipleBotflowInstances = {false}");

@@ -7,6 +7,8 @@ using System.Linq;
 using Microsoft.AspNetCore.Builder;
 using Microsoft.AspNetCore.Hosting;
 using Microsoft.EntityFrameworkCore;
+using Microsoft.EntityFrameworkCore.Infrastructure;
+using Microsoft.EntityFrameworkCore.Storage;
 using Microsoft.Extensions.Configuration;
 
 using FoxCentral.Infrastructure.DAL;
@@ -76,7 +78,14 @@ namespace FoxCentral.Web.Filters
                     }
                     else if (DbOptionUtil.IsPostgreSql(configuration))
                     {
-                        context.Database.EnsureCreated();
+                        // The keys may share the database made above: EnsureCreated then makes
+                        // nothing, and their tables are made beside the others (once: 42P07 is
+                        // "already exists").
+                        if (!context.Database.EnsureCreated())
+                        {
+                            try { context.GetService<IRelationalDatabaseCreator>().CreateTables(); }
+                            catch (Npgsql.PostgresException e) when (e.SqlState == "42P07") { }
+                        }
                     }
                     else
                     {
