@@ -56,10 +56,12 @@ public class LicensedHostFixture : RpaCentralHostFixture, IAsyncLifetime
 
     protected override void ConfigureHost(IHostBuilder hostBuilder) =>
         hostBuilder.ConfigureAppConfiguration(c => c.AddInMemoryCollection(new Dictionary<string, string>
-        {
-            ["Encryption:UseLocal"] = "true",
-            ["LicensingApiSettings:BaseAddress"] = ServersAddress
-        }));
+            {
+                ["Encryption:UseLocal"] = "true",
+                ["LicensingApiSettings:BaseAddress"] = ServersAddress
+            }))
+            // The background services wait out their period on stopping; the tests don't.
+            .ConfigureServices(s => s.Configure<HostOptions>(o => o.ShutdownTimeout = TimeSpan.FromSeconds(1)));
 
     async Task IAsyncLifetime.DisposeAsync()
     {
