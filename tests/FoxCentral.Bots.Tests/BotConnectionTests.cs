@@ -1,0 +1,62 @@
+using System.Net;
+using System.Net.Http.Json;
+using FoxCentral.Domain;
+using Newtonsoft.Json.Linq;
+
+namespace FoxCentral.Bots.Tests;
+
+public class BotConnectionTests : IClassFixture<BotHostFixture>
+{
+    private readonly BotHostFixture fixture;
+
+    public BotConnectionTests(BotHostFixture fixture)
+    {
+        this.fixture = fixture;
+        fixture.SetFullLicence();
+    }
+
+    [Fact]
+    public async Task Bot_Connects_IsRegisteredAndManaged()
+    {
+        var bot = await fixture.ConnectBot();
+        await BotHostFixture.Until(async () => (await fixture.Bots()).Count == 1);
+        var again = await fixture.ConnectBot();
+        var client = fixture.Client();
+
+        var bots = await fixture.Bots();
+        var id = (int)Assert.Single(bots)["id"];
+        Assert.Equal("Ready", (string)bots[0]["status"]);
+        Assert.Equal(BotHostFixture.BotUser, (string)bots[0]["userName"]);
+        // The detail is the signed-in user's bot on that machine: the admin has none there.
+        Assert.Equal(HttpStatusCode.NotFound, (await client.GetAsync("api/bots/detail?machineName=" + Environment.MachineName)).StatusCode);
+        // Available bots are the signed-in user's ready ones.
+        Assert.Empty(JArray.Parse(await client.GetStringAsync("api/bots/available")));
+        // Role metrics and limits hold under the pay-as-you-go licence only (the licence sync's
+        // row, here the test's own): none yet, then one developer seat and no attended one.
+        Assert.Equal(HttpStatusCode.NotFound, (await client.GetAsync("api/bots/botrole/metrics")).StatusCode);
+        await fixture.Db(db => db.LicenseInformation.Add(new LicenseInformation
+        {
+            LicensingModel = LicensingModel.PayGo, DeveloperBotTotalLic = 1, AttendedBotTotalLic = 0
+        }));
+
+        Assert.Equal(HttpStatusCode.OK, (await client.PutAsync($"api/bots/{id}/enable?enabled=false", null)).StatusCode);
+        Assert.Equal(HttpStatusCode.OK, (await client.PutAsJsonAsync("api/bots", new { id, name = "Renamed", enabledFlag = true })).StatusCode);
+        Assert.Equal(HttpStatusCode.OK, (await client.PutAsJsonAsync("api/bots/Botrole", new { id, botRole = 1 })).StatusCode);
+        Assert.Equal(HttpStatusCode.BadRequest, (await client.PutAsJsonAsync("api/bots/Botrole", new { id, botRole = 2 })).StatusCode);
+        var metrics = JObject.Parse(await client.GetStringAsync("api/bots/botrole/metrics"));
+        Assert.Equal(1, (int)metrics["developerBotTotalLicUsed"]);
+        Assert.Equal(HttpStatusCode.OK, (await client.PutAsJsonAsync("api/bots/grant-access", new { id, name = "Renamed", enabledFlag = true })).StatusCode);
+        Assert.Equal("Renamed", (string)(await fixture.Bots())[0]["name"]);
+        Assert.Equal(HttpStatusCode.BadRequest, (await client.PostAsJsonAsync("api/bots/validate-name", "Renamed")).StatusCode);
+        Assert.Equal(HttpStatusCode.OK, (await client.PostAsJsonAsync("api/bots/validate-name", "Fresh")).StatusCode);
+        Assert.Equal(HttpStatusCode.OK, (await client.GetAsync($"api/bots/{id}/get-jobbotflow-counts")).StatusCode);
+        Assert.Equal(HttpStatusCode.NotFound, (await client.GetAsync("api/bots/9999/get-jobbotflow-counts")).StatusCode);
+
+        await bot.CloseConnection();
+        await again.CloseConnection();
+        Assert.Equal(HttpStatusCode.BadRequest, (await client.DeleteAsync($"api/bots/{id}")).StatusCode);
+        Assert.Equal(HttpStatusCode.OK, (await client.PutAsync($"api/bots/{id}/enable?enabled=false", null)).StatusCode);
+        Assert.Equal(HttpStatusCode.OK, (await client.DeleteAsync($"api/bots/{id}")).StatusCode);
+        Assert.Empty(JArray.Parse(await client.GetStringAsync("api/bots")));
+    }
+}
