@@ -67,9 +67,11 @@ public class BotHostFixture : LicensedHostFixture
         return client;
     }
 
-    public async Task<FoxCentralClient> ConnectBot(string version = "18.1.0", string name = "Bot1")
+    public FoxCentralClient NewBot(string version = "18.1.0") => new(Url, Environment.MachineName, version, "Bot1");
+
+    public async Task<FoxCentralClient> ConnectBot(string version = "18.1.0")
     {
-        var bot = new FoxCentralClient(Url, Environment.MachineName, version, name);
+        var bot = NewBot(version);
         await bot.StartConnection();
         return bot;
     }

@@ -186,6 +186,13 @@ namespace FoxCentral.Web.Constants
                         Description = "User has manually skipped a record",
                         Type = AuditLogEventType.Admin
                     };
+                case AuditLogEventKind.WorkitemComplete:
+                    return new AuditLogInfo()
+                    {
+                        Name = "Instance_WorkItem_Completed",
+                        Description = "Bot has completed a work item",
+                        Type = AuditLogEventType.Admin
+                    };
                 case AuditLogEventKind.BotflowCreated:
                     return new AuditLogInfo()
                     {

@@ -1,0 +1,60 @@
+using System.Net;
+using Newtonsoft.Json.Linq;
+
+namespace FoxCentral.Bots.Tests;
+
+public class WorkTests : IClassFixture<BotHostFixture>
+{
+    private readonly BotHostFixture fixture;
+    private readonly HttpClient admin;
+
+    public WorkTests(BotHostFixture fixture)
+    {
+        this.fixture = fixture;
+        fixture.SetFullLicence();
+        admin = fixture.Client();
+    }
+
+    private async Task<(PlayedBot Bot, int BotId)> Connect(string version)
+    {
+        var bot = new PlayedBot(fixture.NewBot(version));
+        await bot.Client.StartConnection();
+        await BotHostFixture.Until(async () => (await fixture.Bots()).Count == 1);
+        return (bot, (int)(await fixture.Bots())[0]["id"]);
+    }
+
+    [Fact]
+    public async Task Run_IsDispatchedToTheBot_OneWorkItemPerRecord_AndEndsWithTheCounts()
+    {
+        // A bot before 17.6.2 gets the botflow and the input variables in the messages.
+        var (bot, botId) = await Connect("17.0.0");
+        var jobId = await JobBotflows.CreatePublished(admin, "Names", new[] { botId }, "alpha", "skip beta", "gamma");
+
+        var run = await JobBotflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", JobBotflows.Json(new JObject { ["Customer"] = "Globex" })));
+        var instanceId = (int)run["instanceId"];
+
+        JObject instance = null;
+        await BotHostFixture.Until(async () =>
+        {
+            instance = JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}?hasDataset=true"));
+            return (string)instance["dateCompleted"] != null;
+        });
+        Assert.Equal("Completed", (string)instance["status"]);
+        Assert.Equal(1, (int)instance["terminatedCount"]);
+        Assert.Equal(0, (int)instance["failedCount"]);
+        Assert.Equal(new[] { "PreTask", "WorkItem", "WorkItem", "WorkItem", "PostTask" }, bot.Received);
+        // The input variables reach the bot under their own field names.
+        Assert.Equal("Globex", bot.PreTask.InputVariables.Single(v => v.Name == "Customer").Value());
+        var activities = JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/activities?page=1&pageSize=10&sortField=recordNumber&sortDirection=asc&getOnlyCurrentPage=true"));
+        Assert.Equal(new[] { "Completed", "Terminated", "Completed" }, activities["activities"].Select(a => (string)a["status"]));
+        Assert.Equal("Completed", (string)JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/detail?hasDataset=true"))["status"]);
+        Assert.Contains("skip beta", await admin.GetStringAsync($"api/instances/{instanceId}/input"));
+        Assert.Contains("gamma,3,True", await admin.GetStringAsync($"api/instances/{instanceId}/output"));
+        Assert.Single(JArray.Parse(await admin.GetStringAsync("api/instances")));
+        var page = JObject.Parse(await admin.GetStringAsync("api/instances/get-pages?page=1&pageSize=10&sortField=name&sortDirection=asc&getOnlyCurrentPage=true"));
+        Assert.Equal(instanceId, (int)page.SelectToken("$..id"));
+        await fixture.Db(db => Assert.Equal("3", db.OutputVariables.Single(v => v.JobInstanceId == instanceId && v.Name == "Total").GetValue().ToString()));
+        Assert.Equal(HttpStatusCode.NotFound, (await admin.GetAsync("api/instances/9999/detail")).StatusCode);
+        await bot.Client.CloseConnection();
+    }
+}
