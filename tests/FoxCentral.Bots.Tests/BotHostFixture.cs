@@ -36,7 +36,9 @@ public class BotHostFixture : LicensedHostFixture
         // is enabled on connecting.
         hostBuilder.ConfigureAppConfiguration(c => c.AddInMemoryCollection(new Dictionary<string, string>
         {
-            ["RpaStartupConfiguration:ServiceUrl"] = "localhost"
+            ["RpaStartupConfiguration:ServiceUrl"] = "localhost",
+            // The status check asks the bots every second (not every 30).
+            ["BotStatusCheckSettings:MillisecondPeriod"] = "1000"
         }));
         hostBuilder.ConfigureWebHost(web => web.UseKestrel().ConfigureServices(services =>
             services.Configure<HttpSysOptions>(options =>

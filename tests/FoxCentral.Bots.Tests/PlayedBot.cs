@@ -13,15 +13,17 @@ namespace FoxCentral.Bots.Tests;
 public class PlayedBot
 {
     public ConcurrentQueue<string> Received { get; } = new();
+
+    /// <summary>The work messages received, in order (without the status checks).</summary>
+    public string[] Work => Received.Where(m => !m.StartsWith("Status")).ToArray();
     public PrePostTaskEventArgs PreTask { get; private set; }
     public FoxCentralClient Client { get; }
 
     public PlayedBot(FoxCentralClient client)
     {
         Client = client;
-        client.JobInstancePreTaskReceiver += (_, e) => Reply("PreTask", async () =>
+        client.JobInstancePreTaskReceiver += (_, e) => Reply(e, "PreTask", async () =>
         {
-            PreTask = e;
             await client.InvokeJobInstancePreTaskStarted(e.JobInstanceId);
             await client.InvokeJobInstancePreTaskCompleted(e.JobInstanceId);
         });
@@ -44,20 +46,44 @@ public class PlayedBot
         client.ContinuedReceiver += (_, _) => Received.Enqueue("Continue");
         client.CancelReceiver += (_, _) => Received.Enqueue("Cancel");
         client.RestartReceiver += (_, e) => Received.Enqueue("Restart " + e.NewRpaHostingUrl);
-        client.ResetBotReceiver += (_, _) => Reply("ResetBot", client.InvokeResetCompleted);
-        client.StatusUpdateRequestReceiver += (_, e) => Reply("StatusUpdateRequest", () =>
-            client.InvokeStatusUpdateEmitted(new BotStatusUpdate(e, Integration.Models.Constants.BotProcessingStatus.Idle)));
+        client.ResetBotReceiver += (_, _) => Reply("ResetBot", async () =>
+        {
+            await client.InvokeResetCompleted();
+            Received.Enqueue("ResetCompleted");
+        });
+        client.StatusUpdateRequestReceiver += (_, e) => Reply("StatusUpdateRequest", async () =>
+        {
+            await client.InvokeStatusUpdateEmitted(new BotStatusUpdate(e, Integration.Models.Constants.BotProcessingStatus.Idle));
+            Received.Enqueue("StatusUpdateEmitted");
+        });
     }
 
     /// <summary>When false, the bot takes its pre-task and stops there (to be paused or terminated).</summary>
     public bool Working { get; set; } = true;
 
+    private void Reply(PrePostTaskEventArgs preTask, string message, Func<Task> reply)
+    {
+        PreTask = preTask;
+        Reply(message, reply);
+    }
+
     private void Reply(string message, Func<Task> reply)
     {
+
         Received.Enqueue(message);
         if (Working || message is "ResetBot" or "StatusUpdateRequest")
         {
-            _ = Task.Run(reply);
+            _ = Task.Run(async () =>
+            {
+                try
+                {
+                    await reply();
+                }
+                catch (Exception e)
+                {
+                    Received.Enqueue($"{message} failed: {e.Message}");
+                }
+            });
         }
     }
 }
