@@ -1,4 +1,6 @@
+using System.Collections.Specialized;
 using System.Reflection;
+using Autofac;
 using FoxCentral.Domain;
 using FoxCentral.Host.Tests;
 using FoxCentral.Infrastructure.Common.Providers;
@@ -10,6 +12,11 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
 using OutsideServersStandIn;
+using Quartz;
+using Quartz.Impl;
+
+// The hosts share the process's statics (working directory, credential store folder, start settings).
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 namespace FoxCentral.Licensed.Tests;
 
@@ -51,7 +58,7 @@ public class LicensedHostFixture : RpaCentralHostFixture, IAsyncLifetime
     {
         var accessor = host.Services.GetRequiredService<IProductKeyMetadataAccessor>();
         typeof(ProductKeyMetadataManagerProvider).GetProperty("ProductKeyInformation", BindingFlags.Instance | BindingFlags.NonPublic)!
-            .SetValue(accessor, new ProductKeyMetadata { IsValid = true, EditionId = editionId });
+            .SetValue(accessor, new ProductKeyMetadata { IsValid = true, EditionId = editionId, Edition = new EditionMetadata { EditionId = editionId } });
     }
 
     protected override void ConfigureHost(IHostBuilder hostBuilder) =>
@@ -61,7 +68,12 @@ public class LicensedHostFixture : RpaCentralHostFixture, IAsyncLifetime
                 ["LicensingApiSettings:BaseAddress"] = ServersAddress
             }))
             // The background services wait out their period on stopping; the tests don't.
-            .ConfigureServices(s => s.Configure<HostOptions>(o => o.ShutdownTimeout = TimeSpan.FromSeconds(1)));
+            .ConfigureServices(s => s.Configure<HostOptions>(o => o.ShutdownTimeout = TimeSpan.FromSeconds(1)))
+            // A scheduler of its own per host, so that a second start (StartHostAsync) can run beside the first.
+            .ConfigureContainer<ContainerBuilder>(b => b.Register(_ => new StdSchedulerFactory(new NameValueCollection
+            {
+                ["quartz.scheduler.instanceName"] = "RpaCentral-" + Guid.NewGuid()
+            })).As<ISchedulerFactory>());
 
     async Task IAsyncLifetime.DisposeAsync()
     {

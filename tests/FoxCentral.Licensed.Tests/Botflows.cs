@@ -1,0 +1,78 @@
+using System.IO.Compression;
+using System.Net.Http.Headers;
+using System.Text;
+using Newtonsoft.Json.Linq;
+using Microsoft.Extensions.DependencyInjection;
+using NorroVex;
+
+namespace FoxCentral.Licensed.Tests;
+
+/// <summary>Botflow payloads as the designer sends them: the project JSON gzipped and base64 encoded under "Botflow".</summary>
+internal static class Botflows
+{
+    private static JObject Variable(string name, int dataType, object value, bool input, bool output) => new()
+    {
+        [CVar.mstr_mstrVariableName] = name,
+        [CVar.mstr_mvenmVariableDataType] = dataType,
+        [CVar.mstr_mobjVariableValue] = JToken.FromObject(value),
+        [CVar.mstr_mblnInputVariable] = input,
+        [CVar.mstr_mblnOutputVariable] = output,
+    };
+
+    /// <summary>One input (Customer, text), one output (Total, number) and the given extra top-level members.</summary>
+    public static JObject Payload(JObject extra = null)
+    {
+        var project = new JObject
+        {
+            ["Variables"] = new JArray(Variable("Customer", 1, "Acme", true, false), Variable("Total", 2, 0, false, true)),
+            ["TaskGroups"] = new JArray(new JObject { ["Tasks"] = new JArray(new JObject { ["Actions"] = new JArray(new JObject()) }) }),
+        };
+        var zipped = new MemoryStream();
+        using (var gzip = new GZipStream(zipped, CompressionMode.Compress))
+        {
+            gzip.Write(Encoding.UTF8.GetBytes(project.ToString()));
+        }
+        var payload = new JObject { ["Botflow"] = Convert.ToBase64String(zipped.ToArray()) };
+        if (extra != null) payload.Merge(extra);
+        return payload;
+    }
+
+    public static StringContent Json(object body) => new(body is string s ? s : Newtonsoft.Json.JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json");
+
+    /// <summary>Uploads a new botflow under a unique name and answers its id.</summary>
+    public static async Task<int> Upload(HttpClient client, string name, JObject payload = null)
+    {
+        var response = await client.PostAsync("/api/botflows/" + name, Json(payload ?? Payload()));
+        var body = await response.Content.ReadAsStringAsync();
+        Assert.True(response.IsSuccessStatusCode, $"{response.StatusCode}: {body}");
+        return (int)JObject.Parse(body)["botflowId"];
+    }
+
+    /// <summary>Creates a job-botflow, puts the botflow into its project (as the designer saves it) and answers both ids.</summary>
+    public static async Task<(int JobId, int ProjectId)> CreateJobBotflow(HttpClient client, string name, JObject payload = null, string version = "1.0")
+    {
+        var created = await client.PostAsync("/api/jobbotflows", Json(new { name, description = "made by a test" }));
+        var body = await created.Content.ReadAsStringAsync();
+        Assert.True(created.StatusCode == System.Net.HttpStatusCode.Created, $"{created.StatusCode}: {body}");
+        var jobId = (int)JObject.Parse(body)["id"];
+        var projectId = JObject.Parse(await client.GetStringAsync("/api/botflows"))["botflows"].Max(b => (int)b["botflowId"]);
+        var put = await client.PutAsync($"/api/botflows/{projectId}?strBotVersionNumber={version}&blnFirstSave=true", Json(payload ?? Payload()));
+        Assert.True(put.IsSuccessStatusCode, $"{put.StatusCode}: {await put.Content.ReadAsStringAsync()}");
+        return (jobId, projectId);
+    }
+
+    /// <summary>An enabled bot as the hub would have registered it (the bot side is another issue's); answers its id.</summary>
+    public static int AddEnabledBot(Microsoft.Extensions.Hosting.IHost host, string name)
+    {
+        using var scope = host.Services.CreateScope();
+        var db = scope.ServiceProvider.GetRequiredService<FoxCentral.Infrastructure.DAL.FoxCentralContext>();
+        var bot = new FoxCentral.Domain.Bot("botuser", name, "1.0.0", LicensedHostFixture.AdminUser, name, "RPADEV", FoxCentral.Domain.BotRoleType.Unattended)
+        {
+            AccessRequested = false,
+            Enabled = true
+        };
+        db.Bots.Add(bot);
+        db.SaveChanges();
+        return bot.Id;
+    }
+}
