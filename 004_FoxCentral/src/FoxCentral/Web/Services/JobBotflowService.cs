@@ -975,7 +975,8 @@ namespace FoxCentral.Web.Services
 
         public async Task RemoveSchedules()
         {
-            await this.dbContext.Database.ExecuteSqlRawAsync("TRUNCATE TABLE [Schedules]");
+            // On PostgreSQL its own form stands beside the T-SQL.
+            await this.dbContext.Database.ExecuteSqlRawAsync(this.dbContext.Database.IsNpgsql() ? "TRUNCATE TABLE \"Schedules\"" : "TRUNCATE TABLE [Schedules]");
         }
 
         public async Task UnpublishJobBotflowsAndEnsureOnlyOneBotAssigned(bool ensureOnlyOneBotAssigned)
