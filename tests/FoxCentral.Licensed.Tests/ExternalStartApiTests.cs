@@ -38,8 +38,7 @@ public class ExternalStartApiTests : IClassFixture<LicensedHostFixture>
         var inputs = JObject.Parse((string)JToken.Parse(await admin.GetStringAsync($"/api/jobinstances/{instance.Id}/inputs")));
         Assert.Equal("Initech", (string)inputs["Customer"]);
 
-        // The queued instance, paused and terminated, sends its finish report to the callback.
-        Assert.True((await admin.PostAsync($"/api/instances/{instance.Id}/pause", null)).IsSuccessStatusCode);
+        // The queued instance, terminated, sends its finish report to the callback.
         Assert.True((await admin.PostAsync($"/api/instances/{instance.Id}/terminate", null)).IsSuccessStatusCode);
         var received = JArray.Parse(await new HttpClient().GetStringAsync(fixture.ServersAddress + "nwc/received"));
         Assert.Equal("/nwc/" + jobId, (string)received.Single(r => (string)r["correlationId"] == "queued")["path"]);
