@@ -54,8 +54,8 @@ internal static class Botflows
         var created = await client.PostAsync("/api/jobbotflows", Json(new { name, description = "made by a test" }));
         var body = await created.Content.ReadAsStringAsync();
         Assert.True(created.StatusCode == System.Net.HttpStatusCode.Created, $"{created.StatusCode}: {body}");
-        var jobId = (int)JObject.Parse(body)["id"];
-        var projectId = JObject.Parse(await client.GetStringAsync("/api/botflows"))["botflows"].Max(b => (int)b["botflowId"]);
+        // The job-botflow names its botflow (project) as botflowContentId.
+        var (jobId, projectId) = ((int)JObject.Parse(body)["id"], (int)JObject.Parse(body)["botflowContentId"]);
         var put = await client.PutAsync($"/api/botflows/{projectId}?strBotVersionNumber={version}&blnFirstSave=true", Json(payload ?? Payload()));
         Assert.True(put.IsSuccessStatusCode, $"{put.StatusCode}: {await put.Content.ReadAsStringAsync()}");
         return (jobId, projectId);
@@ -74,5 +74,14 @@ internal static class Botflows
         db.Bots.Add(bot);
         db.SaveChanges();
         return bot.Id;
+    }
+
+    /// <summary>The project JSON inside a botflow payload as RPA Central answers it.</summary>
+    public static string Unzip(string payload)
+    {
+        var json = JToken.Parse(payload);
+        if (json.Type == JTokenType.String) json = JToken.Parse((string)json);
+        using var gzip = new GZipStream(new MemoryStream(Convert.FromBase64String((string)json["Botflow"])), CompressionMode.Decompress);
+        return new StreamReader(gzip).ReadToEnd();
     }
 }

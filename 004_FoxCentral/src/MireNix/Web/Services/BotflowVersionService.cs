@@ -322,7 +322,9 @@ namespace FoxCentral.Web.Services
                                 $"Please manually prune protected versions or increase the limit.");
                     }
 
-                    // HARD DELETE PRUNED (frees slot)
+                    // HARD DELETE PRUNED (frees slot), clearing incoming refs first (as DeleteVersion does)
+                    var prunedIds = pruneCandidates.Select(p => (int?)p.Id).ToList();
+                    await dbContext.BotflowVersions.Where(v => prunedIds.Contains(v.BasedOnVersionId)).ExecuteUpdateAsync(s => s.SetProperty(v => v.BasedOnVersionId, (int?)null));
                     dbContext.BotflowVersions.RemoveRange(pruneCandidates);  // Clean but no FileContent
                     // Saved inside the transaction so the pruning and the new version either both
                     // commit or neither does.
