@@ -69,4 +69,22 @@ public class BotflowVersionsTests : IClassFixture<LicensedHostFixture>
         Assert.Equal(HttpStatusCode.NotFound, (await admin.GetAsync("/api/botflow-versions/version/99999")).StatusCode);
         Assert.Equal(HttpStatusCode.NotFound, (await admin.PostAsync("/api/botflow-versions/restore/99999", null)).StatusCode);
     }
+
+    [Fact]
+    public async Task DeletingAJobBotflow_KeepsItsNewestFiveVersionsFlagged_AndRemovesTheRest()
+    {
+        var admin = fixture.CreateClient(LicensedHostFixture.AdminUser);
+        await Cap(admin, false);
+        var (jobId, projectId) = await Botflows.CreateJobBotflow(admin, "ManyVersions");
+        for (var i = 0; i < 6; i++)
+        {
+            Assert.Equal(HttpStatusCode.NoContent, (await SaveNewContent(admin, projectId, "v" + i)).StatusCode);
+        }
+        var oldest = (int)(await Versions(admin, jobId)).Last["id"];
+
+        Assert.Equal(HttpStatusCode.NoContent, (await admin.DeleteAsync($"/api/jobbotflows/{jobId}")).StatusCode);
+        Assert.Empty(await Versions(admin, jobId));
+        Assert.Equal(HttpStatusCode.NotFound, (await admin.GetAsync($"/api/botflow-versions/version/{oldest}")).StatusCode);
+        Assert.True((bool)JObject.Parse(await admin.GetStringAsync($"/api/botflow-versions/version/{oldest + 2}"))["isDeleted"]);
+    }
 }

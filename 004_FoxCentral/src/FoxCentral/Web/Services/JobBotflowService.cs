@@ -205,20 +205,26 @@ namespace FoxCentral.Web.Services
                         // 4) Null out BasedOnVersionId references before deleting those versions
                         if (toHardDelete.Count > 0)
                         {
+                            // PostgreSQL's forms beside the T-SQL: its own parameters, names quoted to keep their case.
+                            var isPostgreSql = dbContext.Database.IsNpgsql();
+                            Func<string, object, object> parameter = (name, value) => isPostgreSql ? new Npgsql.NpgsqlParameter(name, value) : new SqlParameter(name, value);
                             var updateParams = new List<object>
                             {
-                                new SqlParameter("@projectId", projectId)
+                                parameter("@projectId", projectId)
                             };
                             var exclusionClause = new StringBuilder();
                             // Build an exclusion to avoid nulling references to softIds
                             for (var i = 0; i < softIds.Count; i++)
                             {
                                 var paramName = $"@id{i}";
-                                updateParams.Add(new SqlParameter(paramName, softIds[i]));
-                                exclusionClause.Append($" AND Id <> {paramName}");
+                                updateParams.Add(parameter(paramName, softIds[i]));
+                                exclusionClause.Append(isPostgreSql ? $" AND \"Id\" <> {paramName}" : $" AND Id <> {paramName}");
                             }
 
-                            var updateSql = $@"
+                            var updateSql = isPostgreSql ? $@"
+                                UPDATE ""BotflowVersions"" SET ""BasedOnVersionId"" = NULL
+                                WHERE ""ProjectId"" = @projectId AND ""BasedOnVersionId"" IN (
+                                      SELECT ""Id"" FROM ""BotflowVersions"" WHERE ""ProjectId"" = @projectId {exclusionClause});" : $@"
                                 UPDATE dbo.BotflowVersions
                                 SET BasedOnVersionId = NULL
                                 WHERE ProjectId = @projectId
@@ -239,7 +245,7 @@ namespace FoxCentral.Web.Services
                                 .ToListAsync();
 
                             // 6) Delete those versions directly
-                            var sqlBV = $@"
+                            var sqlBV = isPostgreSql ? $@"DELETE FROM ""BotflowVersions"" WHERE ""ProjectId"" = @projectId {exclusionClause};" : $@"
                                 DELETE BV
                                 FROM dbo.BotflowVersions BV
                                 WHERE BV.ProjectId = @projectId
@@ -253,13 +259,12 @@ namespace FoxCentral.Web.Services
 
                                 for (int i = 0; i < deleteContentIds.Count; i++)
                                 {
-                                    var p = new SqlParameter($"@cid{i}", deleteContentIds[i]);
-                                    sqlParams.Add(p);
+                                    sqlParams.Add(parameter($"@cid{i}", deleteContentIds[i]));
                                     if (i > 0) placeholders.Append(", ");
-                                    placeholders.Append(p.ParameterName);
+                                    placeholders.Append($"@cid{i}");
                                 }
 
-                                var deleteFileContentSql = $@"
+                                var deleteFileContentSql = isPostgreSql ? $@"DELETE FROM ""FileContent"" WHERE ""Id"" IN ({placeholders});" : $@"
                                     DELETE FC
                                     FROM dbo.FileContent FC
                                     WHERE FC.Id IN ({placeholders});";
