@@ -24,9 +24,11 @@ public class JobBotflowsTests : IClassFixture<LicensedHostFixture>
                 ["FieldDefinitions"] = new JArray(new JObject { ["Name"] = "Id", ["Type"] = 3, ["Length"] = 10, ["Enabled"] = true, ["Added"] = false })
             }
         };
+        schema["Notes"] = string.Concat(Enumerable.Repeat("steps ", 400));
         var (id, _) = await Botflows.CreateJobBotflow(admin, "Payroll", Botflows.Payload(schema));
 
-        Assert.Contains(JArray.Parse(await admin.GetStringAsync("/api/jobbotflows")), j => (int)j["id"] == id);
+        // The list counts a botflow whose stored content is over 2000 bytes as having steps.
+        Assert.True((bool)JArray.Parse(await admin.GetStringAsync("/api/jobbotflows")).Single(j => (int)j["id"] == id)["hasSteps"]);
         Assert.Equal("Payroll", (string)JObject.Parse(await admin.GetStringAsync($"/api/jobbotflows/{id}"))["name"]);
         Assert.Equal(HttpStatusCode.NoContent, await Put(admin, "/api/jobbotflows/update-name", new { id, name = "Payroll monthly" }));
         Assert.Equal(HttpStatusCode.NoContent, await Put(admin, "/api/jobbotflows/update-description", new { id, description = "pays" }));

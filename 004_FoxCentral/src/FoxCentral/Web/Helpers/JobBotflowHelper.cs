@@ -469,6 +469,12 @@ public class JobBotflowHelper : BaseContextFactory, IJobBotflowHelper
     {
         try
         {
+            // PostgreSQL's form beside the T-SQL, on the context's own database.
+            if (this.dbContext.Database.IsNpgsql())
+            {
+                return this.dbContext.FileContent.Where(f => f.Id == contentId).Select(f => (long?)f.Bytes.Length).FirstOrDefault() ?? -1;
+            }
+
             using (var connection = new SqlConnection(Configuration.GetConnectionString("FoxCentralDb")))
             {
                 var command = new SqlCommand();
