@@ -1,0 +1,134 @@
+using System.Net;
+using System.Net.Http.Headers;
+using System.Net.Sockets;
+using System.Reflection;
+using System.Security.Cryptography;
+using System.Security.Cryptography.X509Certificates;
+using System.Text;
+using EditionMetadata = FoxCentral.Domain.EditionMetadata;
+using ProductKeyMetadata = FoxCentral.Domain.ProductKeyMetadata;
+using FoxCentral.Infrastructure.Common.Providers;
+using FoxCentral.Infrastructure.Providers;
+using FoxCentral.Licensed.Tests;
+using Microsoft.AspNetCore.Builder;
+using Microsoft.AspNetCore.Hosting;
+using Microsoft.AspNetCore.Server.HttpSys;
+using Microsoft.Extensions.Configuration;
+using Microsoft.Extensions.DependencyInjection;
+using Microsoft.Extensions.Hosting;
+
+namespace FoxCentral.Certificates.Tests;
+
+/// <summary>
+/// The licensed host served by Kestrel on a free 127.0.0.1 port (the bot client needs a real
+/// connection), its ServiceManagerExecutablePath pointed at the service manager (008) built into
+/// ServiceManager/ beside the tests, and the Windows stand-ins (cmd.exe/netsh on PATH, the service,
+/// the registry) kept in one run folder. The test's certificate is in the current user's store and
+/// is the one trusted root of the service manager's verify step (SSL_CERT_FILE). RPA Central's
+/// folder (the tests' own) holds the sharedServiceSettings.xml that the service manager rewrites;
+/// the shipped one is put back before and after.
+/// </summary>
+public class CertificatesFixture : LicensedHostFixture, IDisposable
+{
+    public const string RegistryKey = @"Software\WOW6432Node\MireNix\RPA Central";
+    private const string Subject = "CN=FoxCentral.Certificates.Tests";
+
+    public CertificatesFixture()
+    {
+        RestoreSettings();
+        RunFolder = Directory.CreateTempSubdirectory("rpac-certificates").FullName;
+        Environment.SetEnvironmentVariable("PATH", Path.Combine(AppContext.BaseDirectory, "WindowsCommands") + ":" + Environment.GetEnvironmentVariable("PATH"));
+        Environment.SetEnvironmentVariable("RPA_SERVICES_DIR", RunFolder);
+        Environment.SetEnvironmentVariable("RPA_NETSH_DIR", RunFolder);
+        File.WriteAllText(Path.Combine(RunFolder, "RPACentral.json"), "{\"Status\":\"Running\"}");
+
+        using var key = RSA.Create(2048);
+        var request = new CertificateRequest(Subject, key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1);
+        var names = new SubjectAlternativeNameBuilder();
+        names.AddIpAddress(IPAddress.Loopback);
+        request.CertificateExtensions.Add(names.Build());
+        request.CertificateExtensions.Add(new X509BasicConstraintsExtension(true, false, 0, true));
+        request.CertificateExtensions.Add(new X509EnhancedKeyUsageExtension(new OidCollection { new Oid("1.3.6.1.5.5.7.3.1") }, false));
+        Certificate = request.CreateSelfSigned(DateTimeOffset.UtcNow.AddDays(-1), DateTimeOffset.UtcNow.AddDays(1));
+        var pem = Path.Combine(RunFolder, "trusted.pem");
+        File.WriteAllText(pem, Certificate.ExportCertificatePem());
+        Environment.SetEnvironmentVariable("SSL_CERT_FILE", pem);
+        using var store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
+        store.Open(OpenFlags.ReadWrite);
+        store.RemoveRange(store.Certificates.Find(X509FindType.FindBySubjectDistinguishedName, Subject, false));
+        store.Add(Certificate);
+    }
+
+    public string Url { get; } = $"http://127.0.0.1:{FreePort()}/";
+
+    /// <summary>Holds the service stand-in's state file, the netsh bindings and the trusted certificate.</summary>
+    public string RunFolder { get; }
+
+    public X509Certificate2 Certificate { get; }
+
+    public static string SettingsFile => Path.Combine(AppContext.BaseDirectory, "sharedServiceSettings.xml");
+
+    private static void RestoreSettings() => File.Copy(Path.Combine(AppContext.BaseDirectory, "Shipped", "sharedServiceSettings.xml"), SettingsFile, true);
+
+    protected override void ConfigureHost(IHostBuilder hostBuilder)
+    {
+        base.ConfigureHost(hostBuilder);
+        hostBuilder.ConfigureAppConfiguration(c => c.AddInMemoryCollection(new Dictionary<string, string>
+        {
+            ["ServiceManagerExecutablePath"] = Path.Combine(AppContext.BaseDirectory, "ServiceManager", "MireNix.ServiceManager")
+        }));
+        hostBuilder.ConfigureWebHost(web => web.UseKestrel().ConfigureServices(services =>
+            services.Configure<HttpSysOptions>(options =>
+            {
+                options.UrlPrefixes.Clear();
+                options.UrlPrefixes.Add(Url);
+            })));
+    }
+
+    /// <summary>
+    /// The licence the licence server would have given (Enterprise, with its edition), set by the
+    /// test's own code on the host's metadata singleton: a connecting bot's check reads the edition.
+    /// </summary>
+    public void SetEditionLicence()
+    {
+        var accessor = Host.Services.GetRequiredService<IProductKeyMetadataAccessor>();
+        typeof(ProductKeyMetadataManagerProvider).GetProperty("ProductKeyInformation", BindingFlags.Instance | BindingFlags.NonPublic)!
+            .SetValue(accessor, new ProductKeyMetadata { IsValid = true, EditionId = 300, Edition = new EditionMetadata { EditionId = 300 } });
+    }
+
+    public HttpClient Client()
+    {
+        var client = new HttpClient { BaseAddress = new Uri(Url) };
+        client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(AdminUser + ":unchecked")));
+        return client;
+    }
+
+    /// <summary>RPA Central as it answers at its new address after the restart: GET /api/ping over https.</summary>
+    public async Task<WebApplication> StartPingTarget(int port, Action pinged)
+    {
+        var builder = WebApplication.CreateSlimBuilder();
+        builder.WebHost.ConfigureKestrel(k => k.Listen(IPAddress.Loopback, port, o => o.UseHttps(Certificate)));
+        var app = builder.Build();
+        app.MapGet("/api/ping", () => { pinged(); return "pong"; });
+        await app.StartAsync();
+        return app;
+    }
+
+    public static int FreePort()
+    {
+        var listener = new TcpListener(IPAddress.Loopback, 0);
+        listener.Start();
+        var port = ((IPEndPoint)listener.LocalEndpoint).Port;
+        listener.Stop();
+        return port;
+    }
+
+    public void Dispose()
+    {
+        using var store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
+        store.Open(OpenFlags.ReadWrite);
+        store.Remove(Certificate);
+        RestoreSettings();
+        Directory.Delete(RunFolder, true);
+    }
+}
