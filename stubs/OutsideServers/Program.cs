@@ -63,8 +63,9 @@ namespace OutsideServersStandIn
 
             app.MapGet("/licence/received", () => Results.Json(licence.ToArray()));
 
-            // Everything else is the licence API, which refuses.
-            app.MapFallback(async (HttpRequest request) =>
+            // Everything else is the licence API, which refuses (also paths ending like a file name,
+            // e.g. the version map's ".../RPAC/1.0.0").
+            app.MapFallback("{**path}", async (HttpRequest request) =>
             {
                 var status = StatusCodes.Status403Forbidden;
                 string productKey = null;

@@ -58,5 +58,9 @@ public class BotConnectionTests : IClassFixture<BotHostFixture>
         Assert.Equal(HttpStatusCode.OK, (await client.PutAsync($"api/bots/{id}/enable?enabled=false", null)).StatusCode);
         Assert.Equal(HttpStatusCode.OK, (await client.DeleteAsync($"api/bots/{id}")).StatusCode);
         Assert.Empty(JArray.Parse(await client.GetStringAsync("api/bots")));
+        // The licence server was told of each change and refused; the changes stand.
+        var refused = JArray.Parse(await new HttpClient().GetStringAsync(fixture.ServersAddress + "licence/received"));
+        Assert.All(new[] { "/api/botrole/addbot", "/api/botrole/botname", "/api/botrole/removebot" },
+            path => Assert.Contains(refused, r => ((string)r["path"]).StartsWith(path) && (int)r["status"] == 403));
     }
 }
