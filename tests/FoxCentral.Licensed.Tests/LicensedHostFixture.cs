@@ -5,6 +5,7 @@ using FoxCentral.Domain;
 using FoxCentral.Host.Tests;
 using FoxCentral.Infrastructure.Common.Providers;
 using FoxCentral.Infrastructure.Providers;
+using FoxCentral.Web;
 using Microsoft.AspNetCore.Builder;
 using Microsoft.AspNetCore.Hosting.Server;
 using Microsoft.AspNetCore.Hosting.Server.Features;
@@ -68,12 +69,17 @@ public class LicensedHostFixture : RpaCentralHostFixture, IAsyncLifetime
                 ["LicensingApiSettings:BaseAddress"] = ServersAddress
             }))
             // The background services wait out their period on stopping; the tests don't.
-            .ConfigureServices(s => s.Configure<HostOptions>(o => o.ShutdownTimeout = TimeSpan.FromSeconds(1)))
-            // A scheduler of its own per host, so that a second start (StartHostAsync) can run beside the first.
-            .ConfigureContainer<ContainerBuilder>(b => b.Register(_ => new StdSchedulerFactory(new NameValueCollection
+            .ConfigureServices(s => s.Configure<HostOptions>(o => o.ShutdownTimeout = TimeSpan.FromSeconds(1)));
+
+    static LicensedHostFixture() =>
+        // Through Startup's hook for tests (its registrations come last): a scheduler of its own
+        // per host, so that a second start (StartHostAsync) can run beside the first.
+        typeof(Startup).GetField("IntegrationTestOverrides", BindingFlags.NonPublic | BindingFlags.Static)!.SetValue(null,
+            new Action<ContainerBuilder>(b =>
             {
-                ["quartz.scheduler.instanceName"] = "RpaCentral-" + Guid.NewGuid()
-            })).As<ISchedulerFactory>());
+                var name = "RpaCentral-" + Guid.NewGuid();
+                b.Register(_ => new StdSchedulerFactory(new NameValueCollection { ["quartz.scheduler.instanceName"] = name })).As<ISchedulerFactory>();
+            }));
 
     async Task IAsyncLifetime.DisposeAsync()
     {

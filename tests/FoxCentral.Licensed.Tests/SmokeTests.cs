@@ -15,4 +15,14 @@ public class SmokeTests : IClassFixture<LicensedHostFixture>
 
         Assert.Equal(HttpStatusCode.OK, response.StatusCode);
     }
+
+    [Fact]
+    public async Task WithoutTheTestsLicenceState_TheLicenceServersRefusalStandsInTheWay()
+    {
+        // A later start on the same keys and database, whose metadata the test doesn't set: the
+        // check asks the licence stand-in, which refuses.
+        var unlicensed = await fixture.StartHostAsync();
+
+        Assert.Equal(527, (int)(await fixture.CreateClient(LicensedHostFixture.AdminUser, unlicensed).GetAsync("/api/botflows")).StatusCode);
+    }
 }
