@@ -14,6 +14,7 @@ public class SmokeTests : IClassFixture<LicensedHostFixture>
         var response = await fixture.CreateClient(LicensedHostFixture.AdminUser).GetAsync("/api/botflows");
 
         Assert.Equal(HttpStatusCode.OK, response.StatusCode);
+        Assert.Equal("Healthy", await fixture.CreateClient(LicensedHostFixture.AdminUser).GetStringAsync("/health"));
     }
 
     [Fact]
