@@ -7,7 +7,11 @@ using FoxCentral.Infrastructure.DAL;
 using FoxCentral.Integration.Clients;
 using FoxCentral.Integration.Models;
 using Microsoft.Extensions.DependencyInjection;
+using FoxCentral.Infrastructure.Services.ProtectionCertificates;
+using FoxCentral.Web.SystemJobs.Certificates;
 using Newtonsoft.Json.Linq;
+using Quartz;
+using JsonNode = System.Text.Json.Nodes.JsonNode;
 
 namespace FoxCentral.Certificates.Tests;
 
@@ -86,5 +90,29 @@ public class CertificatesControllerTests : IClassFixture<CertificatesFixture>
         Assert.Contains($"<HttpsCertificateThumbprint>{thumbprint}</HttpsCertificateThumbprint>", xml);
         Assert.Equal(port.ToString(), new FileRegistryWrapper().GetStringKeyValue(CertificatesFixture.RegistryKey, "port"));
         Assert.Contains($"sslcert ipport=127.0.0.1:{port} certhash={thumbprint}", File.ReadAllText(Path.Combine(fixture.RunFolder, "httpbindings.txt")));
+        await bot.CloseConnection();
+    }
+
+    [Fact]
+    public async Task ManagedCertificateChange_RestartsTheServiceThroughTheServiceManager()
+    {
+        var service = Path.Combine(fixture.RunFolder, "RPACentral.json");
+        File.WriteAllText(service, "{\"Status\":\"Running\",\"StartCommand\":\"sleep 30\"}");
+        fixture.Host.Services.GetRequiredService<IProtectionCertificateManagementService>().RecordCurrentCertificate(fixture.Certificate);
+
+        var scheduler = await fixture.Host.Services.GetRequiredService<ISchedulerFactory>().GetScheduler();
+        await scheduler.TriggerJob(new JobKey(typeof(ManagedCertificateUpdateJob).FullName!));
+
+        // The service stand-in runs the start command only for a stopped service: a process means it was stopped first.
+        int? started = null;
+        for (var i = 0; i < 300 && started == null; i++)
+        {
+            await Task.Delay(100);
+            try { started = (int?)JsonNode.Parse(File.ReadAllText(service))["ProcessId"]; } catch (System.Text.Json.JsonException) { }
+        }
+        Assert.NotNull(started);
+        System.Diagnostics.Process.GetProcessById(started.Value).Kill();
+        Assert.Equal("Running", (string)JsonNode.Parse(File.ReadAllText(service))["Status"]);
+        File.WriteAllText(service, "{\"Status\":\"Running\"}");
     }
 }

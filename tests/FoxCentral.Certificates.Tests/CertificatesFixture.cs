@@ -9,7 +9,11 @@ using EditionMetadata = FoxCentral.Domain.EditionMetadata;
 using ProductKeyMetadata = FoxCentral.Domain.ProductKeyMetadata;
 using FoxCentral.Infrastructure.Common.Providers;
 using FoxCentral.Infrastructure.Providers;
+using FoxCentral.Infrastructure.Repositories.ProtectionCertificate;
 using FoxCentral.Licensed.Tests;
+using FoxCentral.Web;
+using Autofac;
+using ProtectionCertificates = FoxCentral.Infrastructure.Models.ProtectionCertificates;
 using Microsoft.AspNetCore.Builder;
 using Microsoft.AspNetCore.Hosting;
 using Microsoft.AspNetCore.Server.HttpSys;
@@ -31,7 +35,8 @@ namespace FoxCentral.Certificates.Tests;
 public class CertificatesFixture : LicensedHostFixture, IDisposable
 {
     public const string RegistryKey = @"Software\WOW6432Node\MireNix\RPA Central";
-    private const string Subject = "CN=FoxCentral.Certificates.Tests";
+    // Named after this machine, whose name the listing resolves locally.
+    private static readonly string Subject = $"CN={Environment.MachineName}, O=FoxCentral.Certificates.Tests";
 
     public CertificatesFixture()
     {
@@ -57,6 +62,21 @@ public class CertificatesFixture : LicensedHostFixture, IDisposable
         store.Open(OpenFlags.ReadWrite);
         store.RemoveRange(store.Certificates.Find(X509FindType.FindBySubjectDistinguishedName, Subject, false));
         store.Add(Certificate);
+
+        // Startup's hook for tests, after the fixtures' own: the licence server's managed
+        // certificate, supplied by the test's own code.
+        var overrides = typeof(Startup).GetField("IntegrationTestOverrides", BindingFlags.NonPublic | BindingFlags.Static)!;
+        overrides.SetValue(null, (Action<ContainerBuilder>)overrides.GetValue(null) + (b => b.RegisterType<ManagedCertificates>().As<IRemoteKeyProtectionCertificateRepository>()));
+    }
+
+    /// <summary>The managed certificates the licence server would give: a new key protection certificate.</summary>
+    private sealed class ManagedCertificates : IRemoteKeyProtectionCertificateRepository
+    {
+        private static readonly X509Certificate2 Managed = new CertificateRequest("CN=Managed", RSA.Create(2048), HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
+            .CreateSelfSigned(DateTimeOffset.UtcNow.AddDays(-1), DateTimeOffset.UtcNow.AddDays(1));
+
+        public Task<ProtectionCertificates> GetCertificates() =>
+            Task.FromResult(new ProtectionCertificates { KeyProtectCertificate = Managed, KeyUnprotectCertificates = new List<X509Certificate2>() });
     }
 
     public string Url { get; } = $"http://127.0.0.1:{FreePort()}/";
