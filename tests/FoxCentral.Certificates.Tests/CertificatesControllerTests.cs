@@ -69,8 +69,8 @@ public class CertificatesControllerTests : IClassFixture<CertificatesFixture>
         taken.Stop();
         Assert.Equal("\"Port is invalid or has been used.\"", await inUse.Content.ReadAsStringAsync());
 
-        fixture.SetEditionLicence();
-        var bot = new FoxCentralClient(fixture.Url, Environment.MachineName, "18.1.0", "Bot1");
+        fixture.SetFullLicence();
+        var bot = fixture.NewBot();
         var restart = new TaskCompletionSource<RestartEventArgs>(TaskCreationOptions.RunContinuationsAsynchronously);
         bot.RestartReceiver += (_, e) => restart.TrySetResult(e);
         await bot.StartConnection();

@@ -1,38 +1,29 @@
 using System.Net;
-using System.Net.Http.Headers;
 using System.Net.Sockets;
 using System.Reflection;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
-using System.Text;
-using EditionMetadata = FoxCentral.Domain.EditionMetadata;
-using ProductKeyMetadata = FoxCentral.Domain.ProductKeyMetadata;
-using FoxCentral.Infrastructure.Common.Providers;
-using FoxCentral.Infrastructure.Providers;
 using FoxCentral.Infrastructure.Repositories.ProtectionCertificate;
-using FoxCentral.Licensed.Tests;
+using FoxCentral.Bots.Tests;
 using FoxCentral.Web;
 using Autofac;
 using ProtectionCertificates = FoxCentral.Infrastructure.Models.ProtectionCertificates;
 using Microsoft.AspNetCore.Builder;
 using Microsoft.AspNetCore.Hosting;
-using Microsoft.AspNetCore.Server.HttpSys;
 using Microsoft.Extensions.Configuration;
-using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
 
 namespace FoxCentral.Certificates.Tests;
 
 /// <summary>
-/// The licensed host served by Kestrel on a free 127.0.0.1 port (the bot client needs a real
-/// connection), its ServiceManagerExecutablePath pointed at the service manager (008) built into
-/// ServiceManager/ beside the tests, and the Windows stand-ins (cmd.exe/netsh on PATH, the service,
+/// The licensed host served by Kestrel (issue 8's bot host), its ServiceManagerExecutablePath
+/// pointed at the service manager (008) built into ServiceManager/ beside the tests, and the Windows stand-ins (cmd.exe/netsh on PATH, the service,
 /// the registry) kept in one run folder. The test's certificate is in the current user's store and
 /// is the one trusted root of the service manager's verify step (SSL_CERT_FILE). RPA Central's
 /// folder (the tests' own) holds the sharedServiceSettings.xml that the service manager rewrites;
 /// the shipped one is put back before and after.
 /// </summary>
-public class CertificatesFixture : LicensedHostFixture, IDisposable
+public class CertificatesFixture : BotHostFixture, IDisposable
 {
     public const string RegistryKey = @"Software\WOW6432Node\MireNix\RPA Central";
     // Named after this machine, whose name the listing resolves locally.
@@ -79,8 +70,6 @@ public class CertificatesFixture : LicensedHostFixture, IDisposable
             Task.FromResult(new ProtectionCertificates { KeyProtectCertificate = Managed, KeyUnprotectCertificates = new List<X509Certificate2>() });
     }
 
-    public string Url { get; } = $"http://127.0.0.1:{FreePort()}/";
-
     /// <summary>Holds the service stand-in's state file, the netsh bindings and the trusted certificate.</summary>
     public string RunFolder { get; }
 
@@ -97,30 +86,6 @@ public class CertificatesFixture : LicensedHostFixture, IDisposable
         {
             ["ServiceManagerExecutablePath"] = Path.Combine(AppContext.BaseDirectory, "ServiceManager", "MireNix.ServiceManager")
         }));
-        hostBuilder.ConfigureWebHost(web => web.UseKestrel().ConfigureServices(services =>
-            services.Configure<HttpSysOptions>(options =>
-            {
-                options.UrlPrefixes.Clear();
-                options.UrlPrefixes.Add(Url);
-            })));
-    }
-
-    /// <summary>
-    /// The licence the licence server would have given (Enterprise, with its edition), set by the
-    /// test's own code on the host's metadata singleton: a connecting bot's check reads the edition.
-    /// </summary>
-    public void SetEditionLicence()
-    {
-        var accessor = Host.Services.GetRequiredService<IProductKeyMetadataAccessor>();
-        typeof(ProductKeyMetadataManagerProvider).GetProperty("ProductKeyInformation", BindingFlags.Instance | BindingFlags.NonPublic)!
-            .SetValue(accessor, new ProductKeyMetadata { IsValid = true, EditionId = 300, Edition = new EditionMetadata { EditionId = 300 } });
-    }
-
-    public HttpClient Client()
-    {
-        var client = new HttpClient { BaseAddress = new Uri(Url) };
-        client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(AdminUser + ":unchecked")));
-        return client;
     }
 
     /// <summary>RPA Central as it answers at its new address after the restart: GET /api/ping over https.</summary>
