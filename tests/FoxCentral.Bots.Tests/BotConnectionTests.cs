@@ -40,6 +40,10 @@ public class BotConnectionTests : IClassFixture<BotHostFixture>
         }));
 
         Assert.Equal(HttpStatusCode.OK, (await client.PutAsync($"api/bots/{id}/enable?enabled=false", null)).StatusCode);
+        // A disabled bot connecting again is let in and stays disabled.
+        var disabled = await fixture.ConnectBot();
+        Assert.Equal("Disabled", (string)(await fixture.Bots())[0]["status"]);
+        await disabled.CloseConnection();
         Assert.Equal(HttpStatusCode.OK, (await client.PutAsJsonAsync("api/bots", new { id, name = "Renamed", enabledFlag = true })).StatusCode);
         Assert.Equal(HttpStatusCode.OK, (await client.PutAsJsonAsync("api/bots/Botrole", new { id, botRole = 1 })).StatusCode);
         Assert.Equal(HttpStatusCode.BadRequest, (await client.PutAsJsonAsync("api/bots/Botrole", new { id, botRole = 2 })).StatusCode);

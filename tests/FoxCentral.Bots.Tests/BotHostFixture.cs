@@ -38,7 +38,9 @@ public class BotHostFixture : LicensedHostFixture
         {
             ["RpaStartupConfiguration:ServiceUrl"] = "localhost",
             // The status check asks the bots every second (not every 30).
-            ["BotStatusCheckSettings:MillisecondPeriod"] = "1000"
+            ["BotStatusCheckSettings:MillisecondPeriod"] = "1000",
+            // A failed NWC callback is retried after a second (not a minute).
+            ["NwcCallbackRetrySettings:MillisecondPeriod"] = "1000"
         }));
         hostBuilder.ConfigureWebHost(web => web.UseKestrel().ConfigureServices(services =>
             services.Configure<HttpSysOptions>(options =>

@@ -19,13 +19,16 @@ internal static class JobBotflows
     }
 
     /// <summary>Input Customer, output Total; with dataset rows, a one-column (Name) CSV dataset.</summary>
-    public static async Task<int> CreatePublished(HttpClient client, string name, int[] botIds, params string[] datasetRows)
+    public static Task<int> CreatePublished(HttpClient client, string name, int[] botIds, params string[] datasetRows) =>
+        CreatePublished(client, name, botIds, true, datasetRows);
+
+    public static async Task<int> CreatePublished(HttpClient client, string name, int[] botIds, bool withInput, params string[] datasetRows)
     {
         var job = await Read(await client.PostAsync("api/jobbotflows", Json(new JObject { ["name"] = name })));
         var jobId = (int)job["id"];
         var project = new JObject
         {
-            ["Variables"] = new JArray(Variable("Customer", 1, "Acme", true, false), Variable("Total", 2, 0, false, true)),
+            ["Variables"] = new JArray(Variable("Customer", 1, "Acme", withInput, false), Variable("Total", 2, 0, false, true)),
             ["TaskGroups"] = new JArray(new JObject { ["Tasks"] = new JArray(new JObject { ["Actions"] = new JArray(new JObject()) }) })
         };
         var zipped = new MemoryStream();
