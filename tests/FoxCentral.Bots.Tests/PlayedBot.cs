@@ -1,6 +1,7 @@
 using System.Collections.Concurrent;
 using FoxCentral.Integration.Clients;
 using FoxCentral.Integration.Models;
+using FoxCentral.Integration.Models.Constants;
 using NorroVex;
 
 namespace FoxCentral.Bots.Tests;
@@ -19,6 +20,9 @@ public class PlayedBot
     public PrePostTaskEventArgs PreTask { get; private set; }
     public FoxCentralClient Client { get; }
 
+    /// <summary>What the bot reports to a status check: the stage it is in.</summary>
+    private volatile BotProcessingStatus status = BotProcessingStatus.Idle;
+
     public PlayedBot(FoxCentralClient client)
     {
         Client = client;
@@ -30,8 +34,13 @@ public class PlayedBot
         client.WorkItemReceiver += (_, e) => Reply("WorkItem", async () =>
         {
             var value = string.Join(",", e.DataRow?.Select(r => r?.Value?.Value) ?? Array.Empty<object>());
+            status = BotProcessingStatus.Working;
             await client.InvokeWorkItemStarted(e.WorkItemId);
-            if (value.Contains("error")) await client.InvokeWorkItemErrored(e.WorkItemId, "failed on " + value, e.DataRow);
+            if (value.Contains("error"))
+            {
+                status = BotProcessingStatus.Error;
+                await client.InvokeWorkItemErrored(e.WorkItemId, "failed on " + value, e.DataRow);
+            }
             else if (value.Contains("skip")) await client.InvokeWorkItemSkipped(e.WorkItemId, e.DataRow);
             else await client.InvokeWorkItemCompleted(e.WorkItemId, e.DataRow);
         });
@@ -39,8 +48,10 @@ public class PlayedBot
         {
             var total = new CVar { Name = "Total", OutputVariable = true };
             total.SetValue(3, CVar.genmVariableDataType.Lng);
+            status = BotProcessingStatus.PostTask;
             await client.InvokeJobInstancePostTaskStarted(e.JobInstanceId);
             await client.InvokeJobInstancePostTaskCompleted(e.JobInstanceId, new List<CVar> { total });
+            status = BotProcessingStatus.Idle;
         });
         client.PausedReceiver += (_, _) => Received.Enqueue("Pause");
         client.ContinuedReceiver += (_, _) => Received.Enqueue("Continue");
@@ -48,12 +59,13 @@ public class PlayedBot
         client.RestartReceiver += (_, e) => Received.Enqueue("Restart " + e.NewRpaHostingUrl);
         client.ResetBotReceiver += (_, _) => Reply("ResetBot", async () =>
         {
+            status = BotProcessingStatus.Idle;
             await client.InvokeResetCompleted();
             Received.Enqueue("ResetCompleted");
         });
         client.StatusUpdateRequestReceiver += (_, e) => Reply("StatusUpdateRequest", async () =>
         {
-            await client.InvokeStatusUpdateEmitted(new BotStatusUpdate(e, Integration.Models.Constants.BotProcessingStatus.Idle));
+            await client.InvokeStatusUpdateEmitted(new BotStatusUpdate(e, status, PreTask?.JobInstanceId ?? 0));
             Received.Enqueue("StatusUpdateEmitted");
         });
     }
@@ -64,6 +76,7 @@ public class PlayedBot
     private void Reply(PrePostTaskEventArgs preTask, string message, Func<Task> reply)
     {
         PreTask = preTask;
+        status = BotProcessingStatus.PreTask;
         Reply(message, reply);
     }
 
