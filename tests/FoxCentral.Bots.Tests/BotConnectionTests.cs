@@ -1,6 +1,8 @@
 using System.Net;
 using System.Net.Http.Json;
 using FoxCentral.Domain;
+using FoxCentral.Web.SignalR;
+using Microsoft.Extensions.DependencyInjection;
 using Newtonsoft.Json.Linq;
 
 namespace FoxCentral.Bots.Tests;
@@ -66,5 +68,14 @@ public class BotConnectionTests : IClassFixture<BotHostFixture>
         var refused = JArray.Parse(await new HttpClient().GetStringAsync(fixture.ServersAddress + "licence/received"));
         Assert.All(new[] { "/api/botrole/addbot", "/api/botrole/botname", "/api/botrole/removebot" },
             path => Assert.Contains(refused, r => ((string)r["path"]).StartsWith(path) && (int)r["status"] == 403));
+
+        // A bot below the minimum version (Foxtrot without an assembly version says 0.0.0.0) is
+        // registered but given no connection.
+        var old = await fixture.ConnectBot("0.0.0.0");
+        await BotHostFixture.Until(async () => (await fixture.Bots()).Count == 1);
+        var upgrade = (await fixture.Bots())[0];
+        Assert.Equal("Upgrade bot", (string)upgrade["status"]);
+        Assert.DoesNotContain((int)upgrade["id"], fixture.Host.Services.GetRequiredService<IBotConnectionLookupService>().GetConnectedBotIds());
+        await old.CloseConnection();
     }
 }
