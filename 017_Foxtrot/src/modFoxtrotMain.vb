@@ -83,8 +83,12 @@ Public Module modFoxtrotMain
     blnComplete = mobjRun.RunRecord(objRecord.FieldValueDictionary)
   End Sub
 
+  ''' <summary>
+  ''' Finishes the record a pause held; one already reported completed (PROCESSED set) is not
+  ''' completed again.
+  ''' </summary>
   Private Sub ResumeWorkItem(ByRef objRecord As FOXTechRPABot.CRecord, ByRef blnComplete As Boolean)
-    blnComplete = mobjRun.RunRecord(objRecord.FieldValueDictionary)
+    blnComplete = Not objRecord.FieldValueDictionary.ContainsKey(FOXTechRPABot.CRecord.mstrPROCESSED) AndAlso mobjRun.RunRecord(objRecord.FieldValueDictionary)
   End Sub
 
   ''' <summary>
