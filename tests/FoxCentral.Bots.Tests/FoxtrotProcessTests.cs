@@ -31,6 +31,9 @@ public class BotProgramsFixture : BotHostFixture
         // Queued runs are taken up every half second (not five).
         hostBuilder.ConfigureAppConfiguration(c => c.AddInMemoryCollection(new Dictionary<string, string> { ["BotMinimumCompatibleVersion:BotVersion"] = "0.0.0.0", ["JobInstantiatorSettings:MillisecondPeriod"] = "500" }));
         hostBuilder.ConfigureLogging(l => l.AddProvider(new QueueLogger(Log)));
+        // Under Mono the bots poll (long polling): a bot whose program a test ended is gone 2 s
+        // after its last poll (not 15).
+        hostBuilder.ConfigureServices(s => s.Configure<Microsoft.AspNetCore.Http.Connections.ConnectionOptions>(o => o.DisconnectTimeout = TimeSpan.FromSeconds(2)));
         if (nextUrl != null)
         {
             var url = nextUrl;
@@ -96,28 +99,32 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
             db.FoxCentralUsers.Add(new FoxCentralUser { UserName = BotHostFixture.BotUser, FirstName = "Bot", LastName = "Account", Enabled = true, Role = UserRole.Administrator });
     });
 
-    /// <summary>Foxtrot as RPAStarter starts it, for session 1, once it shows in /api/bots; answers its bot id.</summary>
+    /// <summary>Foxtrot as RPAStarter starts it, for session 1, once it has connected; answers its bot id.</summary>
     private async Task<int> StartFoxtrot()
     {
         await EnableBotUser();
         WriteSessionControl(fixture.Url);
-        Start(Program("Foxtrot", "017_Foxtrot/src"), "/BOT", "/SERVER", Environment.MachineName, "/SESSIONID", "1");
-        return await ConnectedBot();
+        return await ConnectedBot(() => Start(Program("Foxtrot", "017_Foxtrot/src"), "/BOT", "/SERVER", Environment.MachineName, "/SESSIONID", "1"));
     }
+
+    private bool Connected(IHost host = null) =>
+        (host ?? fixture.Host).Services.GetRequiredService<IBotConnectionLookupService>().BotConnected(BotHostFixture.BotUser, Environment.MachineName);
+
+    private int Connections() => fixture.Log.Count(l => l.Contains("Connection established with bot"));
 
     [Fact]
     public async Task Foxtrot_Connects_RunsAJob_AnswersResetAndStatus_AndMovesOnRestart()
     {
         var botId = await StartFoxtrot();
         var jobId = await JobBotflows.CreatePublished(admin, "Pair", new[] { botId }, "alpha", "beta");
-        var instanceId = await Running(jobId);
+        var instanceId = await Run(jobId);
         Assert.Equal("Completed", (string)(await Completion(instanceId))["status"]);
         var activities = JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/activities?page=1&pageSize=10&sortField=recordNumber&sortDirection=asc&getOnlyCurrentPage=true"));
         Assert.Equal(new[] { "Completed", "Completed" }, activities["activities"].Select(a => (string)a["status"]));
         await fixture.Db(db => Assert.Single(db.OutputVariables.Where(v => v.JobInstanceId == instanceId && v.Name == "Total")));
 
         // The status checks (every second here) are answered.
-        await BotHostFixture.Until(() => Task.FromResult(fixture.Log.Any(l => l.StartsWith($"Status update received from bot {botId}"))));
+        await BotHostFixture.Until(() => Task.FromResult(fixture.Log.Any(l => l.Contains($"Status update received from bot {botId}"))));
         // A reset is confirmed.
         await fixture.Db(db => db.Bots.Single(b => b.Id == botId).ResetRequired = true);
         Assert.Equal(HttpStatusCode.Accepted, (await admin.PostAsync($"api/bots/{botId}/reset", null)).StatusCode);
@@ -132,15 +139,23 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
     }
 
     [Fact]
-    public async Task Foxtrot_PausedRunHoldsUntilResumed_AndAPausedOneIsTerminated()
+    public async Task Foxtrot_APausedRunIsTerminated_AndAnotherHoldsUntilResumed()
     {
         var botId = await StartFoxtrot();
         var jobId = await JobBotflows.CreatePublished(admin, "Long", new[] { botId }, Enumerable.Range(1, 100).Select(i => "row" + i).ToArray());
 
-        // The bot reports the pause of the work item it is on; no more work goes out until the resume.
+        // A paused run terminated: its remaining records end terminated.
         var instanceId = await Running(jobId);
         Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/pause", null)).StatusCode);
-        await BotHostFixture.Until(() => Task.FromResult(fixture.Log.Any(l => l.StartsWith("Work item paused event received"))));
+        Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/terminate", null)).StatusCode);
+        Assert.True((int)(await Completion(instanceId))["terminatedCount"] > 0);
+
+        // The bot reports the pause of the work item it is on; no more work goes out until the resume.
+        instanceId = await Running(jobId);
+        var pauses = PausesReported();
+        Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/pause", null)).StatusCode);
+        await BotHostFixture.Until(() => Task.FromResult(PausesReported() > pauses));
+        await Task.Delay(500);
         var done = await Activities(instanceId);
         await Task.Delay(1000);
         Assert.Equal(done, await Activities(instanceId));
@@ -150,33 +165,31 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         Assert.Equal("Completed", (string)(await Completion(instanceId))["status"]);
         // Each record worked once: none left running (a record the pause caught may show as paused).
         await BotHostFixture.Until(async () => await Activities(instanceId, "Running") == 0);
-
-        // A paused run terminated: its remaining records end terminated.
-        instanceId = await Running(jobId);
-        Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/pause", null)).StatusCode);
-        Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/terminate", null)).StatusCode);
-        Assert.True((int)(await Completion(instanceId))["terminatedCount"] > 0);
     }
+
+    private int PausesReported() => fixture.Log.Count(l => l.Contains("Work item paused event received"));
 
     private async Task<int> Activities(int instanceId, string status = "Completed") =>
         JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/activities?page=1&pageSize=100&sortField=recordNumber&sortDirection=asc&getOnlyCurrentPage=true"))["activities"].Count(a => (string)a["status"] == status);
 
+    private async Task<int> Run(int jobId) =>
+        (int)(await JobBotflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", JobBotflows.Json(new JObject()))))["instanceId"];
+
     private async Task<int> Running(int jobId)
     {
-        var instanceId = (int)(await JobBotflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", JobBotflows.Json(new JObject()))))["instanceId"];
+        var instanceId = await Run(jobId);
         await BotHostFixture.Until(async () => (string)JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}?hasDataset=true"))["status"] == "Running");
         return instanceId;
     }
 
-    private async Task<JObject> Completion(int instanceId)
+    private async Task<JObject> Completion(int instanceId, int seconds = 20)
     {
-        JObject instance = null;
-        await BotHostFixture.Until(async () =>
+        for (var wait = Stopwatch.StartNew(); ; await Task.Delay(100))
         {
-            instance = JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}?hasDataset=true"));
-            return (string)instance["dateCompleted"] != null;
-        });
-        return instance;
+            var instance = JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}?hasDataset=true"));
+            if ((string)instance["dateCompleted"] != null) return instance;
+            Assert.True(wait.Elapsed.TotalSeconds < seconds, $"Not completed: {instance}");
+        }
     }
 
     [Fact]
@@ -184,11 +197,12 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
     {
         await EnableBotUser();
         WriteSessionControl(fixture.Url);
-        Start(Path.Combine(BotFolder(), "RPAStarter.exe"), "/1");
-        var botId = await ConnectedBot();
+        var botId = await ConnectedBot(() => Start(Path.Combine(BotFolder(), "RPAStarter.exe"), "/1"));
 
         var jobId = await JobBotflows.CreatePublished(admin, "Started", new[] { botId }, "alpha", "beta");
-        Assert.Equal("Completed", (string)(await Completion(await Running(jobId)))["status"]);
+        // The pre-task goes to the starter, which starts Foxtrot; Foxtrot takes over the session's
+        // connection and the status check hands the run back to it (the dispatcher's rounds are 10 s).
+        Assert.Equal("Completed", (string)(await Completion(await Run(jobId), 40))["status"]);
 
         var newUrl = FreeUrl();
         await fixture.Host.Services.GetRequiredService<IBotConnectionLookupService>().BroadcastRestartInitiatedEvent(newUrl);
@@ -198,31 +212,35 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
     [Fact]
     public async Task RPAStarter_WithoutAUrl_StaysUnconnected_AndReconnectsWhenRPACentralComesUp()
     {
-        var lookup = fixture.Host.Services.GetRequiredService<IBotConnectionLookupService>();
         WriteSessionControl("");
+        await BotHostFixture.Until(() => Task.FromResult(!Connected()));
+        var connections = Connections();
         var starter = Start(Path.Combine(BotFolder(), "RPAStarter.exe"), "/1");
         await Task.Delay(4000);
-        Assert.False(lookup.BotConnected(BotHostFixture.BotUser, Environment.MachineName));
+        Assert.Equal(connections, Connections());
 
         // RPA Central not yet up at the URL the session names: the checker connects once it is.
         var url = FreeUrl();
         WriteSessionControl(url);
         await Task.Delay(4000);
         var second = await fixture.StartSecondHost(url);
-        lookup = second.Services.GetRequiredService<IBotConnectionLookupService>();
-        await BotHostFixture.Until(() => Task.FromResult(lookup.BotConnected(BotHostFixture.BotUser, Environment.MachineName)));
-
-        // The bot's close message (100) on the session's pipe, answered, ends the starter.
-        using (var pipe = new NamedPipeClientStream(".", "LISTENERSTARTER1", PipeDirection.InOut))
+        try
         {
+            await BotHostFixture.Until(() => Task.FromResult(Connected(second)));
+
+            // The bot's close message (100) on the session's pipe, answered, ends the starter.
+            using var pipe = new NamedPipeClientStream(".", "LISTENERSTARTER1", PipeDirection.InOut);
             pipe.Connect(5000);
             var message = Encoding.UTF8.GetBytes("100<|||>close");
             pipe.Write(BitConverter.GetBytes(message.Length));
             pipe.Write(message);
             Assert.Equal(0, pipe.ReadByte());
+            Assert.True(starter.WaitForExit(10000));
         }
-        Assert.True(starter.WaitForExit(10000));
-        await second.StopAsync();
+        finally
+        {
+            await second.StopAsync();
+        }
     }
 
     private static string FreeUrl()
@@ -250,16 +268,25 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
     {
         var secondUrl = FreeUrl();
         var second = await fixture.StartSecondHost(secondUrl);
-        await fixture.Host.Services.GetRequiredService<IBotConnectionLookupService>().BroadcastRestartInitiatedEvent(secondUrl);
-        var lookup = second.Services.GetRequiredService<IBotConnectionLookupService>();
-        await BotHostFixture.Until(() => Task.FromResult(lookup.BotConnected(BotHostFixture.BotUser, Environment.MachineName)));
-        await second.StopAsync();
+        try
+        {
+            await fixture.Host.Services.GetRequiredService<IBotConnectionLookupService>().BroadcastRestartInitiatedEvent(secondUrl);
+            await BotHostFixture.Until(() => Task.FromResult(Connected(second)));
+        }
+        finally
+        {
+            await second.StopAsync();
+        }
     }
 
-    private async Task<int> ConnectedBot()
+    /// <summary>Starts a program once an earlier test's bot is gone, and answers the bot it connects as (shown in /api/bots).</summary>
+    private async Task<int> ConnectedBot(Action start)
     {
-        await BotHostFixture.Until(async () => (await fixture.Bots()).Count == 1);
-        var bot = (await fixture.Bots())[0];
+        await BotHostFixture.Until(() => Task.FromResult(!Connected()));
+        var connections = Connections();
+        start();
+        await BotHostFixture.Until(() => Task.FromResult(Connections() > connections));
+        var bot = Assert.Single(await fixture.Bots());
         Assert.Equal("Bot1", (string)bot["name"]);
         return (int)bot["id"];
     }
