@@ -24,8 +24,8 @@ public class BotCommandTests : IClassFixture<BotHostFixture>
         await bot.Client.StartConnection();
         await BotHostFixture.Until(async () => (await fixture.Bots()).Count == 1);
         var botId = (int)(await fixture.Bots())[0]["id"];
-        var jobId = await JobBotflows.CreatePublished(admin, "Failing", new[] { botId }, "error one");
-        var instanceId = (int)(await JobBotflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", JobBotflows.Json(new JObject()))))["instanceId"];
+        var jobId = await Botflows.CreatePublished(admin, "Failing", new[] { botId }, "error one");
+        var instanceId = (int)(await Botflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", Botflows.Json(new JObject()))))["instanceId"];
 
         // The errored work item leaves the bot in need of a reset.
         await BotHostFixture.Until(async () => (string)(await fixture.Bots())[0]["status"] == "Needs attention");

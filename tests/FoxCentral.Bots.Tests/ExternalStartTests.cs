@@ -17,7 +17,7 @@ public class ExternalStartTests : IClassFixture<BotHostFixture>
 
     private async Task Start(int jobId, string callback, string correlationId)
     {
-        var start = new HttpRequestMessage(HttpMethod.Post, $"api/jobs/{jobId}/start") { Content = JobBotflows.Json(new JObject { ["Customer"] = "Initech" }) };
+        var start = new HttpRequestMessage(HttpMethod.Post, $"api/jobs/{jobId}/start") { Content = Botflows.Json(new JObject { ["Customer"] = "Initech" }) };
         start.Headers.Add("Callbackurl", fixture.ServersAddress + callback);
         start.Headers.Add("x-ntx-correlation-id", correlationId);
         Assert.Equal(HttpStatusCode.Accepted, (await admin.SendAsync(start)).StatusCode);
@@ -31,7 +31,7 @@ public class ExternalStartTests : IClassFixture<BotHostFixture>
         var bot = new PlayedBot(fixture.NewBot());
         await bot.Client.StartConnection();
         await BotHostFixture.Until(async () => (await fixture.Bots()).Count == 1);
-        var jobId = await JobBotflows.CreatePublished(admin, "External", new[] { (int)(await fixture.Bots())[0]["id"] });
+        var jobId = await Botflows.CreatePublished(admin, "External", new[] { (int)(await fixture.Bots())[0]["id"] });
 
         await Start(jobId, "nwc/" + jobId, "done");
         await BotHostFixture.Until(async () => (await Received("nwc/received")).Any(r => (string)r["correlationId"] == "done"));
@@ -51,12 +51,12 @@ public class ExternalStartTests : IClassFixture<BotHostFixture>
         var bot = new PlayedBot(fixture.NewBot());
         await bot.Client.StartConnection();
         await BotHostFixture.Until(async () => (await fixture.Bots()).Count == 1);
-        var jobId = await JobBotflows.CreatePublished(admin, "Scheduled", new[] { (int)(await fixture.Bots())[0]["id"] }, withInput: false);
+        var jobId = await Botflows.CreatePublished(admin, "Scheduled", new[] { (int)(await fixture.Bots())[0]["id"] }, withInput: false);
 
         var schedule = new JObject { ["startDate"] = DateTimeOffset.UtcNow.AddHours(1), ["isRecurring"] = false, ["timeZoneId"] = "UTC" };
-        schedule["id"] = (await JobBotflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/add-schedule", JobBotflows.Json(schedule))))["id"];
+        schedule["id"] = (await Botflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/add-schedule", Botflows.Json(schedule))))["id"];
         schedule["startDate"] = DateTimeOffset.UtcNow.AddSeconds(2);
-        await JobBotflows.Read(await admin.PutAsync($"api/jobbotflows/{jobId}/update-schedule", JobBotflows.Json(schedule)));
+        await Botflows.Read(await admin.PutAsync($"api/jobbotflows/{jobId}/update-schedule", Botflows.Json(schedule)));
 
         await BotHostFixture.Until(async () => JArray.Parse(await admin.GetStringAsync("api/instances")).Any(i => (string)i["name"] == "Scheduled" && (string)i["status"] == "Completed"));
         Assert.Contains("PostTask", bot.Work);

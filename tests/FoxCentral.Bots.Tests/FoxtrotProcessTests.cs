@@ -116,7 +116,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
     public async Task Foxtrot_Connects_RunsAJob_AnswersResetAndStatus_AndMovesOnRestart()
     {
         var botId = await StartFoxtrot();
-        var jobId = await JobBotflows.CreatePublished(admin, "Pair", new[] { botId }, "alpha", "beta");
+        var jobId = await Botflows.CreatePublished(admin, "Pair", new[] { botId }, "alpha", "beta");
         var instanceId = await Run(jobId);
         Assert.Equal("Completed", (string)(await Completion(instanceId))["status"]);
         var activities = JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/activities?page=1&pageSize=10&sortField=recordNumber&sortDirection=asc&getOnlyCurrentPage=true"));
@@ -142,7 +142,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
     public async Task Foxtrot_APausedRunIsTerminated_AndAnotherHoldsUntilResumed()
     {
         var botId = await StartFoxtrot();
-        var jobId = await JobBotflows.CreatePublished(admin, "Long", new[] { botId }, Enumerable.Range(1, 100).Select(i => "row" + i).ToArray());
+        var jobId = await Botflows.CreatePublished(admin, "Long", new[] { botId }, Enumerable.Range(1, 100).Select(i => "row" + i).ToArray());
 
         // A paused run terminated: its remaining records end terminated.
         var instanceId = await Running(jobId);
@@ -173,7 +173,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/activities?page=1&pageSize=100&sortField=recordNumber&sortDirection=asc&getOnlyCurrentPage=true"))["activities"].Count(a => (string)a["status"] == status);
 
     private async Task<int> Run(int jobId) =>
-        (int)(await JobBotflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", JobBotflows.Json(new JObject()))))["instanceId"];
+        (int)(await Botflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", Botflows.Json(new JObject()))))["instanceId"];
 
     private async Task<int> Running(int jobId)
     {
@@ -199,7 +199,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         WriteSessionControl(fixture.Url);
         var botId = await ConnectedBot(() => Start(Path.Combine(BotFolder(), "RPAStarter.exe"), "/1"));
 
-        var jobId = await JobBotflows.CreatePublished(admin, "Started", new[] { botId }, "alpha", "beta");
+        var jobId = await Botflows.CreatePublished(admin, "Started", new[] { botId }, "alpha", "beta");
         // The pre-task goes to the starter, which starts Foxtrot; Foxtrot takes over the session's
         // connection and the status check hands the run back to it (the dispatcher's rounds are 10 s).
         Assert.Equal("Completed", (string)(await Completion(await Run(jobId), 40))["status"]);

@@ -28,9 +28,9 @@ public class WorkTests : IClassFixture<BotHostFixture>
     {
         // A bot before 17.6.2 gets the botflow and the input variables in the messages.
         var (bot, botId) = await Connect("17.0.0");
-        var jobId = await JobBotflows.CreatePublished(admin, "Names", new[] { botId }, "alpha", "skip beta", "gamma");
+        var jobId = await Botflows.CreatePublished(admin, "Names", new[] { botId }, "alpha", "skip beta", "gamma");
 
-        var run = await JobBotflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", JobBotflows.Json(new JObject { ["Customer"] = "Globex" })));
+        var run = await Botflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", Botflows.Json(new JObject { ["Customer"] = "Globex" })));
         var instanceId = (int)run["instanceId"];
 
         JObject instance = null;
@@ -64,8 +64,8 @@ public class WorkTests : IClassFixture<BotHostFixture>
         // A bot after 17.6.2 gets ids only; it takes the pre-task and holds there.
         var (bot, botId) = await Connect("18.1.0");
         bot.Working = false;
-        var jobId = await JobBotflows.CreatePublished(admin, "Held", new[] { botId });
-        var instanceId = (int)(await JobBotflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", JobBotflows.Json(new JObject()))))["instanceId"];
+        var jobId = await Botflows.CreatePublished(admin, "Held", new[] { botId });
+        var instanceId = (int)(await Botflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", Botflows.Json(new JObject()))))["instanceId"];
         await BotHostFixture.Until(() => Task.FromResult(bot.Received.Contains("PreTask")));
         Assert.Equal(instanceId, bot.PreTask.JobInstanceId);
 
@@ -86,11 +86,11 @@ public class WorkTests : IClassFixture<BotHostFixture>
     public async Task Run_WithNoBotEnabled_IsRefused()
     {
         var (bot, botId) = await Connect("18.1.0");
-        var jobId = await JobBotflows.CreatePublished(admin, "NoBot", new[] { botId });
+        var jobId = await Botflows.CreatePublished(admin, "NoBot", new[] { botId });
         Assert.Equal(HttpStatusCode.OK, (await admin.PutAsync($"api/bots/{botId}/enable?enabled=false", null)).StatusCode);
 
         // Its last bot disabled, the job-botflow is no longer published.
-        Assert.Equal(HttpStatusCode.BadRequest, (await admin.PostAsync($"api/jobbotflows/{jobId}/run", JobBotflows.Json(new JObject()))).StatusCode);
+        Assert.Equal(HttpStatusCode.BadRequest, (await admin.PostAsync($"api/jobbotflows/{jobId}/run", Botflows.Json(new JObject()))).StatusCode);
         Assert.Empty(JArray.Parse(await admin.GetStringAsync("api/jobbotflows/get-running-instances/" + jobId)));
         Assert.Equal(HttpStatusCode.OK, (await admin.PutAsync($"api/bots/{botId}/enable?enabled=true", null)).StatusCode);
         await bot.Client.CloseConnection();

@@ -1,4 +1,5 @@
 using System.IO.Compression;
+using System.Net;
 using System.Net.Http.Headers;
 using System.Text;
 using Newtonsoft.Json.Linq;
@@ -17,14 +18,15 @@ internal static class Botflows
         [CVar.mstr_mobjVariableValue] = JToken.FromObject(value),
         [CVar.mstr_mblnInputVariable] = input,
         [CVar.mstr_mblnOutputVariable] = output,
+        [CVar.mstr_mvenmCulture] = (int)CVar.genmCulture.System,
     };
 
-    /// <summary>One input (Customer, text), one output (Total, number) and the given extra top-level members.</summary>
-    public static JObject Payload(JObject extra = null)
+    /// <summary>Customer (text, an input unless withInput is false), one output (Total, number) and the given extra top-level members.</summary>
+    public static JObject Payload(JObject extra = null, bool withInput = true)
     {
         var project = new JObject
         {
-            ["Variables"] = new JArray(Variable("Customer", 1, "Acme", true, false), Variable("Total", 2, 0, false, true)),
+            ["Variables"] = new JArray(Variable("Customer", 1, "Acme", withInput, false), Variable("Total", 2, 0, false, true)),
             ["TaskGroups"] = new JArray(new JObject { ["Tasks"] = new JArray(new JObject { ["Actions"] = new JArray(new JObject()) }) }),
         };
         var zipped = new MemoryStream();
@@ -38,6 +40,46 @@ internal static class Botflows
     }
 
     public static StringContent Json(object body) => new(body is string s ? s : Newtonsoft.Json.JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json");
+
+    /// <summary>The answer's JSON object, after checking that it succeeded.</summary>
+    public static async Task<JObject> Read(HttpResponseMessage response)
+    {
+        var body = await response.Content.ReadAsStringAsync();
+        Assert.True(response.IsSuccessStatusCode, $"{(int)response.StatusCode} {body}");
+        return JObject.Parse(body);
+    }
+
+    /// <summary>A job-botflow published to the given bots; with dataset rows, a one-column (Name) CSV dataset.</summary>
+    public static Task<int> CreatePublished(HttpClient client, string name, int[] botIds, params string[] datasetRows) =>
+        CreatePublished(client, name, botIds, true, datasetRows);
+
+    public static async Task<int> CreatePublished(HttpClient client, string name, int[] botIds, bool withInput, params string[] datasetRows)
+    {
+        var job = await Read(await client.PostAsync("api/jobbotflows", Json(new JObject { ["name"] = name })));
+        var jobId = (int)job["id"];
+        // The dataset schema stands beside the zipped botflow, where RPA Central reads it.
+        var schema = datasetRows.Length == 0 ? null : new JObject
+        {
+            ["DataSetSchema"] = new JObject
+            {
+                ["SourceType"] = 201,
+                ["FieldDefinitions"] = new JArray(new JObject { ["Enabled"] = true, ["Length"] = 50, ["Name"] = "Name", ["Type"] = 10, ["Added"] = false })
+            }
+        };
+        var content = await client.PutAsync($"api/botflows/{job["botflowContentId"]}", Json(Payload(schema, withInput)));
+        Assert.Equal(HttpStatusCode.NoContent, content.StatusCode);
+        if (datasetRows.Length > 0)
+        {
+            var csv = Path.Combine(Directory.CreateTempSubdirectory("rpac-dataset").FullName, "names.csv");
+            File.WriteAllLines(csv, datasetRows.Prepend("Name"));
+            var dataset = await client.PutAsync("api/jobbotflows/update-datasetfilepath", Json(new JObject { ["id"] = jobId, ["datasetFilePath"] = csv }));
+            Assert.True(dataset.IsSuccessStatusCode, await dataset.Content.ReadAsStringAsync());
+        }
+        var bots = await client.PutAsync("api/jobbotflows/update-botflow-bots", Json(new JObject { ["botflowId"] = jobId, ["botIds"] = new JArray(botIds) }));
+        Assert.Equal(HttpStatusCode.OK, bots.StatusCode);
+        Assert.Equal(HttpStatusCode.OK, (await client.PostAsync($"api/jobbotflows/{jobId}/publish?published=true", null)).StatusCode);
+        return jobId;
+    }
 
     /// <summary>Uploads a new botflow under a unique name and answers its id.</summary>
     public static async Task<int> Upload(HttpClient client, string name, JObject payload = null)

@@ -29,7 +29,7 @@ public class ExternalStartApiTests : IClassFixture<LicensedHostFixture>
         Assert.NotNull(schema["outputs"]["properties"]["Total"]);
 
         var callback = fixture.ServersAddress + "nwc/" + jobId;
-        var start = new HttpRequestMessage(HttpMethod.Post, $"/api/jobs/{jobId}/start") { Content = PublishedJobBotflows.Json(new JObject { ["Customer"] = "Initech" }) };
+        var start = new HttpRequestMessage(HttpMethod.Post, $"/api/jobs/{jobId}/start") { Content = Botflows.Json(new JObject { ["Customer"] = "Initech" }) };
         start.Headers.Add("Callbackurl", callback);
         start.Headers.Add("x-ntx-correlation-id", "queued");
         Assert.Equal(HttpStatusCode.Accepted, (await admin.SendAsync(start)).StatusCode);
