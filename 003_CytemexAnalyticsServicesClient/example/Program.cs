@@ -45,7 +45,7 @@ var client = WelbeVoServices.GetClient();
 client.RecordEvent(new ExampleEvent("RobotStarted") { Robot = "Bot 1" });
 client.RecordEvent(new ExampleEvent("RobotStopped") { Robot = "Bot 1" });
 Refused("event without a type", () => client.RecordEvent(new ExampleEvent("")));
-var isolationFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Cytemex", "Talon", first.IsolationId.ToString());
+var isolationFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData, Environment.SpecialFolderOption.Create), "Cytemex", "Talon", first.IsolationId.ToString());
 FileInfo file = null;
 for (var i = 0; i < 50 && (file = new DirectoryInfo(isolationFolder).EnumerateFiles("*.nas").FirstOrDefault()) == null; i++)
 {

@@ -1,9 +1,13 @@
 // Stand-in for System.ServiceProcess.ServiceController (a service of the Windows service control manager).
 // Each service is a file <name>.json in the folder named by the RPA_SERVICES_DIR environment variable
 // (default: <LocalApplicationData>/Services), e.g.
-//   { "Status": "Running", "AcceptsStop": true, "StartCommand": null, "WorkingDirectory": null, "ProcessId": null }
+//   { "Status": "Running", "AcceptsStop": true, "StartCommand": null, "WorkingDirectory": null, "ProcessId": null,
+//     "ReadyWhenListening": false }
 // A service without a file is not installed. "AcceptsStop": false is a service that can't be stopped.
 // Start runs StartCommand (through /bin/sh) when it is set and records its process; Stop ends that process.
+// With "ReadyWhenListening": true a started service is StartPending until its process listens on a TCP
+// port (as the service control manager waits for a service's OnStart, which returns once its web host
+// has started), then Running; the caller's WaitForStatus timeout still holds.
 using System.Diagnostics;
 using System.Text.Json;
 
@@ -64,7 +68,7 @@ namespace System.ServiceProcess
                 current.ProcessId = process.Id;
             }
 
-            current.Status = ServiceControllerStatus.Running;
+            current.Status = current.ReadyWhenListening && current.ProcessId != null ? ServiceControllerStatus.StartPending : ServiceControllerStatus.Running;
             Write(current);
             state = null;
         }
@@ -130,7 +134,29 @@ namespace System.ServiceProcess
             {
                 throw new InvalidOperationException($"Service {ServiceName} was not found on computer '.'.");
             }
-            return JsonSerializer.Deserialize<ServiceState>(File.ReadAllText(StatePath), Options);
+            var value = JsonSerializer.Deserialize<ServiceState>(File.ReadAllText(StatePath), Options);
+            if (value.Status == ServiceControllerStatus.StartPending && value.ProcessId is int pid && Listens(pid))
+            {
+                value.Status = ServiceControllerStatus.Running;
+                Write(value);
+            }
+            return value;
+        }
+
+        /// <summary>True when one of the process's sockets (/proc/pid/fd links "socket:[inode]") is in LISTEN state (0A) in /proc/net/tcp or tcp6.</summary>
+        private static bool Listens(int pid)
+        {
+            try
+            {
+                var sockets = Directory.GetFiles($"/proc/{pid}/fd").Select(fd => new FileInfo(fd).LinkTarget)
+                    .Where(target => target != null && target.StartsWith("socket:[")).Select(target => target[8..^1]).ToHashSet();
+                return new[] { "/proc/net/tcp", "/proc/net/tcp6" }.Where(File.Exists).SelectMany(table => File.ReadLines(table).Skip(1))
+                    .Select(line => line.Split(' ', StringSplitOptions.RemoveEmptyEntries)).Any(fields => fields[3] == "0A" && sockets.Contains(fields[9]));
+            }
+            catch (Exception e) when (e is IOException || e is UnauthorizedAccessException)
+            {
+                return false;
+            }
         }
 
         private void Write(ServiceState value)
@@ -152,6 +178,7 @@ namespace System.ServiceProcess
             public string StartCommand { get; set; }
             public string WorkingDirectory { get; set; }
             public int? ProcessId { get; set; }
+            public bool ReadyWhenListening { get; set; }
         }
     }
 }

@@ -75,22 +75,41 @@ public class CertificatesControllerTests : IClassFixture<CertificatesFixture>
         bot.RestartReceiver += (_, e) => restart.TrySetResult(e);
         await bot.StartConnection();
 
-        var bound = await admin.PostAsJsonAsync("api/certificates/bind-cert", new { thumbprint, hostName = "127.0.0.1", port });
-        Assert.Equal(HttpStatusCode.OK, bound.StatusCode);
-        // RPA Central comes back at its new address before the service manager's verify step pings it.
-        var pinged = new TaskCompletionSource(TaskCreationOptions.RunContinuationsAsynchronously);
-        await using var restarted = await fixture.StartPingTarget(port, () => pinged.TrySetResult());
+        // The service stand-in starts RPA Central (014, --console) in its folder (the tests' own),
+        // without the test's licence, on the test's database, and says Running once it listens.
+        var service = Path.Combine(fixture.RunFolder, "RPACentral.json");
+        var env = $"env CREDENTIAL_STORE_DIR={Directory.CreateTempSubdirectory("rpac-restarted").FullName} 'ConnectionStrings__FoxCentralDb={fixture.ConnectionString}' 'ConnectionStrings__FoxCentralKeysDb={fixture.ConnectionString}'";
+        File.WriteAllText(service, System.Text.Json.JsonSerializer.Serialize(new { Status = "Running", StartCommand = env + " ./RpaCentral.ServiceHost --console", WorkingDirectory = AppContext.BaseDirectory, ReadyWhenListening = true }));
+        try
+        {
+            var bound = await admin.PostAsJsonAsync("api/certificates/bind-cert", new { thumbprint, hostName = "127.0.0.1", port });
+            Assert.Equal(HttpStatusCode.OK, bound.StatusCode);
 
-        // The verify step pings the new address last; every setting is written by then.
-        await pinged.Task.WaitAsync(TimeSpan.FromSeconds(60));
-        Assert.True(restart.Task.IsCompleted);
-        Assert.Equal($"https://127.0.0.1:{port}", restart.Task.Result.NewRpaHostingUrl);
-        var xml = File.ReadAllText(CertificatesFixture.SettingsFile);
-        Assert.Contains($"<ServicePort>{port}</ServicePort>", xml);
-        Assert.Contains($"<HttpsCertificateThumbprint>{thumbprint}</HttpsCertificateThumbprint>", xml);
-        Assert.Equal(port.ToString(), new FileRegistryWrapper().GetStringKeyValue(CertificatesFixture.RegistryKey, "port"));
-        Assert.Contains($"sslcert ipport=127.0.0.1:{port} certhash={thumbprint}", File.ReadAllText(Path.Combine(fixture.RunFolder, "httpbindings.txt")));
-        await bot.CloseConnection();
+            // The service manager ends after its verify step has pinged the new address; a failed
+            // ping would have rolled the settings back to the shipped port.
+            for (var i = 0; i < 600 && !File.ReadAllText(CertificatesFixture.SettingsFile).Contains($"<ServicePort>{port}</ServicePort>"); i++) await Task.Delay(100);
+            for (var i = 0; i < 600 && System.Diagnostics.Process.GetProcessesByName("MireNix.ServiceManager").Length > 0; i++) await Task.Delay(100);
+            Assert.True(restart.Task.IsCompleted);
+            Assert.Equal($"https://127.0.0.1:{port}", restart.Task.Result.NewRpaHostingUrl);
+            var xml = File.ReadAllText(CertificatesFixture.SettingsFile);
+            Assert.Contains($"<ServicePort>{port}</ServicePort>", xml);
+            Assert.Contains($"<HttpsCertificateThumbprint>{thumbprint}</HttpsCertificateThumbprint>", xml);
+            Assert.Equal(port.ToString(), new FileRegistryWrapper().GetStringKeyValue(CertificatesFixture.RegistryKey, "port"));
+            Assert.Contains($"sslcert ipport=127.0.0.1:{port} certhash={thumbprint}", File.ReadAllText(Path.Combine(fixture.RunFolder, "httpbindings.txt")));
+            Assert.Equal("Running", (string)JsonNode.Parse(File.ReadAllText(service))["Status"]);
+
+            // RPA Central serves there afterwards, with the new certificate.
+            string served = null;
+            using var https = new HttpClient(new HttpClientHandler { ServerCertificateCustomValidationCallback = (_, certificate, _, _) => (served = certificate.Thumbprint) != null });
+            Assert.Equal(HttpStatusCode.Unauthorized, (await https.GetAsync($"https://127.0.0.1:{port}/api/ping")).StatusCode);
+            Assert.Equal(thumbprint, served);
+        }
+        finally
+        {
+            await bot.CloseConnection();
+            if ((int?)JsonNode.Parse(File.ReadAllText(service))["ProcessId"] is int pid) System.Diagnostics.Process.GetProcessById(pid).Kill();
+            File.WriteAllText(service, "{\"Status\":\"Running\"}");
+        }
     }
 
     [Fact]

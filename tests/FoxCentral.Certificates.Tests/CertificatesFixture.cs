@@ -88,17 +88,6 @@ public class CertificatesFixture : BotHostFixture, IDisposable
         }));
     }
 
-    /// <summary>RPA Central as it answers at its new address after the restart: GET /api/ping over https.</summary>
-    public async Task<WebApplication> StartPingTarget(int port, Action pinged)
-    {
-        var builder = WebApplication.CreateSlimBuilder();
-        builder.WebHost.ConfigureKestrel(k => k.Listen(IPAddress.Loopback, port, o => o.UseHttps(Certificate)));
-        var app = builder.Build();
-        app.MapGet("/api/ping", () => { pinged(); return "pong"; });
-        await app.StartAsync();
-        return app;
-    }
-
     public static int FreePort()
     {
         var listener = new TcpListener(IPAddress.Loopback, 0);

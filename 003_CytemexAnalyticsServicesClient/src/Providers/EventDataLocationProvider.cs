@@ -40,7 +40,7 @@ namespace Cytemex.Analytics.Services.Client.Providers
             // combined folder.
             var directory = new Uri(
                 Path.Combine(
-                    Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
+                    Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData, Environment.SpecialFolderOption.Create),
                     "Cytemex",
                     "Talon",
                     instanceId.ToString()));
