@@ -1,11 +1,15 @@
+using FoxCentral.Infrastructure.Common.Autofac;
 using FoxCentral.Infrastructure.Common.Constants;
 using FoxCentral.Infrastructure.Common.Providers;
 using FoxCentral.Domain;
 using FoxCentral.Domain.Dtos;
+using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
+using Npgsql;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics.CodeAnalysis;
+using System.Data.Common;
 using System.Data.SqlClient;
 using System.Threading.Tasks;
 
@@ -20,12 +24,16 @@ namespace FoxCentral.Infrastructure.Common.Helpers
         private readonly ILogger<DatabaseHelper> logger;
         private readonly ISqlConfigurationProvider sqlConfigurationProvider;
         private readonly IRegistryHelper registryHelper;
+        // DatabaseProvider, the setting the contexts read: PostgreSQL's connections and permissions where it picks PostgreSQL.
+        private readonly bool postgreSql;
 
         public DatabaseHelper(
             ISqlConfigurationProvider sqlConfigurationProvider,
             IRegistryHelper registryHelper,
-            ILoggerFactory loggerFactory)
+            ILoggerFactory loggerFactory,
+            IConfiguration configuration = null)
         {
+            this.postgreSql = DbOptionUtil.IsPostgreSql(configuration);
             this.sqlConfigurationProvider = sqlConfigurationProvider ?? throw new ArgumentNullException(nameof(sqlConfigurationProvider));
             this.registryHelper = registryHelper ?? throw new ArgumentNullException(nameof(registryHelper));
             // The factory is only used here to create a typed logger. It is not kept.
@@ -46,6 +54,11 @@ namespace FoxCentral.Infrastructure.Common.Helpers
 
             // The builder escapes values that contain separators. For example, a password holding
             // ';' is quoted rather than splitting the string.
+            if (postgreSql)
+            {
+                return new NpgsqlConnectionStringBuilder { Host = serverName, Database = dbName, Username = username, Password = password }.ConnectionString;
+            }
+
             var builder = new SqlConnectionStringBuilder
             {
                 DataSource = serverName,
@@ -60,9 +73,9 @@ namespace FoxCentral.Infrastructure.Common.Helpers
         /// <inheritdoc/>
         public SqlConnectionTestResultDto ValidateConnectionStrings(string rpacWebConnectionString, string rpacKeysConnectionString)
         {
-            // Both entry points share one static implementation, so the instance and static
-            // results can never differ.
-            return ValidateConnectionStringsPrivate(rpacWebConnectionString, rpacKeysConnectionString);
+            // Both entry points share one static implementation; the instance one reads the
+            // strings in the configured database's form.
+            return ValidateConnectionStringsPrivate(rpacWebConnectionString, rpacKeysConnectionString, postgreSql);
         }
 
         /// <inheritdoc/>
@@ -74,7 +87,7 @@ namespace FoxCentral.Infrastructure.Common.Helpers
         /// <inheritdoc/>
         public async Task<DatabaseValidationResult> ValidateSqlConnection(string connectionString)
         {
-            return await ValidateSqlConnection(connectionString, this.logger);
+            return await ValidateSqlConnection(connectionString, this.logger, postgreSql);
         }
 
         /// <inheritdoc/>
@@ -146,21 +159,21 @@ namespace FoxCentral.Infrastructure.Common.Helpers
         /// Never throws for connection or permission failures; those come back as an unsuccessful
         /// result. A blank string is a caller error and throws.
         /// </summary>
-        private static async Task<DatabaseValidationResult> ValidateSqlConnection(string connectionString, ILogger logger)
+        private static async Task<DatabaseValidationResult> ValidateSqlConnection(string connectionString, ILogger logger, bool postgreSql = false)
         {
             if (string.IsNullOrWhiteSpace(connectionString))
             {
                 throw new ArgumentException("'connectionString' cannot be null or whitespace.", nameof(connectionString));
             }
 
-            using var connection = new SqlConnection(connectionString);
+            using DbConnection connection = postgreSql ? new NpgsqlConnection(connectionString) : new SqlConnection(connectionString);
 
             try
             {
                 await connection.OpenAsync();
                 // once we have made sure the connection string is valid and we can connect to the database,
                 // let's check if we have all permissions needed
-                var missingPermissions = CheckPermissions(connection);
+                var missingPermissions = CheckPermissions(connection, postgreSql);
                 // Connecting is not enough on its own. A login that lacks any required permission
                 // fails validation.
                 if (missingPermissions.Count > 0)
@@ -196,7 +209,7 @@ namespace FoxCentral.Infrastructure.Common.Helpers
         }
 
         [ExcludeFromCodeCoverage]
-        private static List<string> CheckPermissions(SqlConnection connection)
+        private static List<string> CheckPermissions(DbConnection connection, bool postgreSql)
         {
             string[] permission = { "Create Table", "Create Schema", "Select", "References", "Insert", "Update", "Alter", "Delete" };
             var currentPermissions = new HashSet<string>();
@@ -204,7 +217,15 @@ namespace FoxCentral.Infrastructure.Common.Helpers
             // fn_my_permissions reports the effective database-level permissions of the current
             // login.
             var commandText = "SELECT permission_name FROM fn_my_permissions(NULL, 'DATABASE')";
-            var cmd = new SqlCommand(commandText, connection);
+            if (postgreSql)
+            {
+                // PostgreSQL has, of these, creating tables (in the current schema) and schemas (in
+                // the database).
+                permission = new[] { "Create Table", "Create Schema" };
+                commandText = "SELECT 'Create Table' WHERE has_schema_privilege(current_schema(), 'CREATE') UNION ALL SELECT 'Create Schema' WHERE has_database_privilege(current_database(), 'CREATE')";
+            }
+            var cmd = connection.CreateCommand();
+            cmd.CommandText = commandText;
 
             // read all the current permissions into a hashset
             var reader = cmd.ExecuteReader();
@@ -249,10 +270,17 @@ namespace FoxCentral.Infrastructure.Common.Helpers
         /// Returns null instead of throwing on a malformed string. Callers treat null as "not in
         /// the correct format".
         /// </summary>
-        private static SqlConnectionStringBuilder GetConnectionStringBuilder(string connectionString)
+        private static SqlConnectionStringBuilder GetConnectionStringBuilder(string connectionString, bool postgreSql)
         {
             try
             {
+                if (postgreSql)
+                {
+                    // PostgreSQL's host and database, where the checks read the server and database.
+                    var npgsqlBuilder = new NpgsqlConnectionStringBuilder(connectionString);
+                    return new SqlConnectionStringBuilder { DataSource = npgsqlBuilder.Host ?? string.Empty, InitialCatalog = npgsqlBuilder.Database ?? string.Empty };
+                }
+
                 var builder = new SqlConnectionStringBuilder(connectionString);
 
                 return builder;
@@ -290,7 +318,7 @@ namespace FoxCentral.Infrastructure.Common.Helpers
         /// the order is: present, parseable, has a server, correct database name. The servers are
         /// compared only when both strings pass every check.
         /// </summary>
-        private static SqlConnectionTestResultDto ValidateConnectionStringsPrivate(string rpacWebConnectionString, string rpacKeysConnectionString)
+        private static SqlConnectionTestResultDto ValidateConnectionStringsPrivate(string rpacWebConnectionString, string rpacKeysConnectionString, bool postgreSql = false)
         {
             // When both strings are blank, no parsing is tried.
             if (string.IsNullOrWhiteSpace(rpacWebConnectionString) && string.IsNullOrWhiteSpace(rpacKeysConnectionString))
@@ -307,7 +335,7 @@ namespace FoxCentral.Infrastructure.Common.Helpers
             {
                 // The web string is blank, so only the keys string is checked. The web side always
                 // reports missing.
-                var builder = GetConnectionStringBuilder(rpacKeysConnectionString);
+                var builder = GetConnectionStringBuilder(rpacKeysConnectionString, postgreSql);
                 if (builder is null)
                 {
                     return new SqlConnectionTestResultDto
@@ -351,7 +379,7 @@ namespace FoxCentral.Infrastructure.Common.Helpers
             else if (string.IsNullOrWhiteSpace(rpacKeysConnectionString))
             {
                 // Mirror of the branch above, with the roles of the web and keys strings swapped.
-                var builder = GetConnectionStringBuilder(rpacWebConnectionString);
+                var builder = GetConnectionStringBuilder(rpacWebConnectionString, postgreSql);
 
                 if (builder is null)
                 {
@@ -396,10 +424,10 @@ namespace FoxCentral.Infrastructure.Common.Helpers
             else
             {
                 // neither of these connection strings are empty
-                var webBuilder = GetConnectionStringBuilder(rpacWebConnectionString);
+                var webBuilder = GetConnectionStringBuilder(rpacWebConnectionString, postgreSql);
                 // Both are parsed before branching, so a format error on either side is always
                 // reported.
-                var keysBuilder = GetConnectionStringBuilder(rpacKeysConnectionString);
+                var keysBuilder = GetConnectionStringBuilder(rpacKeysConnectionString, postgreSql);
 
                 // Every combination of null builders and blank servers gets its own branch. This
                 // keeps one side's error from hiding the other side's status.

@@ -66,7 +66,8 @@ namespace FoxCentral.Infrastructure.Factories
                 var databaseHelper = new DatabaseHelper(
                     new SqlConfigurationProvider(),
                     new RegistryHelper(rpaRegistryPathConfiguration, new RegistryWrapper(), new ProductKeyProvider()),
-                    loggerFactory);
+                    loggerFactory,
+                    config);
 
                 var remoteRepository = new LicensingServerKeyProtectionCertificateRepository(
                     licenseApiKeyProvider,

@@ -78,7 +78,7 @@ namespace FoxCentral.Web.Extensions
       }
 
       var registryPathConfiguration = configuration.GetSection(nameof(RpaRegistryPathConfiguration)).Get<RpaRegistryPathConfiguration>();
-      var databaseHelper = new DatabaseHelper(new SqlConfigurationProvider(), new RegistryHelper(registryPathConfiguration, new RegistryWrapper(), new ProductKeyProvider()), loggerFactory);
+      var databaseHelper = new DatabaseHelper(new SqlConfigurationProvider(), new RegistryHelper(registryPathConfiguration, new RegistryWrapper(), new ProductKeyProvider()), loggerFactory, configuration);
       var mireNixContextFactory = new FoxCentralContextFactory(databaseHelper);
       // A context built by hand is used because the DI container has not been built yet at this
       // point.
