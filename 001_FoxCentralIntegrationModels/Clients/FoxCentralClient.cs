@@ -47,9 +47,10 @@ namespace FoxCentral.Integration.Clients
                     }
                     else
                     {
-                        // No Windows credentials here: answer the Basic challenge as DOMAIN\user.
+                        // No Windows credentials here: answer the Basic challenge as DOMAIN\user, the
+                        // session's domain where Windows keeps it (USERDOMAIN; Mono gives the host name).
                         options.Credentials = new NetworkCredential(
-                            Environment.UserDomainName + "\\" + Environment.UserName, "");
+                            (Environment.GetEnvironmentVariable("USERDOMAIN") ?? Environment.UserDomainName) + "\\" + Environment.UserName, "");
                     }
                 })
                 .AddNewtonsoftJsonProtocol()

@@ -16,12 +16,27 @@ namespace FoxCentral.Bots.Tests;
 
 /// <summary>
 /// The licensed host for the real bot programs: it records its log (the bots' answers show there)
-/// and can start a second host, on the same database, at another port. Foxtrot has no assembly
-/// version (0.0.0.0), so the minimum bot version is set to that (the setting meant for it).
+/// and can start a second host, on the same database, at another port. The bots' session account
+/// (RPADEV\user, USERDOMAIN set for the programs) is in a copy of the directory stand-in's file.
 /// </summary>
 public class BotProgramsFixture : BotHostFixture
 {
     private string nextUrl;
+
+    static BotProgramsFixture()
+    {
+        var directory = JObject.Parse(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "directory.json")));
+        ((JArray)directory["Users"]).Add(new JObject { ["SamAccountName"] = Environment.UserName, ["GivenName"] = "Bot", ["Surname"] = "Account" });
+        var path = Path.Combine(Directory.CreateTempSubdirectory("rpac-directory").FullName, "directory.json");
+        File.WriteAllText(path, directory.ToString());
+        Environment.SetEnvironmentVariable("RPA_DIRECTORY_FILE", path);
+    }
+
+    /// <summary>The account the bot programs sign in as.</summary>
+    public static string BotAccount => @"RPADEV\" + Environment.UserName;
+
+    /// <summary>Its RPA Central user, once the admin has added it.</summary>
+    public int? BotAccountId { get; set; }
 
     public ConcurrentQueue<string> Log { get; } = new();
 
@@ -29,7 +44,7 @@ public class BotProgramsFixture : BotHostFixture
     {
         base.ConfigureHost(hostBuilder);
         // Queued runs are taken up every half second (not five).
-        hostBuilder.ConfigureAppConfiguration(c => c.AddInMemoryCollection(new Dictionary<string, string> { ["BotMinimumCompatibleVersion:BotVersion"] = "0.0.0.0", ["JobInstantiatorSettings:MillisecondPeriod"] = "500" }));
+        hostBuilder.ConfigureAppConfiguration(c => c.AddInMemoryCollection(new Dictionary<string, string> { ["JobInstantiatorSettings:MillisecondPeriod"] = "500" }));
         hostBuilder.ConfigureLogging(l => l.AddProvider(new QueueLogger(Log)));
         // Under Mono the bots poll (long polling): a bot whose program a test ended is gone 2 s
         // after its last poll (not 15).
@@ -92,12 +107,19 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         admin = fixture.Client();
     }
 
-    /// <summary>The bot reads its job's botflow through the REST API as its own account: a user the admin has enabled.</summary>
-    private Task EnableBotUser() => fixture.Db(db =>
+    /// <summary>The bot reads its job's botflow through the REST API as its own account: a Designer the admin has added.</summary>
+    private async Task EnableBotUser()
     {
-        if (!db.FoxCentralUsers.Any(u => u.UserName == BotHostFixture.BotUser))
-            db.FoxCentralUsers.Add(new FoxCentralUser { UserName = BotHostFixture.BotUser, FirstName = "Bot", LastName = "Account", Enabled = true, Role = UserRole.Administrator });
-    });
+        fixture.BotAccountId ??= (int)(await Botflows.Read(await admin.PostAsync("api/users", Botflows.Json(new JObject { ["username"] = BotProgramsFixture.BotAccount, ["role"] = (int)UserRole.Designer, ["enabled"] = true }))))["id"];
+    }
+
+    /// <summary>A job-botflow published to the bot, with the bot's account among its users.</summary>
+    private async Task<int> CreateAssigned(string name, int botId, params string[] datasetRows)
+    {
+        var jobId = await Botflows.CreatePublished(admin, name, new[] { botId }, datasetRows);
+        Assert.Equal(HttpStatusCode.OK, (await admin.PutAsync("api/jobbotflows/assign-users", Botflows.Json(new JObject { ["id"] = jobId, ["userIds"] = new JArray(fixture.BotAccountId) }))).StatusCode);
+        return jobId;
+    }
 
     /// <summary>Foxtrot as RPAStarter starts it, for session 1, once it has connected; answers its bot id.</summary>
     private async Task<int> StartFoxtrot()
@@ -108,7 +130,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
     }
 
     private bool Connected(IHost host = null) =>
-        (host ?? fixture.Host).Services.GetRequiredService<IBotConnectionLookupService>().BotConnected(BotHostFixture.BotUser, Environment.MachineName);
+        (host ?? fixture.Host).Services.GetRequiredService<IBotConnectionLookupService>().BotConnected(BotProgramsFixture.BotAccount, Environment.MachineName);
 
     private int Connections() => fixture.Log.Count(l => l.Contains("Connection established with bot"));
 
@@ -116,7 +138,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
     public async Task Foxtrot_Connects_RunsAJob_AnswersResetAndStatus_AndMovesOnRestart()
     {
         var botId = await StartFoxtrot();
-        var jobId = await Botflows.CreatePublished(admin, "Pair", new[] { botId }, "alpha", "beta");
+        var jobId = await CreateAssigned("Pair", botId, "alpha", "beta");
         var instanceId = await Run(jobId);
         Assert.Equal("Completed", (string)(await Completion(instanceId))["status"]);
         var activities = JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/activities?page=1&pageSize=10&sortField=recordNumber&sortDirection=asc&getOnlyCurrentPage=true"));
@@ -142,7 +164,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
     public async Task Foxtrot_APausedRunIsTerminated_AndAnotherHoldsUntilResumed()
     {
         var botId = await StartFoxtrot();
-        var jobId = await Botflows.CreatePublished(admin, "Long", new[] { botId }, Enumerable.Range(1, 100).Select(i => "row" + i).ToArray());
+        var jobId = await CreateAssigned("Long", botId, Enumerable.Range(1, 100).Select(i => "row" + i).ToArray());
 
         // A paused run terminated: its remaining records end terminated.
         var instanceId = await Running(jobId);
@@ -199,7 +221,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         WriteSessionControl(fixture.Url);
         var botId = await ConnectedBot(() => Start(Path.Combine(BotFolder(), "RPAStarter.exe"), "/1"));
 
-        var jobId = await Botflows.CreatePublished(admin, "Started", new[] { botId }, "alpha", "beta");
+        var jobId = await CreateAssigned("Started", botId, "alpha", "beta");
         // The pre-task goes to the starter, which starts Foxtrot; Foxtrot takes over the session's
         // connection and the status check hands the run back to it (the dispatcher's rounds are 10 s).
         Assert.Equal("Completed", (string)(await Completion(await Run(jobId), 40))["status"]);
@@ -317,6 +339,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         info.ArgumentList.Add(exe);
         foreach (var arg in args) info.ArgumentList.Add(arg);
         info.Environment["MONO_IOMAP"] = "all";
+        info.Environment["USERDOMAIN"] = "RPADEV";
         var process = Process.Start(info)!;
         processes.Add(process);
         return process;

@@ -35,8 +35,9 @@ Namespace Global.RPACentralHelper
           If Environment.OSVersion.Platform = PlatformID.Win32NT Then
             objClient.UseDefaultCredentials = True
           Else
-            ' No Windows credentials here: answer the Basic challenge as DOMAIN\user.
-            objClient.Credentials = New NetworkCredential(Environment.UserDomainName & "\" & Environment.UserName, "")
+            ' No Windows credentials here: answer the Basic challenge as DOMAIN\user, the session's
+            ' domain where Windows keeps it (USERDOMAIN; Mono gives the host name).
+            objClient.Credentials = New NetworkCredential(If(Environment.GetEnvironmentVariable("USERDOMAIN"), Environment.UserDomainName) & "\" & Environment.UserName, "")
           End If
           Dim objJob As JObject = JObject.Parse(objClient.DownloadString(mstrFoxCentralBaseUrl & "api/jobbotflows/" & intJobId))
           Dim intBotflowId As Integer = objJob.Value(Of Integer)("botflowContentId")
