@@ -101,7 +101,7 @@ public class BotHostFixture : LicensedHostFixture
 
     public async Task<JArray> Bots() => JArray.Parse(await Client().GetStringAsync("api/bots"));
 
-    private static int FreePort()
+    public static int FreePort()
     {
         var listener = new TcpListener(IPAddress.Loopback, 0);
         listener.Start();

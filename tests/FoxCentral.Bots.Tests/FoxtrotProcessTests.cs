@@ -23,14 +23,8 @@ public class BotProgramsFixture : BotHostFixture
 {
     private string nextUrl;
 
-    static BotProgramsFixture()
-    {
-        var directory = JObject.Parse(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "directory.json")));
-        ((JArray)directory["Users"]).Add(new JObject { ["SamAccountName"] = Environment.UserName, ["GivenName"] = "Bot", ["Surname"] = "Account" });
-        var path = Path.Combine(Directory.CreateTempSubdirectory("rpac-directory").FullName, "directory.json");
-        File.WriteAllText(path, directory.ToString());
-        Environment.SetEnvironmentVariable("RPA_DIRECTORY_FILE", path);
-    }
+    static BotProgramsFixture() =>
+        UseDirectoryWith(new JObject { ["SamAccountName"] = Environment.UserName, ["GivenName"] = "Bot", ["Surname"] = "Account" });
 
     /// <summary>The account the bot programs sign in as.</summary>
     public static string BotAccount => @"RPADEV\" + Environment.UserName;
@@ -265,14 +259,7 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         }
     }
 
-    private static string FreeUrl()
-    {
-        var port = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
-        port.Start();
-        var url = $"http://127.0.0.1:{((IPEndPoint)port.LocalEndpoint).Port}/";
-        port.Stop();
-        return url;
-    }
+    private static string FreeUrl() => $"http://127.0.0.1:{BotHostFixture.FreePort()}/";
 
     /// <summary>RPAStarter starts Foxtrot.exe from its own folder: both programs copied into one.</summary>
     private string BotFolder()

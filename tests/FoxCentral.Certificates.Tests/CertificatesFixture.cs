@@ -88,15 +88,6 @@ public class CertificatesFixture : BotHostFixture, IDisposable
         }));
     }
 
-    public static int FreePort()
-    {
-        var listener = new TcpListener(IPAddress.Loopback, 0);
-        listener.Start();
-        var port = ((IPEndPoint)listener.LocalEndpoint).Port;
-        listener.Stop();
-        return port;
-    }
-
     public void Dispose()
     {
         using var store = new X509Store(StoreName.My, StoreLocation.CurrentUser);

@@ -20,17 +20,8 @@ public class AdminJobsTests : IClassFixture<LicensedHostFixture>
     private const string Admin = LicensedHostFixture.AdminUser;
     private readonly LicensedHostFixture fixture;
 
-    static AdminJobsTests()
-    {
-        var directory = JObject.Parse(System.IO.File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "directory.json")));
-        foreach (var name in new[] { "dora", "carl", "pia", "otto", "nina" })
-        {
-            ((JArray)directory["Users"]).Add(new JObject { ["SamAccountName"] = name, ["GivenName"] = char.ToUpper(name[0]) + name[1..], ["Surname"] = "Test" });
-        }
-        var path = Path.Combine(Directory.CreateTempSubdirectory("rpac-directory").FullName, "directory.json");
-        System.IO.File.WriteAllText(path, directory.ToString());
-        Environment.SetEnvironmentVariable("RPA_DIRECTORY_FILE", path);
-    }
+    static AdminJobsTests() =>
+        LicensedHostFixture.UseDirectoryWith(new[] { "dora", "carl", "pia", "otto", "nina" }.Select(name => new JObject { ["SamAccountName"] = name, ["GivenName"] = char.ToUpper(name[0]) + name[1..], ["Surname"] = "Test" }).ToArray());
 
     public AdminJobsTests(LicensedHostFixture fixture) => this.fixture = fixture;
 

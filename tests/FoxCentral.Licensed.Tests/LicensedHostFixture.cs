@@ -12,6 +12,7 @@ using Microsoft.AspNetCore.Hosting.Server.Features;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
+using Newtonsoft.Json.Linq;
 using OutsideServersStandIn;
 using Quartz;
 using Quartz.Impl;
@@ -60,6 +61,16 @@ public class LicensedHostFixture : RpaCentralHostFixture, IAsyncLifetime
         var accessor = host.Services.GetRequiredService<IProductKeyMetadataAccessor>();
         typeof(ProductKeyMetadataManagerProvider).GetProperty("ProductKeyInformation", BindingFlags.Instance | BindingFlags.NonPublic)!
             .SetValue(accessor, new ProductKeyMetadata { IsValid = true, EditionId = editionId, Edition = new EditionMetadata { EditionId = editionId } });
+    }
+
+    /// <summary>Points the directory stand-in (RPA_DIRECTORY_FILE) at a copy of the shipped directory.json with these users added.</summary>
+    public static void UseDirectoryWith(params JObject[] users)
+    {
+        var directory = JObject.Parse(System.IO.File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "directory.json")));
+        foreach (var user in users) ((JArray)directory["Users"]).Add(user);
+        var path = Path.Combine(Directory.CreateTempSubdirectory("rpac-directory").FullName, "directory.json");
+        System.IO.File.WriteAllText(path, directory.ToString());
+        Environment.SetEnvironmentVariable("RPA_DIRECTORY_FILE", path);
     }
 
     protected override void ConfigureHost(IHostBuilder hostBuilder) =>
