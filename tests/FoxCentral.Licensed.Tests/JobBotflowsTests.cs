@@ -7,6 +7,9 @@ public class JobBotflowsTests : IClassFixture<LicensedHostFixture>
 {
     private readonly LicensedHostFixture fixture;
 
+    static JobBotflowsTests() =>
+        LicensedHostFixture.UseDirectoryWith(new[] { "dora", "otto" }.Select(name => new JObject { ["SamAccountName"] = name, ["GivenName"] = name, ["Surname"] = "Test" }).ToArray());
+
     public JobBotflowsTests(LicensedHostFixture fixture) => this.fixture = fixture;
 
     private static async Task<HttpStatusCode> Put(HttpClient client, string path, object body) =>
@@ -67,6 +70,33 @@ public class JobBotflowsTests : IClassFixture<LicensedHostFixture>
 
         Assert.Equal(HttpStatusCode.NoContent, (await admin.DeleteAsync($"/api/jobbotflows/{id}")).StatusCode);
         Assert.DoesNotContain(JArray.Parse(await admin.GetStringAsync("/api/jobbotflows")), j => (int)j["id"] == id);
+    }
+
+    [Fact]
+    public async Task OpenedToAllDesigners_ThenToAllParticipants_AdmitsThatRoleOnly()
+    {
+        var admin = fixture.CreateClient(LicensedHostFixture.AdminUser);
+        var ids = new List<int>();
+        foreach (var (name, role) in new[] { ("dora", 0), ("otto", 2) })
+            ids.Add((int)(await Botflows.Read(await admin.PostAsync("/api/users", Botflows.Json(new { username = @"RPADEV\" + name, role, enabled = true }))))["id"]);
+        var (id, projectId) = await Botflows.CreateJobBotflow(admin, "Open to a role");
+        var (dora, otto) = (fixture.CreateClient(@"RPADEV\dora"), fixture.CreateClient(@"RPADEV\otto"));
+        // Listed, the job-botflow, its botflow content.
+        async Task<(bool, HttpStatusCode, HttpStatusCode)> Access(HttpClient user) => (
+            JArray.Parse(await user.GetStringAsync("/api/jobbotflows")).Any(j => (int)j["id"] == id),
+            (await user.GetAsync($"/api/jobbotflows/{id}")).StatusCode,
+            (await user.GetAsync($"/api/botflows/{projectId}")).StatusCode);
+        var (admitted, refused) = ((true, HttpStatusCode.OK, HttpStatusCode.OK), (false, HttpStatusCode.Forbidden, HttpStatusCode.Forbidden));
+
+        Assert.Equal(HttpStatusCode.OK, await Put(admin, "/api/jobbotflows/assign-users", new { id, allDesignersAllowed = true, userIds = Array.Empty<int>() }));
+        Assert.Equal(admitted, await Access(dora));
+        Assert.Equal(refused, await Access(otto));
+        Assert.Equal(HttpStatusCode.OK, await Put(admin, "/api/jobbotflows/assign-users", new { id, allParticipantsAllowed = true, userIds = Array.Empty<int>() }));
+        Assert.Equal(refused, await Access(dora));
+        Assert.Equal(admitted, await Access(otto));
+        // An assigned user gets in whatever the flags.
+        Assert.Equal(HttpStatusCode.OK, await Put(admin, "/api/jobbotflows/assign-users", new { id, allParticipantsAllowed = true, userIds = ids.Take(1) }));
+        Assert.Equal(admitted, await Access(dora));
     }
 
     [Fact]

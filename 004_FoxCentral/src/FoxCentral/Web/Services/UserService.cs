@@ -375,9 +375,9 @@ public class UserService : IUserService
 
         foreach (Job job in jobs)
         {
-            // Admin is matched to AllDesignersAllowed; every other non-Administrator role is
+            // Designer is matched to AllDesignersAllowed; every other non-Administrator role is
             // tested only against the flags shown here, unlike the shared helper below.
-            if (user.Role == UserRole.Administrator && job.AllDesignersAllowed)
+            if (user.Role == UserRole.Designer && job.AllDesignersAllowed)
             {
                 return true;
             }
@@ -430,7 +430,7 @@ public class UserService : IUserService
     }
 
     /// <summary>
-    /// Administrator always passes; Admin is gated by AllDesignersAllowed; every other role, not
+    /// Administrator always passes; Designer is gated by AllDesignersAllowed; every other role, not
     /// only Participant, is gated by AllParticipantsAllowed.
     /// </summary>
     private bool IsUserAdminOrDoesBotflowAllowAllDesignersOrParticipants(UserRole userRole, Job job)
@@ -440,7 +440,7 @@ public class UserService : IUserService
             return true;
         }
 
-        if (userRole == UserRole.Administrator)
+        if (userRole == UserRole.Designer)
         {
             if (job.AllDesignersAllowed)
             {
