@@ -73,6 +73,6 @@ namespace FoxCentral.Domain
         HostCertificateAdded = ConfigurationSettingsCertificate,
         UserCreated = SecurityUserAdded,
         UserRoleChanged = SecurityUserUpdated,
-        Note = PurgeHistory,
+        Note = ConfigurationSettingsAutoPurge,
     }
 }

@@ -11,7 +11,7 @@ namespace FoxCentral.Domain
         Unattended,
         DeveloperAndUnattended,
         AttendedAndUnattended,
-        DeveloperAndAttendedAndUnattended,
+        DeveloperAndAttendedAndUnattended = DeveloperAndUnattended,
         None = Unassigned,
         Developer_Unattended = DeveloperAndUnattended,
         Attended_Unattended = AttendedAndUnattended,

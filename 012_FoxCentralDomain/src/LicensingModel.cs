@@ -10,11 +10,11 @@ namespace FoxCentral.Domain
         NamedUser,
         Botflow,
         BotRole,
-        Site,
         Task,
         Consumption,
-        DurableRobot,
-        LegacySingleTenant,
-        PayGo,
+        Site = BotRole,
+        PayGo = BotRole,
+        DurableRobot = Task,
+        LegacySingleTenant = Consumption,
     }
 }

@@ -14,7 +14,7 @@ namespace FoxCentral.Domain
         Stopped,
         New,
         Skipped,
-        Created = New,
+        Created = Started,
         Resumed = Continued,
         Resume = Continued,
         Start = Started,

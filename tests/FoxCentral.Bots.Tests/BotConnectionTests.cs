@@ -1,6 +1,8 @@
 using System.Net;
 using System.Net.Http.Json;
+using System.Reflection;
 using FoxCentral.Domain;
+using FoxCentral.Infrastructure.Providers;
 using FoxCentral.Web.SignalR;
 using Microsoft.Extensions.DependencyInjection;
 using Newtonsoft.Json.Linq;
@@ -33,13 +35,17 @@ public class BotConnectionTests : IClassFixture<BotHostFixture>
         Assert.Equal(HttpStatusCode.NotFound, (await client.GetAsync("api/bots/detail?machineName=" + Environment.MachineName)).StatusCode);
         // Available bots are the signed-in user's ready ones.
         Assert.Empty(JArray.Parse(await client.GetStringAsync("api/bots/available")));
-        // Role metrics and limits hold under the pay-as-you-go licence only (the licence sync's
-        // row, here the test's own): none yet, then one developer seat and no attended one.
+        // Role metrics and limits hold under the roles-model licence only (feature 10000 is 4),
+        // whose totals the licence sync stores; the licence here is the test's own, through that
+        // sync: none yet, then one developer seat and no attended one.
         Assert.Equal(HttpStatusCode.NotFound, (await client.GetAsync("api/bots/botrole/metrics")).StatusCode);
-        await fixture.Db(db => db.LicenseInformation.Add(new LicenseInformation
+        var roles = new ProductKeyMetadata
         {
-            LicensingModel = LicensingModel.PayGo, DeveloperBotTotalLic = 1, AttendedBotTotalLic = 0
-        }));
+            EditionId = 300, DeveloperBotTotalLic = 1, AttendedBotTotalLic = 0, UnattendedBotTotalLic = 1,
+            Edition = new EditionMetadata { EditionId = 300, EditionFeatures = new List<EditionFeatureMetadata> { new() { FeatureID = 10000, FeatureValue = "4" } } }
+        };
+        await (Task)typeof(ProductKeyMetadataManagerProvider).GetMethod("UpdateSettingsWithLicenseInfo", BindingFlags.Instance | BindingFlags.NonPublic)!
+            .Invoke(fixture.Host.Services.GetRequiredService<IProductKeyMetadataAccessor>(), new object[] { roles })!;
 
         Assert.Equal(HttpStatusCode.OK, (await client.PutAsync($"api/bots/{id}/enable?enabled=false", null)).StatusCode);
         // A disabled bot connecting again is let in and stays disabled.
@@ -50,7 +56,7 @@ public class BotConnectionTests : IClassFixture<BotHostFixture>
         Assert.Equal(HttpStatusCode.OK, (await client.PutAsJsonAsync("api/bots/Botrole", new { id, botRole = 1 })).StatusCode);
         Assert.Equal(HttpStatusCode.BadRequest, (await client.PutAsJsonAsync("api/bots/Botrole", new { id, botRole = 2 })).StatusCode);
         var metrics = JObject.Parse(await client.GetStringAsync("api/bots/botrole/metrics"));
-        Assert.Equal(1, (int)metrics["developerBotTotalLicUsed"]);
+        Assert.Equal((1, 1, 0), ((int)metrics["developerBotTotalLicUsed"], (int)metrics["developerBotTotalLic"], (int)metrics["attendedBotTotalLic"]));
         Assert.Equal(HttpStatusCode.OK, (await client.PutAsJsonAsync("api/bots/grant-access", new { id, name = "Renamed", enabledFlag = true })).StatusCode);
         Assert.Equal("Renamed", (string)(await fixture.Bots())[0]["name"]);
         Assert.Equal(HttpStatusCode.BadRequest, (await client.PostAsJsonAsync("api/bots/validate-name", "Renamed")).StatusCode);

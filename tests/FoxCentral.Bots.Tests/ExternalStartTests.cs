@@ -46,6 +46,23 @@ public class ExternalStartTests : IClassFixture<BotHostFixture>
     }
 
     [Fact]
+    public async Task ExternalStart_TerminatedWhileItRuns_SendsTheTerminationReport()
+    {
+        var bot = new PlayedBot(fixture.NewBot()) { Working = false };
+        await bot.Client.StartConnection();
+        await BotHostFixture.Until(async () => (await fixture.Bots()).Count == 1);
+        var jobId = await Botflows.CreatePublished(admin, "Terminated", new[] { (int)(await fixture.Bots())[0]["id"] });
+
+        await Start(jobId, "nwc/" + jobId, "terminated");
+        await BotHostFixture.Until(() => Task.FromResult(bot.Received.Contains("PreTask")));
+        Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{bot.PreTask.JobInstanceId}/terminate", null)).StatusCode);
+        await BotHostFixture.Until(async () => (await Received("nwc/received")).Any(r => (string)r["correlationId"] == "terminated"));
+        var report = (string)(await Received("nwc/received")).Single(r => (string)r["correlationId"] == "terminated")["body"];
+        Assert.Contains($"Job instance {bot.PreTask.JobInstanceId} was terminated early due to user action", report);
+        await bot.Client.CloseConnection();
+    }
+
+    [Fact]
     public async Task DueSchedule_IsDispatchedToTheBot()
     {
         var bot = new PlayedBot(fixture.NewBot());

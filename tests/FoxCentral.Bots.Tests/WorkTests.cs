@@ -72,6 +72,7 @@ public class WorkTests : IClassFixture<BotHostFixture>
         Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/pause", null)).StatusCode);
         Assert.Equal(HttpStatusCode.BadRequest, (await admin.PostAsync($"api/instances/{instanceId}/pause", null)).StatusCode);
         Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/resume", null)).StatusCode);
+        Assert.Equal("Running", (string)JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}?hasDataset=false"))["status"]);
         Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/pause", null)).StatusCode);
         Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/terminate", null)).StatusCode);
 

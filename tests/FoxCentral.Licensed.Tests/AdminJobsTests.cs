@@ -79,7 +79,7 @@ public class AdminJobsTests : IClassFixture<LicensedHostFixture>
         });
         // The system job as Quartz's job factory makes it (from the host's container).
         await fixture.Host.Services.GetRequiredService<AuditLogPurgeJob>().Execute(null);
-        Assert.True(InDb(db => db.AuditLogEvents.Any(e => e.Name == "Purge_History" && e.DetailOne == "1 events deleted")));
+        Assert.True(InDb(db => db.AuditLogEvents.Any(e => e.Name == "Configuration_Settings_AutoPurge" && e.DetailOne == "1 events deleted")));
         Assert.False(InDb(db => db.AuditLogEvents.Any(e => e.Name == "Old_Event")));
         Assert.True(InDb(db => db.AuditLogEvents.Any(e => e.Name == "Designer_Opened")));
     }
