@@ -13,6 +13,7 @@ Public Module modFoxtrotMain
   Private mobjMessenger As CFoxCentralMessenger
   Private mobjProject As CProject
   Private mobjRun As CRun
+  Private mobjRecord As FOXTechRPABot.CRecord
   Private mblnWasConnected As Boolean
 
   Public Function Main(ByVal astrArgs() As String) As Integer
@@ -80,22 +81,28 @@ Public Module modFoxtrotMain
   End Sub
 
   Private Sub RunWorkItem(ByRef objRecord As FOXTechRPABot.CRecord, ByVal intInstanceID As Integer, ByRef blnComplete As Boolean)
+    mobjRecord = objRecord
     blnComplete = mobjRun.RunRecord(objRecord.FieldValueDictionary)
   End Sub
+
+  Private Function IsFinished(ByVal objRecord As FOXTechRPABot.CRecord) As Boolean
+    Return objRecord.FieldValueDictionary.ContainsKey(FOXTechRPABot.CRecord.mstrPROCESSED)
+  End Function
 
   ''' <summary>
   ''' Finishes the record a pause held; one already reported completed (PROCESSED set) is not
   ''' completed again.
   ''' </summary>
   Private Sub ResumeWorkItem(ByRef objRecord As FOXTechRPABot.CRecord, ByRef blnComplete As Boolean)
-    blnComplete = Not objRecord.FieldValueDictionary.ContainsKey(FOXTechRPABot.CRecord.mstrPROCESSED) AndAlso mobjRun.RunRecord(objRecord.FieldValueDictionary)
+    blnComplete = Not IsFinished(objRecord) AndAlso mobjRun.RunRecord(objRecord.FieldValueDictionary)
   End Sub
 
   ''' <summary>
-  ''' The run stops where it is and reports the pause.
+  ''' The run stops where it is and reports the pause of the record it is on; a pause that comes
+  ''' after that record was reported completed (between two work items) is not reported.
   ''' </summary>
   Private Sub PauseWorkItem()
-    mobjMessenger.PauseWorkItem()
+    If mobjRecord Is Nothing OrElse Not IsFinished(mobjRecord) Then mobjMessenger.PauseWorkItem()
   End Sub
 
 End Module

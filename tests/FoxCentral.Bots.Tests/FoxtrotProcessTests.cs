@@ -166,11 +166,9 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/terminate", null)).StatusCode);
         Assert.True((int)(await Completion(instanceId))["terminatedCount"] > 0);
 
-        // The bot reports the pause of the work item it is on; no more work goes out until the resume.
+        // No more work goes out until the resume.
         instanceId = await Running(jobId);
-        var pauses = PausesReported();
         Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/pause", null)).StatusCode);
-        await BotHostFixture.Until(() => Task.FromResult(PausesReported() > pauses));
         await Task.Delay(500);
         var done = await Activities(instanceId);
         await Task.Delay(1000);
@@ -179,11 +177,9 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         Assert.Equal("Paused", (string)JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}?hasDataset=true"))["status"]);
         Assert.Equal(HttpStatusCode.OK, (await admin.PostAsync($"api/instances/{instanceId}/resume", null)).StatusCode);
         Assert.Equal("Completed", (string)(await Completion(instanceId))["status"]);
-        // Each record worked once: none left running (a record the pause caught may show as paused).
-        await BotHostFixture.Until(async () => await Activities(instanceId, "Running") == 0);
+        // Each record worked once and completed, the one the pause caught too.
+        await BotHostFixture.Until(async () => await Activities(instanceId) == 100);
     }
-
-    private int PausesReported() => fixture.Log.Count(l => l.Contains("Work item paused event received"));
 
     private async Task<int> Activities(int instanceId, string status = "Completed") =>
         JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/activities?page=1&pageSize=100&sortField=recordNumber&sortDirection=asc&getOnlyCurrentPage=true"))["activities"].Count(a => (string)a["status"] == status);
