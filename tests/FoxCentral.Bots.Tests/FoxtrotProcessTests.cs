@@ -181,8 +181,8 @@ public class FoxtrotProcessTests : IClassFixture<BotProgramsFixture>, IDisposabl
         await BotHostFixture.Until(async () => await Activities(instanceId) == 100);
     }
 
-    private async Task<int> Activities(int instanceId, string status = "Completed") =>
-        JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/activities?page=1&pageSize=100&sortField=recordNumber&sortDirection=asc&getOnlyCurrentPage=true"))["activities"].Count(a => (string)a["status"] == status);
+    private async Task<int> Activities(int instanceId) =>
+        JObject.Parse(await admin.GetStringAsync($"api/instances/{instanceId}/activities?page=1&pageSize=100&sortField=recordNumber&sortDirection=asc&getOnlyCurrentPage=true"))["activities"].Count(a => (string)a["status"] == "Completed");
 
     private async Task<int> Run(int jobId) =>
         (int)(await Botflows.Read(await admin.PostAsync($"api/jobbotflows/{jobId}/run", Botflows.Json(new JObject()))))["instanceId"];

@@ -30,13 +30,6 @@ public class AdminJobsTests : IClassFixture<LicensedHostFixture>
     /// <summary>The message of an answer (the API writes plain strings as JSON).</summary>
     private static async Task<string> MessageAsync(HttpResponseMessage response) => JsonConvert.DeserializeObject<string>(await response.Content.ReadAsStringAsync());
 
-    private async Task<int> AddUserAsync(string name, UserRole role, bool enabled = true)
-    {
-        var response = await fixture.CreateClient(Admin).PostAsync("/api/users", Json(new { username = @"RPADEV\" + name, role, enabled }));
-        Assert.Equal(HttpStatusCode.OK, response.StatusCode);
-        return (int)JObject.Parse(await response.Content.ReadAsStringAsync())["id"];
-    }
-
     private T InDb<T>(Func<FoxCentralContext, T> action)
     {
         using var scope = fixture.Host.Services.CreateScope();
@@ -88,7 +81,7 @@ public class AdminJobsTests : IClassFixture<LicensedHostFixture>
     public async Task Users_AddFromDirectory_List_Get_UpdateRole_Validate_Prefs_Delete()
     {
         var admin = fixture.CreateClient(Admin);
-        var id = await AddUserAsync("dora", UserRole.Designer);
+        var id = await fixture.AddUserAsync("dora", UserRole.Designer);
 
         var listed = JArray.Parse(await admin.GetStringAsync("/api/users"));
         var dora = listed.Single(u => (int)u["id"] == id);
@@ -122,8 +115,8 @@ public class AdminJobsTests : IClassFixture<LicensedHostFixture>
     [Fact]
     public async Task RolePolicies_RefuseUsersWithoutTheRole()
     {
-        await AddUserAsync("pia", UserRole.Participant);
-        await AddUserAsync("carl", UserRole.Designer, enabled: false);
+        await fixture.AddUserAsync("pia", UserRole.Participant);
+        await fixture.AddUserAsync("carl", UserRole.Designer, enabled: false);
         var participant = fixture.CreateClient(@"RPADEV\pia");
 
         Assert.Equal(HttpStatusCode.Forbidden, (await participant.GetAsync("/api/users")).StatusCode);
@@ -162,7 +155,7 @@ public class AdminJobsTests : IClassFixture<LicensedHostFixture>
     {
         var admin = fixture.CreateClient(Admin);
         var adminId = (int)JObject.Parse(await admin.GetStringAsync("/api/users/currentuser"))["id"];
-        var designerId = await AddUserAsync("otto", UserRole.Designer);
+        var designerId = await fixture.AddUserAsync("otto", UserRole.Designer);
 
         var created = await admin.PostAsync($"/api/credentials/CreateCredential/{adminId}", Json(new
         {

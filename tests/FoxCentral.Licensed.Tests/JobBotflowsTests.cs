@@ -76,9 +76,8 @@ public class JobBotflowsTests : IClassFixture<LicensedHostFixture>
     public async Task OpenedToAllDesigners_ThenToAllParticipants_AdmitsThatRoleOnly()
     {
         var admin = fixture.CreateClient(LicensedHostFixture.AdminUser);
-        var ids = new List<int>();
-        foreach (var (name, role) in new[] { ("dora", 0), ("otto", 2) })
-            ids.Add((int)(await Botflows.Read(await admin.PostAsync("/api/users", Botflows.Json(new { username = @"RPADEV\" + name, role, enabled = true }))))["id"]);
+        var doraId = await fixture.AddUserAsync("dora", FoxCentral.Domain.UserRole.Designer);
+        await fixture.AddUserAsync("otto", FoxCentral.Domain.UserRole.Participant);
         var (id, projectId) = await Botflows.CreateJobBotflow(admin, "Open to a role");
         var (dora, otto) = (fixture.CreateClient(@"RPADEV\dora"), fixture.CreateClient(@"RPADEV\otto"));
         // Listed, the job-botflow, its botflow content.
@@ -95,7 +94,7 @@ public class JobBotflowsTests : IClassFixture<LicensedHostFixture>
         Assert.Equal(refused, await Access(dora));
         Assert.Equal(admitted, await Access(otto));
         // An assigned user gets in whatever the flags.
-        Assert.Equal(HttpStatusCode.OK, await Put(admin, "/api/jobbotflows/assign-users", new { id, allParticipantsAllowed = true, userIds = ids.Take(1) }));
+        Assert.Equal(HttpStatusCode.OK, await Put(admin, "/api/jobbotflows/assign-users", new { id, allParticipantsAllowed = true, userIds = new[] { doraId } }));
         Assert.Equal(admitted, await Access(dora));
     }
 

@@ -1,4 +1,6 @@
 using System.Collections.Specialized;
+using System.Net;
+using System.Net.Http.Json;
 using System.Reflection;
 using Autofac;
 using FoxCentral.Domain;
@@ -71,6 +73,14 @@ public class LicensedHostFixture : RpaCentralHostFixture, IAsyncLifetime
         var path = Path.Combine(Directory.CreateTempSubdirectory("rpac-directory").FullName, "directory.json");
         System.IO.File.WriteAllText(path, directory.ToString());
         Environment.SetEnvironmentVariable("RPA_DIRECTORY_FILE", path);
+    }
+
+    /// <summary>The admin adds a directory user (RPADEV\name) with this role; answers its id.</summary>
+    public async Task<int> AddUserAsync(string name, UserRole role, bool enabled = true)
+    {
+        var response = await CreateClient(AdminUser).PostAsync("/api/users", JsonContent.Create(new { username = @"RPADEV\" + name, role, enabled }));
+        Assert.Equal(HttpStatusCode.OK, response.StatusCode);
+        return (int)JObject.Parse(await response.Content.ReadAsStringAsync())["id"];
     }
 
     protected override void ConfigureHost(IHostBuilder hostBuilder) =>
