@@ -63,7 +63,7 @@ public partial class ApplicationInfoService : IApplicationInfoService
     {
         _logger.LogInformation("Indicating in database to use application name.");
         var appInfo = await _applicationInfoProvider.GetApplicationInfoAsync();
-        appInfo.DBNameToUse = (int)ApplicationNames.DbName.solution_dbname;
+        appInfo.DBNameToUse = ApplicationNames.DbName.solution_dbname.ToString();
         await _applicationInfoProvider.UpdateApplicationInfo(appInfo);
     }
 
