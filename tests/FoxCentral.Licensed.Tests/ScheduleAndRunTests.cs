@@ -45,6 +45,29 @@ public class ScheduleAndRunTests : IClassFixture<LicensedHostFixture>
     }
 
     [Fact]
+    public async Task WeeklySchedule_WithExactRuns_EndsOnItsLastRun()
+    {
+        var jobId = await PublishedJobBotflows.CreatePublishedAsync(fixture, admin, "Weekly", withInput: false);
+        var wednesday = DateTimeOffset.UtcNow.Date.AddDays(7 + (3 - (int)DateTimeOffset.UtcNow.DayOfWeek + 7) % 7);
+        var start = new DateTimeOffset(wednesday.AddHours(10), TimeSpan.Zero);
+
+        async Task<DateTimeOffset> EndDate(string daysOfWeek)
+        {
+            var schedule = new JObject
+            {
+                ["startDate"] = start, ["isRecurring"] = true, ["interval"] = 2, ["intervalType"] = (int)RecurrenceInterval.Weeks,
+                ["untilType"] = (int)RecurrenceType.ExactRuns, ["exactRuns"] = 3, ["daysOfWeek"] = daysOfWeek, ["timeZoneId"] = "UTC",
+            };
+            return (DateTimeOffset)(await Botflows.Read(await admin.PostAsync($"/api/jobbotflows/{jobId}/add-schedule", Botflows.Json(schedule))))["endDate"];
+        }
+
+        // Every second Wednesday: the third run is four weeks after the first.
+        Assert.Equal(start.AddDays(28), await EndDate("Wednesday"));
+        // The two-week cycle begins on the start day: Wednesday, Friday, then Monday.
+        Assert.Equal(start.AddDays(5), await EndDate("Monday,Wednesday,Friday"));
+    }
+
+    [Fact]
     public async Task Run_QueuesAnInstanceWithTheInputs_AndAnUnknownJobBotflowIsNotFound()
     {
         var jobId = await PublishedJobBotflows.CreatePublishedAsync(fixture, admin, "Run", withInput: true);

@@ -51,4 +51,20 @@ public class ScheduleValidationTests
         Assert.Equal(ConfigureScheduleStatus.InvalidEndDate, Helper.ValidateSchedule(Weekly(s => s.EndDate = s.StartDate.AddDays(-1))));
         Assert.Equal(ConfigureScheduleStatus.InvalidExactRuns, Helper.ValidateSchedule(Weekly(s => { s.UntilType = RecurrenceType.ExactRuns; s.ExactRuns = 0; })));
     }
+
+    [Fact]
+    public void NoRunIsDueAfterTheEndDate()
+    {
+        var lastRun = DateTimeOffset.UtcNow.AddMinutes(-30);
+        var hourly = Weekly(s =>
+        {
+            s.StartDate = lastRun.AddDays(-1);
+            s.IntervalType = RecurrenceInterval.Hours;
+            s.LastExecutionDate = lastRun;
+            s.EndDate = lastRun.AddMinutes(40);
+            s.TimeZoneId = "UTC";
+        });
+
+        Assert.Null(Helper.GetNextExecution(hourly, DateTimeOffset.UtcNow));
+    }
 }

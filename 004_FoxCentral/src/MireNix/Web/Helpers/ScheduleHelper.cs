@@ -138,6 +138,10 @@ namespace FoxCentral.Web.Helpers
 
                         }
                     }
+                    if (lastRun > endTime)
+                    {
+                        return null;
+                    }
                     return TimeZoneInfo.ConvertTime(lastRun, TimeZoneInfo.Utc);
                 }
 
@@ -345,16 +349,15 @@ namespace FoxCentral.Web.Helpers
         }
 
         /// <summary>
-        /// The list is rotated by the start weekday's Monday-based index (Monday 0 … Sunday 6).
-        /// This is only correct when the list holds all seven days in Monday-first order; for
-        /// shorter lists, Skip and Take just cut at that count.
+        /// The list is rotated so that it begins at the start weekday. When the start weekday is
+        /// not in the list, the list keeps its original order.
         /// </summary>
         public string[] ReorderDaysOfWeek(DateTimeOffset startDate, string[] daysOfTheWeek)
         {
             try
             {
-                var idxToStart = (int)startDate.DayOfWeek - 1;
-                if (idxToStart < 0) idxToStart += 7;
+                var idxToStart = Array.FindIndex(daysOfTheWeek, d => (DayOfWeek)Enum.Parse(typeof(DayOfWeek), d) == startDate.DayOfWeek);
+                if (idxToStart < 0) idxToStart = 0;
                 var daysOfWeek = daysOfTheWeek.Skip(idxToStart).Concat(daysOfTheWeek.Take(idxToStart)).ToArray();
                 return daysOfWeek;
             }
@@ -427,7 +430,9 @@ namespace FoxCentral.Web.Helpers
                 IsRecurring = scheduleViewModel.IsRecurring,
                 JobId = scheduleViewModel.JobId,
                 StartDate = scheduleViewModel.StartDate,
-                UntilType = scheduleViewModel.UntilType
+                UntilType = scheduleViewModel.UntilType,
+                DaysOfWeek = scheduleViewModel.DaysOfWeek,
+                TimeZoneId = scheduleViewModel.TimeZoneId
             };
         }
 
@@ -488,6 +493,8 @@ namespace FoxCentral.Web.Helpers
             schedule.JobId = scheduleViewModel.JobId;
             schedule.StartDate = scheduleViewModel.StartDate;
             schedule.UntilType = scheduleViewModel.UntilType;
+            schedule.DaysOfWeek = scheduleViewModel.DaysOfWeek;
+            schedule.TimeZoneId = scheduleViewModel.TimeZoneId;
 
             return schedule;
         }
@@ -720,11 +727,10 @@ namespace FoxCentral.Web.Helpers
                         break;
                     }
 
-                    // With one weekday, Interval 2 steps by only 7 days here, while Interval 1
-                    // also steps by 7. This differs from the 7 × Interval step used in
-                    // GetNextExecution.
+                    // With one weekday, each run is 7 × Interval days after the one before,
+                    // matching the step used in GetNextExecution.
                     runInstanceDate = schedule.Interval > 1
-                        ? runInstanceDate.AddDays(7 * (schedule.Interval - 1))
+                        ? runInstanceDate.AddDays(7 * schedule.Interval)
                         : runInstanceDate.AddDays(7);
                 }
                 return;
