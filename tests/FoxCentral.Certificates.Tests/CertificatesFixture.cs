@@ -16,7 +16,7 @@ using Microsoft.Extensions.Hosting;
 namespace FoxCentral.Certificates.Tests;
 
 /// <summary>
-/// The licensed host served by Kestrel (issue 8's bot host), its ServiceManagerExecutablePath
+/// The licensed host served by Kestrel (BotHostFixture), its ServiceManagerExecutablePath
 /// pointed at the service manager (008) built into ServiceManager/ beside the tests, and the Windows stand-ins (cmd.exe/netsh on PATH, the service,
 /// the registry) kept in one run folder. The test's certificate is in the current user's store and
 /// is the one trusted root of the service manager's verify step (SSL_CERT_FILE). RPA Central's

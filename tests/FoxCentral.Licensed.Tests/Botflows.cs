@@ -103,7 +103,7 @@ internal static class Botflows
         return (jobId, projectId);
     }
 
-    /// <summary>An enabled bot as the hub would have registered it (the bot side is another issue's); answers its id.</summary>
+    /// <summary>An enabled bot as the hub would have registered it (the bot tests join bots through the hub); answers its id.</summary>
     public static int AddEnabledBot(Microsoft.Extensions.Hosting.IHost host, string name)
     {
         using var scope = host.Services.CreateScope();

@@ -3,7 +3,7 @@ using Newtonsoft.Json.Linq;
 
 namespace FoxCentral.Licensed.Tests;
 
-/// <summary>The external start API (issue 7 job 6): /api/jobs and /api/jobinstances, answered to the NWC callback stand-in.</summary>
+/// <summary>The external start API: /api/jobs and /api/jobinstances, answered to the NWC callback stand-in.</summary>
 public class ExternalStartApiTests : IClassFixture<LicensedHostFixture>
 {
     private readonly LicensedHostFixture fixture;

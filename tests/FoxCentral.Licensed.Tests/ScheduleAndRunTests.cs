@@ -8,7 +8,7 @@ using Newtonsoft.Json.Linq;
 
 namespace FoxCentral.Licensed.Tests;
 
-/// <summary>Schedules (issue 7 job 4) and runs of a job-botflow (job 5) through /api/jobbotflows.</summary>
+/// <summary>Schedules and runs of a job-botflow through /api/jobbotflows.</summary>
 public class ScheduleAndRunTests : IClassFixture<LicensedHostFixture>
 {
     private readonly LicensedHostFixture fixture;
