@@ -62,8 +62,8 @@ public class JobsController : ControllerBase
         {
             var publishedJobSpec = new JobHasPublishedBotflowSpecification(true);
             // Project is included because the published-botflow filter reads it.
-            var publishedJobsNoPath = await foxCentralContext.Jobs.Include(job => job.Project).Where(publishedJobSpec.ToExpression()).ToListAsync();
-            jobsList = publishedJobsNoPath;
+            var publishedJobs = await foxCentralContext.Jobs.Include(job => job.Project).Where(publishedJobSpec.ToExpression()).ToListAsync();
+            jobsList = publishedJobs;
         }
         else if (!includeParallel && !includeUnpublished)
         {
@@ -174,9 +174,7 @@ public class JobsController : ControllerBase
     public async Task<ActionResult<JobSchemaViewModel>> GetSchema(int jobId)
     {
 
-        JobSchemaViewModel? jobSchemaVM;
-        var schema = await botflowService.GetJobSchema(jobId);
-        jobSchemaVM = schema;
+        JobSchemaViewModel? jobSchemaVM = await botflowService.GetJobSchema(jobId);
 
         // A null schema from the service is treated as an unknown job id.
         if (jobSchemaVM == null)

@@ -1,5 +1,6 @@
 using FoxCentral.Domain;
 using FoxCentral.Infrastructure.Mappers;
+using FoxCentral.Web.Constants;
 using FoxCentral.Web.Helpers;
 using FoxCentral.Web.Models.Dtos;
 
@@ -26,7 +27,7 @@ namespace FoxCentral.Web.Mappers
             long fileSize = inputDto.Project != null && inputDto.Project.File != null ? jobBotflowHelper.GetBotflowContentLengthById(inputDto.Project.File.ContentId.Value) : 0;
             // Content over 2000 long counts as having steps; 2000 or less, or no file, counts as
             // none.
-            bool hasSteps = fileSize > 2000;
+            bool hasSteps = fileSize > JobBotflowDefault.BotflowMinLength;
             // A job with no project is reported as unpublished.
             bool isPublished = inputDto.Project != null ? inputDto.Project.IsPublished : false;
 

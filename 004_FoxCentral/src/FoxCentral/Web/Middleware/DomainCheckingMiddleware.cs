@@ -1,3 +1,4 @@
+using FoxCentral.Web.Constants;
 using FoxCentral.Web.Helpers;
 using Microsoft.AspNetCore.Http;
 using System;
@@ -39,7 +40,7 @@ namespace FoxCentral.Web.Middleware
             }
             // Off-domain requests end here with status 528 and an empty body; the rest of the
             // pipeline never runs for them.
-            context.Response.StatusCode = 528;
+            context.Response.StatusCode = CustomStatusCodes.MachineNotOnDomainError;
             return;
         }
     }

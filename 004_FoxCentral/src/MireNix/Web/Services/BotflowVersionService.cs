@@ -513,9 +513,7 @@ namespace FoxCentral.Web.Services
                     intLatestBotflowVersion = await dbContext.BotflowVersions.Where(x => x.ProjectId == job.ProjectId)
                             .OrderByDescending(x => x.VersionNumber).Select(x => x.VersionNumber).FirstOrDefaultAsync();
 
-                    int intTempBotflowVersionCount = await dbContext.BotflowVersions.Where(x => x.ProjectId == job.ProjectId && x.IsDeleted == false).CountAsync();
-
-                    intCurrentBotflowVersionCount = intTempBotflowVersionCount;
+                    intCurrentBotflowVersionCount = await dbContext.BotflowVersions.Where(x => x.ProjectId == job.ProjectId && x.IsDeleted == false).CountAsync();
                 }
 
                 var objBotflowVersionInfoViewModel = new BotflowVersionInfoViewModel
