@@ -28,7 +28,7 @@ namespace FoxCentral.Web.Api
     [ApiExplorerSettings(IgnoreApi = true)]
     public class BotflowsController : ControllerBase
     {
-        private readonly IEncryptedFileService encryptedFilesCoordinator;
+        private readonly IEncryptedFileService encryptedFileService;
         private readonly FoxCentralContext dbContext;
         private readonly IBotflowService botflowService;
         private readonly IMapper<Project, BotflowViewModel> botflowViewModelMapper;
@@ -37,9 +37,9 @@ namespace FoxCentral.Web.Api
         private readonly IUserService userService;
         private readonly IDatasetHelper datasetHelper;
 
-        public BotflowsController(IEncryptedFileService encryptedFilesCoordinator, FoxCentralContext dbContext, IBotflowService botflowService, IMapper<Project, BotflowViewModel> botflowViewModelMapper, ILicenseAPIKeyProvider licenseApiKeyProvider, IJobBotflowHelper jobBotflowHelper, IUserService userService, IDatasetHelper datasetHelper)
+        public BotflowsController(IEncryptedFileService encryptedFileService, FoxCentralContext dbContext, IBotflowService botflowService, IMapper<Project, BotflowViewModel> botflowViewModelMapper, ILicenseAPIKeyProvider licenseApiKeyProvider, IJobBotflowHelper jobBotflowHelper, IUserService userService, IDatasetHelper datasetHelper)
         {
-            this.encryptedFilesCoordinator = encryptedFilesCoordinator ?? throw new ArgumentNullException(nameof(encryptedFilesCoordinator));
+            this.encryptedFileService = encryptedFileService ?? throw new ArgumentNullException(nameof(encryptedFileService));
             this.dbContext = dbContext ?? throw new ArgumentNullException(nameof(dbContext));
             this.botflowService = botflowService ?? throw new ArgumentNullException(nameof(botflowService));
             this.botflowViewModelMapper = botflowViewModelMapper ?? throw new ArgumentNullException(nameof(botflowViewModelMapper));
@@ -78,7 +78,7 @@ namespace FoxCentral.Web.Api
                 return this.Forbid();
             }
 
-            var botflowFileContent = this.encryptedFilesCoordinator.GetFileContentAsJson(project.File);
+            var botflowFileContent = this.encryptedFileService.GetFileContentAsJson(project.File);
             return this.Ok(botflowFileContent);
         }
 
@@ -164,9 +164,9 @@ namespace FoxCentral.Web.Api
                     return this.BadRequest("Botflow content is empty.");
                 }
 
-                var (isRegularBot, isQueueBot, isMigrationBot) = datasetHelper.GetJobMetadataFlags(botflowData);
+                var (requiresDataset, hasSteps, hasInputVariables) = datasetHelper.GetJobMetadataFlags(botflowData);
                 var userFullName = jobBotflowHelper.GetFullname(username);
-                await this.encryptedFilesCoordinator.UpdateProjectFileAsync(botflowId, botflowData, userFullName, isRegularBot, versionComment, blnFirstSave, strBotVersionNumber, hasSteps: isQueueBot, hasInputVariables: isMigrationBot);
+                await this.encryptedFileService.UpdateProjectFileAsync(botflowId, botflowData, userFullName, requiresDataset, versionComment, blnFirstSave, strBotVersionNumber, hasSteps: hasSteps, hasInputVariables: hasInputVariables);
                 return NoContent();
             }
         }

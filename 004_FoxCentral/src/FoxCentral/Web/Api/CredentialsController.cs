@@ -30,20 +30,20 @@ namespace FoxCentral.Web.Api
   {
     private readonly FoxCentralContext foxCentralContext;
     private readonly Microsoft.Extensions.Logging.ILogger<CredentialsController> logger;
-    private readonly IEncryptedFileService encryptedFilesCoordinator;
+    private readonly IEncryptedFileService encryptedFileService;
     private readonly IMapper<List<FoxCentralUser>, List<FullUserViewModel>> fullUserViewModelListMapper;
     private readonly IAuditLogService auditLogService;
 
     public CredentialsController(FoxCentralContext foxCentralContext,
       Microsoft.Extensions.Logging.ILoggerFactory loggerFactory,
-      IEncryptedFileService encryptedFilesCoordinator,
+      IEncryptedFileService encryptedFileService,
       IMapper<List<FoxCentralUser>, List<FullUserViewModel>> fullUserViewModelListMapper,
       IAuditLogService auditLogService
       )
     {
       this.foxCentralContext = foxCentralContext;
       this.logger = loggerFactory != null ? loggerFactory.CreateLogger<CredentialsController>() : throw new ArgumentNullException(nameof(loggerFactory));
-      this.encryptedFilesCoordinator = encryptedFilesCoordinator ?? throw new ArgumentNullException(nameof(encryptedFilesCoordinator));
+      this.encryptedFileService = encryptedFileService ?? throw new ArgumentNullException(nameof(encryptedFileService));
       this.fullUserViewModelListMapper = fullUserViewModelListMapper ?? throw new ArgumentNullException(nameof(fullUserViewModelListMapper));
       this.auditLogService = auditLogService ?? throw new ArgumentNullException(nameof(auditLogService));
     }
@@ -293,12 +293,12 @@ namespace FoxCentral.Web.Api
             Id = c.Id,
             Username = c.Username,
             Name = c.Name,
-            Password = this.encryptedFilesCoordinator.DecryptPassword(c.Password),
+            Password = this.encryptedFileService.DecryptPassword(c.Password),
             AdditionalFields = c.AdditionalFields.Select(x => new AdditionalFieldViewModel
             {
               Id = x.Id,
               Name = x.Name,
-              Value = this.encryptedFilesCoordinator.DecryptPassword(x.Value),
+              Value = this.encryptedFileService.DecryptPassword(x.Value),
             }).ToList()
           }).FirstOrDefaultAsync();
 
@@ -389,12 +389,12 @@ namespace FoxCentral.Web.Api
           Id = credential.Id,
           Username = credential.Username,
           Name = credential.Name,
-          Password = this.encryptedFilesCoordinator.DecryptPassword(credential.Password),
+          Password = this.encryptedFileService.DecryptPassword(credential.Password),
           AdditionalFields = credential.AdditionalFields.Select(x => new AdditionalFieldViewModel
           {
             Id = x.Id,
             Name = x.Name,
-            Value = this.encryptedFilesCoordinator.DecryptPassword(x.Value),
+            Value = this.encryptedFileService.DecryptPassword(x.Value),
           }).ToList()
         };
 
@@ -420,7 +420,7 @@ namespace FoxCentral.Web.Api
       {
         this.logger.LogInformation($"Received request to get all the Designers.");
         var designers = await this.foxCentralContext.FoxCentralUsers
-          .Where(x => (int)x.Role == 0)
+          .Where(x => x.Role == UserRole.Designer)
           .ToListAsync();
 
         var user = await this.foxCentralContext.FoxCentralUsers.FirstOrDefaultAsync(x => x.Id == userId);
@@ -620,7 +620,7 @@ namespace FoxCentral.Web.Api
           Username = CredentialsModel.Username,
           Name = CredentialsModel.Name,
           Description = CredentialsModel.Description,
-          Password = this.encryptedFilesCoordinator.EncryptPassword(CredentialsModel.Password),
+          Password = this.encryptedFileService.EncryptPassword(CredentialsModel.Password),
           CreatedBy = createdby,
           CreatedDate = DateTimeOffset.UtcNow
         };
@@ -633,7 +633,7 @@ namespace FoxCentral.Web.Api
           var newAdditionalField = new CredentialsAdditionalField
           {
             Name = additionalField.Name,
-            Value = this.encryptedFilesCoordinator.EncryptPassword(additionalField.Value),
+            Value = this.encryptedFileService.EncryptPassword(additionalField.Value),
             CredentialId = credential.Id
           };
           this.foxCentralContext.CredentialsAdditionalField.Add(newAdditionalField);
@@ -714,7 +714,7 @@ namespace FoxCentral.Web.Api
             {
               CredentialId = CredentialId,
               Name = additionalField.Name,
-              Value = this.encryptedFilesCoordinator.EncryptPassword(additionalField.Value)
+              Value = this.encryptedFileService.EncryptPassword(additionalField.Value)
             };
           }
           else
@@ -736,7 +736,7 @@ namespace FoxCentral.Web.Api
               {
                 CredentialId = CredentialId,
                 Name = additionalField.Name,
-                Value = this.encryptedFilesCoordinator.EncryptPassword(additionalField.Value)
+                Value = this.encryptedFileService.EncryptPassword(additionalField.Value)
               };
             }
           }
@@ -758,7 +758,7 @@ namespace FoxCentral.Web.Api
         if (CredentialsModel.Password != null)
         // Update encrypted Password
         {
-          credential.Password = this.encryptedFilesCoordinator.EncryptPassword(CredentialsModel.Password);
+          credential.Password = this.encryptedFileService.EncryptPassword(CredentialsModel.Password);
         }
 
         string editedBy = user.FirstName + " " + user.LastName;

@@ -643,8 +643,8 @@ public class JobBotflowsController : ControllerBase
     {
         try
         {
-            var fileIos = await jobBotflowService.CheckBotflowForError(jobBotflowId);
-            return Ok(fileIos);
+            var botflowWithError = await jobBotflowService.CheckBotflowForError(jobBotflowId);
+            return Ok(botflowWithError);
         }
         catch (NotFoundException)
         {

@@ -27,7 +27,7 @@ namespace FoxCentral.Web.BackgroundServices
         /// </summary>
         public static JobInstanceGuard AcquireLock(int id)
         {
-            JobInstanceGuard newBasket = new JobInstanceGuard(id);
+            JobInstanceGuard guard = new JobInstanceGuard(id);
             lock (CheckoutLock)
             {
                 // Perform a loop to ensure that we displace any spurious wakes we might get from the Monitor.
@@ -50,7 +50,7 @@ namespace FoxCentral.Web.BackgroundServices
                 }
             }
 
-            return newBasket;
+            return guard;
         }
 
         /// <summary>

@@ -231,11 +231,11 @@ public class WorkTracker : IWorkTracker
         // The bot's timestamp is refreshed, but the work item keeps its AssignedToBot value.
         if (jobInstance.WorkItems.TryGetValue(workItemId, out var workItemDto))
         {
-            var botStatus = jobInstance.ActiveBots.FirstOrDefault(
+            var botData = jobInstance.ActiveBots.FirstOrDefault(
                 bot => bot.BotId == workItemDto.AssignedToBot
             );
                 
-            botStatus?.UpdateLastModified();
+            botData?.UpdateLastModified();
             
         }
 

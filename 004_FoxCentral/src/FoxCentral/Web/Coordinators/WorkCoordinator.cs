@@ -46,7 +46,7 @@ namespace FoxCentral.Web.Coordinators
         private readonly IBotConnectionLookupService connectionService;
         private readonly IStateManagerClient stateTracker;
         private readonly IJobDataCoordinator jobDataCoordinator;
-        private readonly IEncryptedFileService encryptedFilesCoordinator;
+        private readonly IEncryptedFileService encryptedFileService;
         private readonly IWorkTracker workTracker;
         private readonly IBotflowContentHelper botflowContentHelper;
         private readonly INwcResponseService nwcResponseService;
@@ -62,7 +62,7 @@ namespace FoxCentral.Web.Coordinators
             IWorkTracker workTracker,
             IStateManagerClient stateTracker,
             IJobDataCoordinator jobDataCoordinator,
-            IEncryptedFileService encryptedFilesCoordinator,
+            IEncryptedFileService encryptedFileService,
             IBotflowContentHelper botflowContentHelper,
             INwcResponseService nwcResponseService,
             IBotflowService botflowService,
@@ -77,7 +77,7 @@ namespace FoxCentral.Web.Coordinators
             this.stateTracker = stateTracker;
             this.workTracker = workTracker;
             this.jobDataCoordinator = jobDataCoordinator;
-            this.encryptedFilesCoordinator = encryptedFilesCoordinator;
+            this.encryptedFileService = encryptedFileService;
             this.botflowContentHelper = botflowContentHelper;
             this.nwcResponseService = nwcResponseService;
             logger = loggerFactory.CreateLogger<WorkCoordinator>();
@@ -333,7 +333,7 @@ namespace FoxCentral.Web.Coordinators
 
                 if (inputArguments != null)
                 {
-                    var fileContent = encryptedFilesCoordinator.GetFileContentAsJson(job.Project.File);
+                    var fileContent = encryptedFileService.GetFileContentAsJson(job.Project.File);
                     var cVariablesDict = botflowContentHelper.GetInputVariableList(fileContent).ToDictionary(cVariable => cVariable.Name, CVariableMapper.MapCVarToCVariable);
 
                     foreach (var arg in inputArguments)
@@ -1121,7 +1121,7 @@ namespace FoxCentral.Web.Coordinators
                                         .Include(x => x.Job).ThenInclude(x => x.Project).ThenInclude(x => x.File).ThenInclude(x => x.Content)
                                         .FirstAsync(jobInstance => jobInstance.Id == jobInstanceId);
 
-                var fileContent = encryptedFilesCoordinator.GetFileContentAsJson(jobInstance.Job.Project.File);
+                var fileContent = encryptedFileService.GetFileContentAsJson(jobInstance.Job.Project.File);
 
                 return new BotflowDto { BotflowJsonContent = fileContent, ProjectId = jobInstance.Job.Project.Id };
             }
@@ -2123,18 +2123,18 @@ namespace FoxCentral.Web.Coordinators
                 jobHelper.SetCRecordFields(records, WorkEventType.Failed, errorMessage);
 
                 // Result data  already exist when retrying a failed work item, this will append the crecords to it
-                var resutData = await GetResultDataAsync(workItemId);
-                if (resutData != null)
+                var resultData = await GetResultDataAsync(workItemId);
+                if (resultData != null)
                 {
-                    resutData.AddCRecords(records);
-                    dbContext.ResultData.Update(resutData);
+                    resultData.AddCRecords(records);
+                    dbContext.ResultData.Update(resultData);
                 }
                 else
                 {
-                    resutData = jobHelper.BuildResultData(botId, workItemId, jobInstanceId, records);
+                    resultData = jobHelper.BuildResultData(botId, workItemId, jobInstanceId, records);
                 }
 
-                var eventWork = jobHelper.CreateWorkEvent(botId, workItemId, WorkEventType.Failed, errorMessage, resutData);
+                var eventWork = jobHelper.CreateWorkEvent(botId, workItemId, WorkEventType.Failed, errorMessage, resultData);
 
                 if (eventWork != null)
                 {
@@ -2225,7 +2225,7 @@ namespace FoxCentral.Web.Coordinators
                 }
 
                 var bytes = jobBotflowToRun.Project?.File?.Content?.Bytes;
-                var fileContent = Encoding.UTF8.GetString(encryptedFilesCoordinator.GetUnprotectedFileContent(bytes));
+                var fileContent = Encoding.UTF8.GetString(encryptedFileService.GetUnprotectedFileContent(bytes));
 
                 try
                 {

@@ -138,20 +138,20 @@ public class JobBotflowHelper : BaseContextFactory, IJobBotflowHelper
         // Each "New botflow" job yields its trailing number; a name with no space or no numeric
         // suffix yields 0, so the bare "New botflow" counts as slot 0. Duplicate numbers are kept,
         // which makes the gap scan below stop at the repeat.
-        var names = list.Select(j => GetItemFromName(j.Name)).OrderBy(i => i);
+        var numbers = list.Select(j => GetItemFromName(j.Name)).OrderBy(i => i);
         var first = -1;
         // Walks the sorted numbers to find the first gap starting from 0. Example: {0,1,2,4}
         // leaves first at 2, giving "New botflow 3"; {1,2} stops at once, giving plain "New
         // botflow".
-        foreach (var name in names)
+        foreach (var number in numbers)
         {
-            if (name - 1 != first)
+            if (number - 1 != first)
             {
                 break;
             }
             else
             {
-                first = name;
+                first = number;
             }
         }
 

@@ -40,7 +40,7 @@ public class ProductVersionHelper : IProductVersionHelper
     {
         if (System.Version.TryParse(buildSettings.BuildVersion, out var rpacVersion))
         {
-            var productVerionUpdate = new ProductVersionUpdate
+            var productVersionUpdate = new ProductVersionUpdate
             {
                 ProductType = ProductType.RPAC,
                 VerMajor = rpacVersion.Major,
@@ -48,7 +48,7 @@ public class ProductVersionHelper : IProductVersionHelper
                 VerRev = rpacVersion.Build
             };
             var APIKey = licenseApiKeyProvider.GetAPIKey();
-            await licenseServiceClient.SendUpdateVersionInformation(APIKey, productVerionUpdate);
+            await licenseServiceClient.SendUpdateVersionInformation(APIKey, productVersionUpdate);
         }
     }
 
@@ -62,7 +62,7 @@ public class ProductVersionHelper : IProductVersionHelper
             return;
         }
 
-        var productVerionUpdate = new ProductVersionUpdate
+        var productVersionUpdate = new ProductVersionUpdate
         {
             ProductType = ProductType.RPAB,
             VerMajor = botVersion.Major,
@@ -70,7 +70,7 @@ public class ProductVersionHelper : IProductVersionHelper
             VerRev = botVersion.Build
         };
         var APIKey = licenseApiKeyProvider.GetAPIKey();
-        await licenseServiceClient.SendUpdateVersionInformation(APIKey, productVerionUpdate);
+        await licenseServiceClient.SendUpdateVersionInformation(APIKey, productVersionUpdate);
         logger.LogInformation("Successfully sent latest version of Example Bot to RPA API.");
     }
 }

@@ -30,8 +30,8 @@ public class RazorUpgradeHelper : IRazorUpgradeHelper
     {
         // The mark at the end of the block clears this flag, so the block runs once unless a step
         // fails first.
-        bool storedProcedureExecution = await jobBotflowService.DoJobBotflowsNeedToBeUpdatedForRazorUpgrade();
-        if (storedProcedureExecution)
+        bool jobBotflowsNeedUpdate = await jobBotflowService.DoJobBotflowsNeedToBeUpdatedForRazorUpgrade();
+        if (jobBotflowsNeedUpdate)
         {
             try
             {

@@ -172,15 +172,15 @@ namespace FoxCentral.Web.Services
                     var projectId = job.Project.Id;
 
                     // 1) Fetch all versions of the project
-                    var allAsc = await dbContext.BotflowVersions
+                    var allVersions = await dbContext.BotflowVersions
                         .Where(v => v.ProjectId == projectId)
                         .Select(v => new { Entity = v, v.Id, v.ProjectId, v.ContentId, v.CreatedDate, v.IsDeleted })
                         .ToListAsync();
 
-                    if (allAsc.Count > 0)
+                    if (allVersions.Count > 0)
                     {
                         // 2) Compute the newest 5 (kept as soft-deleted) and the rest (hard-deleted) in-memory
-                        var softTargets = allAsc
+                        var softTargets = allVersions
                             .OrderByDescending(v => v.CreatedDate)
                             .Take(5)
                             .Select(v => v.Entity)
@@ -190,7 +190,7 @@ namespace FoxCentral.Web.Services
                             .Select(v => v.Id)
                             .ToList();
 
-                        var toHardDelete = allAsc
+                        var toHardDelete = allVersions
                             .Where(v => !softIds.Contains(v.Id))
                             .Select(v => v.Entity)
                             .ToList();
@@ -1151,21 +1151,19 @@ namespace FoxCentral.Web.Services
                 .Include(jb => jb.JobBotflowUsers)
                 .FirstOrDefaultAsync(jobSpecification);
 
-            var jobBotlfow = job;
-
-            if (jobBotlfow is null)
+            if (job is null)
             {
                 throw new NotFoundException("Botflow does not exist.");
             }
 
-            jobBotlfow.AllDesignersAllowed = jobBotflowUserPermissionDto.AllDesignersAllowed;
-            jobBotlfow.AllParticipantsAllowed = jobBotflowUserPermissionDto.AllParticipantsAllowed;
-            jobBotlfow.LastEdited = DateTimeOffset.UtcNow;
-            jobBotlfow.EditedBy = jobBotflowHelper.GetFullname(username);
+            job.AllDesignersAllowed = jobBotflowUserPermissionDto.AllDesignersAllowed;
+            job.AllParticipantsAllowed = jobBotflowUserPermissionDto.AllParticipantsAllowed;
+            job.LastEdited = DateTimeOffset.UtcNow;
+            job.EditedBy = jobBotflowHelper.GetFullname(username);
 
             if (jobBotflowUserPermissionDto.UserIds == null || jobBotflowUserPermissionDto.UserIds.Count() == 0)
             {
-                jobBotlfow.JobBotflowUsers.Clear();
+                job.JobBotflowUsers.Clear();
                 await this.dbContext.SaveChangesAsync();
                 return;
             }
@@ -1199,16 +1197,16 @@ namespace FoxCentral.Web.Services
             }
 
             // Get Ids of user(s) already assigned to the job
-            var existingJobBotflowUsers = jobBotlfow.JobBotflowUsers.Select(x => x.UserId).ToHashSet();
+            var existingJobBotflowUsers = job.JobBotflowUsers.Select(x => x.UserId).ToHashSet();
 
             // Remove users that don't exist in jobAssignedUsers
             var userIdsToRemove = existingJobBotflowUsers.Except(jobBotflowAssignedUserIds).ToHashSet();
-            jobBotlfow.JobBotflowUsers.RemoveAll(x => userIdsToRemove.Contains(x.UserId));
+            job.JobBotflowUsers.RemoveAll(x => userIdsToRemove.Contains(x.UserId));
 
             // Add users that aren't already assigned to the job
             var userIdsToAdd = jobBotflowAssignedUserIds.Except(existingJobBotflowUsers).ToHashSet();
 
-            jobBotlfow.JobBotflowUsers.AddRange(userIdsToAdd.Select(x => new JobBotflowUser { JobId = jobBotlfow.Id, UserId = x }));
+            job.JobBotflowUsers.AddRange(userIdsToAdd.Select(x => new JobBotflowUser { JobId = job.Id, UserId = x }));
 
             await this.dbContext.SaveChangesAsync();
         }
@@ -1217,18 +1215,18 @@ namespace FoxCentral.Web.Services
         {
             var jobSpecification = new JobHasIdSpecification(jobBotflowId);
 
-            var jobBotlfow = await dbContext.Jobs.Include(jb => jb.JobBotflowUsers)
+            var jobBotflow = await dbContext.Jobs.Include(jb => jb.JobBotflowUsers)
                 .ThenInclude(ju => ju.User)
                 .FirstOrDefaultAsync(jobSpecification);
 
-            if (jobBotlfow is null)
+            if (jobBotflow is null)
             {
                 throw new NotFoundException("Botflow does not exist.");
             }
 
             List<FullUserViewModel> users = await userService.GetUsers();
 
-            var allUserIdsThatHaveAccessToJobBotflow = jobBotlfow.JobBotflowUsers.Select(ju => ju.UserId).ToList();
+            var allUserIdsThatHaveAccessToJobBotflow = jobBotflow.JobBotflowUsers.Select(ju => ju.UserId).ToList();
 
             List<FullUserViewModel> userIdsAssignedToJob = new List<FullUserViewModel>();
 
@@ -1244,8 +1242,8 @@ namespace FoxCentral.Web.Services
             return new JobBotflowUserPermissionDetailDto
             {
                 JobBotflowId = jobBotflowId,
-                AllDesignersAllowed = jobBotlfow.AllDesignersAllowed,
-                AllParticipantsAllowed = jobBotlfow.AllParticipantsAllowed,
+                AllDesignersAllowed = jobBotflow.AllDesignersAllowed,
+                AllParticipantsAllowed = jobBotflow.AllParticipantsAllowed,
                 AssignedUsers = userIdsAssignedToJob,
                 DesignerUsers = users.Where(u => u.Role == FoxCentral.Domain.UserRole.Designer).ToList(),
                 ParticipantUsers = users.Where(u => u.Role == FoxCentral.Domain.UserRole.Participant).ToList()

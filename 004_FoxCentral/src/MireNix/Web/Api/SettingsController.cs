@@ -127,10 +127,10 @@ namespace FoxCentral.Web.Api
                 {
                     return NotFound("Settings record not found.");
                 }
-                var MBFV = 0;
-                int.TryParse(MaxBotflowVersions, out MBFV);
+                var maxBotflowVersions = 0;
+                int.TryParse(MaxBotflowVersions, out maxBotflowVersions);
 
-                settings.MaxBotflowVersions = MBFV;
+                settings.MaxBotflowVersions = maxBotflowVersions;
                 await mireNixContext.SaveChangesAsync();
 
                 return Ok(new { message = "MaxBotflowVersions updated successfully." });

@@ -78,11 +78,11 @@ namespace FoxCentral.Web.Helpers
                 return true;
 
             // When several records share this key, only the first one is checked.
-            CRecord? errorMessagerecord = records.FirstOrDefault(record => record.Key == "BOT_ERRORMSG");
+            CRecord? errorMessageRecord = records.FirstOrDefault(record => record.Key == "BOT_ERRORMSG");
 
-            if (errorMessagerecord != null && errorMessagerecord.Value != null && errorMessagerecord.Value.Value != null && !string.IsNullOrWhiteSpace(errorMessagerecord.Value.Value.ToString()))
+            if (errorMessageRecord != null && errorMessageRecord.Value != null && errorMessageRecord.Value.Value != null && !string.IsNullOrWhiteSpace(errorMessageRecord.Value.Value.ToString()))
             {
-                errorMessage = errorMessagerecord.Value.Value.ToString()!;
+                errorMessage = errorMessageRecord.Value.Value.ToString()!;
                 return false;
             }
 

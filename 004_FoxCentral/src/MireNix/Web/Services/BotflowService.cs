@@ -53,7 +53,7 @@ namespace FoxCentral.Web.Services
             ILoggerFactory loggerFactory,
             IMapper<BotflowRunDataDto, BotflowRunData> runDataDtoMapper,
             IMapper<Job, BotflowRunData> jobToRunDataMapper,
-            IAnalyticsClient analyticsServicesClient
+            IAnalyticsClient analyticsClient
         )
         {
             this.dbContext = dbContext;
@@ -65,7 +65,7 @@ namespace FoxCentral.Web.Services
             this.licenseApiKeyProvider = licenseApiKeyProvider;
             this.runDataDtoMapper = runDataDtoMapper;
             this.jobToRunDataMapper = jobToRunDataMapper;
-            this.analyticsClient = analyticsServicesClient ?? throw new ArgumentNullException(nameof(analyticsServicesClient));
+            this.analyticsClient = analyticsClient ?? throw new ArgumentNullException(nameof(analyticsClient));
             logger = loggerFactory.CreateLogger<BotflowService>();
         }
 
