@@ -34,7 +34,7 @@ namespace Foxtrot64
 				mblnUseHighPerfTimer = true;
 				// Stored as counts per 10^-4 s. CalculateElapsedTime multiplies back by 10000, so
 				// the scaling cancels out.
-				mlngFrequency = (long)(mlngFrequency * 10000);
+				mlngFrequency = mlngFrequency * 10000;
 			}
 		}
 		public double CalculateElapsedTime()
@@ -46,7 +46,7 @@ namespace Foxtrot64
 				// Example at 10,000,000 counts/s (stored as 1e11): 5,000,000 counts / 1e11 * 10000
 				// = 0.5 s, and * 1000 gives 500 ms.
 				Calculate_ElapsedTime = (double)((double)((double)(mlngStopTime - mlngStartTime) / (double)mlngFrequency) * 10000);
-				Calculate_ElapsedTime = (double)(Calculate_ElapsedTime * 1000);
+				Calculate_ElapsedTime = Calculate_ElapsedTime * 1000;
 				return Calculate_ElapsedTime;
 			}
 			catch (Exception)
@@ -60,7 +60,7 @@ namespace Foxtrot64
 		/// </summary>
 		public void Pause(int intMilliseconds, int intSleep_Milliseconds)
 		{
-			double lngTimeOut = 0;
+			double dblElapsed = 0;
 			try
 			{
 				if (intSleep_Milliseconds > intMilliseconds)
@@ -71,7 +71,7 @@ namespace Foxtrot64
 				if (mblnUseHighPerfTimer == false)
 				{
 					int intSeconds = 0;
-					intSeconds = (int)intMilliseconds / 1000;
+					intSeconds = intMilliseconds / 1000;
 
 					Pause_Seconds(intSeconds, intSleep_Milliseconds); return;
 				}
@@ -79,9 +79,9 @@ namespace Foxtrot64
 
 				// DoEvents keeps the UI responsive during the wait, so other message handlers can
 				// run before this method returns.
-				while (lngTimeOut < intMilliseconds)
+				while (dblElapsed < intMilliseconds)
 				{
-					lngTimeOut = CalculateElapsedTime();
+					dblElapsed = CalculateElapsedTime();
 					if (intSleep_Milliseconds > 0) { System.Threading.Thread.Sleep(intSleep_Milliseconds); }
 					System.Windows.Forms.Application.DoEvents();
 				}
@@ -98,14 +98,14 @@ namespace Foxtrot64
 			{
 				// Zero or negative waits return at once.
 				if (sngSeconds <= 0) { return; }
-				dblStart_Time = (double)(DateTime.Now.TimeOfDay.TotalSeconds);
-				dblEnd_Time = (double)(dblStart_Time + sngSeconds);
+				dblStart_Time = DateTime.Now.TimeOfDay.TotalSeconds;
+				dblEnd_Time = dblStart_Time + sngSeconds;
 
 				while (DateTime.Now.TimeOfDay.TotalSeconds < dblEnd_Time)
 				{
-					if ((double)(DateTime.Now.TimeOfDay.TotalSeconds) < dblStart_Time)
+					if (DateTime.Now.TimeOfDay.TotalSeconds < dblStart_Time)
 					{
-						dblEnd_Time = (double)(dblEnd_Time - mintTOTAL_DAILY_SECS);
+						dblEnd_Time = dblEnd_Time - mintTOTAL_DAILY_SECS;
 					}
 					if (intSleep_Milliseconds > 0) { System.Threading.Thread.Sleep(intSleep_Milliseconds); }
 					System.Windows.Forms.Application.DoEvents();

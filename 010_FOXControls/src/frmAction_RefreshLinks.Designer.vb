@@ -10,7 +10,7 @@ Partial Class frmAction_RefreshLinks
 
         If Not (mobjFormLayoutEngine.Control(mstrKEY_TEXT_LINK) Is Nothing) Then
             Dim objTextbox = DirectCast(mobjFormLayoutEngine.Control(mstrKEY_TEXT_LINK), FOXCommonControls.ucTextbox)
-            RemoveHandler objTextbox.MouseDown, AddressOf HandleLinkGridMouseDown
+            RemoveHandler objTextbox.MouseDown, AddressOf HandleLinkTextboxMouseDown
             objTextbox = Nothing
         End If
         If disposing AndAlso components IsNot Nothing Then

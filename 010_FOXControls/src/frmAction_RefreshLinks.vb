@@ -108,7 +108,7 @@ ErrorHandler:
             objtxtLink.AddButton(ucTextbox.genmTextboxButtonTypes.genmTextboxButtonTypes_Focus, True)
             ' Removed again in Dispose. The key used there must stay the same as the one used
             ' here.
-            AddHandler objtxtLink.MouseDown, AddressOf HandleLinkGridMouseDown
+            AddHandler objtxtLink.MouseDown, AddressOf HandleLinkTextboxMouseDown
             objtxtLink = Nothing
 
             objColumn1.AddCheckbox(mstrKEY_CHECK_REFRESHALL, mobjSession.Lang("ACTIONFORM_REFRESHLINKS_REFRESHALL", genmLanguage.genmLanguage_Default), False, CLayoutControl.genmLayoutWidth_Checkbox.Spring, 0, 1, 1, True)
@@ -236,7 +236,7 @@ ErrorHandler:
 
 #Region " Private Methods "
 
-    Private Sub HandleLinkGridMouseDown(sender As Object, e As MouseEventArgs)
+    Private Sub HandleLinkTextboxMouseDown(sender As Object, e As MouseEventArgs)
         Dim lngButtonXBorder As Integer = 0
 
         On Error GoTo ErrorHandler

@@ -152,7 +152,7 @@ namespace RalvaLia
 
                 mobjFoxCentralClient.RestartReceiver += ReceiveRPACentralRestart;
 
-                mobjFoxCentralClient.StatusUpdateRequestReceiver += RecieveStatusRequest;
+                mobjFoxCentralClient.StatusUpdateRequestReceiver += ReceiveStatusRequest;
 
             }
             catch (Exception ex)
@@ -211,7 +211,7 @@ namespace RalvaLia
                         this.mobjFoxCentralClient.JobInstancePreTaskReceiver -= ReceivePreTask;
                         this.mobjFoxCentralClient.ResetBotReceiver -= ReceiveResetBot;
                         this.mobjFoxCentralClient.RestartReceiver -= ReceiveRPACentralRestart;
-                        this.mobjFoxCentralClient.StatusUpdateRequestReceiver -= RecieveStatusRequest;
+                        this.mobjFoxCentralClient.StatusUpdateRequestReceiver -= ReceiveStatusRequest;
 
                         // The close is requested only while the client is Connected. It is started
                         // without being awaited, and the field is set to null on the very next
@@ -482,7 +482,7 @@ namespace RalvaLia
             }// try, catch, finally
         }
 
-        private async void RecieveStatusRequest(object objSender, StatusUpdateRequest objStatusUpdateRequest)
+        private async void ReceiveStatusRequest(object objSender, StatusUpdateRequest objStatusUpdateRequest)
         {
             int intThreadId = System.Threading.Thread.CurrentThread.ManagedThreadId;
 

@@ -276,7 +276,7 @@ namespace RalvaLia
             CHighPerformanceTimer objTimer = null;
 
             double dblDurationTimeout = 0.0;
-            string strLogFileTextTemp = "";
+            string strError = "";
 
             try
             {
@@ -302,10 +302,9 @@ namespace RalvaLia
                 dblDurationTimeout = 3000; //#314 increase timeout to 3s
 
                 objTimer = new CHighPerformanceTimer();
-                CHighPerformanceTimer objTimerRemaining = new CHighPerformanceTimer();
 
                 // Start timer
-                strLogFileTextTemp = "";
+                strError = "";
                 objTimer.StartTimer();
 
                 // NOTE: BE CAREFUL USING mobjThread.ThreadState == ThreadState.Running !!!
@@ -315,7 +314,7 @@ namespace RalvaLia
                     // Busy-waits with no sleep, so this spins one core for up to 3000 ms. The loop
                     // ends once the worker reports Stopped or Aborted, or the timer passes the
                     // timeout.
-                    if (objTimer.GetElapsedMillisecs(false, ref strLogFileTextTemp) > dblDurationTimeout)
+                    if (objTimer.GetElapsedMillisecs(false, ref strError) > dblDurationTimeout)
                     {
                         break;
                     }
@@ -336,7 +335,7 @@ namespace RalvaLia
 
                     do
                     {
-                        if (objTimer.GetElapsedMillisecs(false, ref strLogFileTextTemp) > dblDurationTimeout)
+                        if (objTimer.GetElapsedMillisecs(false, ref strError) > dblDurationTimeout)
                         {
                             break;
                         }
@@ -370,7 +369,7 @@ namespace RalvaLia
         private void ThreadWorker_SendMessageToBot()
         {
             int intCurrentManagedThreadID = System.Threading.Thread.CurrentThread.ManagedThreadId;
-            string strResponseFromPipeServer;
+            string strMessageToSend;
 
             try
             {
@@ -385,9 +384,8 @@ namespace RalvaLia
                 // Dispose only clears the reference and never disposes it.
                 mobjPipeClient = new CPipeClient(mobjDiag);
 
-                // Despite the variable name, this holds the outgoing message, not a reply from the
-                // server.
-                strResponseFromPipeServer = mstrMessage;
+                // This holds the outgoing message, not a reply from the server.
+                strMessageToSend = mstrMessage;
 
                 #region Timeouts of 1 Second
 
@@ -407,19 +405,19 @@ namespace RalvaLia
                     if (mblnIsRPAListener)
                     {
                         // Send the message
-                        mobjPipeClient.Send(strResponseFromPipeServer, "LISTENERRPA" + mstrSessionID, intWaitPipeConnectionTimeoutMilliseconds, intReadPipeCompleteTimeoutMilliseconds);
+                        mobjPipeClient.Send(strMessageToSend, "LISTENERRPA" + mstrSessionID, intWaitPipeConnectionTimeoutMilliseconds, intReadPipeCompleteTimeoutMilliseconds);
                     }
                     else
                     {
                         // Send the message
-                        mobjPipeClient.Send(strResponseFromPipeServer, "LISTENERBOT" + mstrSessionID, intWaitPipeConnectionTimeoutMilliseconds, intReadPipeCompleteTimeoutMilliseconds);
+                        mobjPipeClient.Send(strMessageToSend, "LISTENERBOT" + mstrSessionID, intWaitPipeConnectionTimeoutMilliseconds, intReadPipeCompleteTimeoutMilliseconds);
                     }
                     
                 }
                 else
                 {
                     // Send the message
-                    mobjPipeClient.Send(strResponseFromPipeServer, "LISTENERBOT", intWaitPipeConnectionTimeoutMilliseconds, intReadPipeCompleteTimeoutMilliseconds);
+                    mobjPipeClient.Send(strMessageToSend, "LISTENERBOT", intWaitPipeConnectionTimeoutMilliseconds, intReadPipeCompleteTimeoutMilliseconds);
 
                 }
 
@@ -427,7 +425,7 @@ namespace RalvaLia
                 // throw.
                 if (mobjDiag != null && mobjDiag.IsTraceOn == true)
                 {
-                    mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod(), "Sending response -> " + strResponseFromPipeServer, 0, 0, false, FOXEnum.genmTraceLineColor.enterexitcomplete, true, false
+                    mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod(), "Sending response -> " + strMessageToSend, 0, 0, false, FOXEnum.genmTraceLineColor.enterexitcomplete, true, false
                         , intCurrentManagedThreadID);
                 }
 

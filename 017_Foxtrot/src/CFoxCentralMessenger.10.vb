@@ -19,7 +19,7 @@ Partial Public Class CFoxCentralMessenger
 	Public Delegate Sub PostTaskWorkItemEventHandler()
 	Public Delegate Sub ResetErroredBotEventHandler()
 	Public Delegate Sub ResumeWorkItemEventEventHandler(ByRef lstFieldInfo As FOXTechRPABot.CRecord, ByRef blnComplete As Boolean)
-	Public Delegate Sub RunWorkItemEventHandler(ByRef lstFieldInfo As FOXTechRPABot.CRecord, ByVal intInstanceID As Integer, ByRef blnComplete As Boolean)
+	Public Delegate Sub RunWorkItemEventHandler(ByRef objRecord As FOXTechRPABot.CRecord, ByVal intWorkItemID As Integer, ByRef blnComplete As Boolean)
 	Public Delegate Sub SessionTerminateEventHandler(ByVal blnPromptForDirtySave As Boolean, ByVal blnAutoSave As Boolean)
 	Public Delegate Sub SkipWorkItemEventEventHandler()
 	Public Delegate Sub BotFromRPACFailedEventHandler(ByVal venmActionErrorType As FOXEnum.genmActionErrorType)
@@ -123,7 +123,7 @@ Partial Public Class CFoxCentralMessenger
 		End Try
 	End Sub
 
-	Private Delegate Sub loadJobsDelegate()
+	Private Delegate Sub ResumeDelegate()
 
 
 	Private Delegate Sub PostTaskEventDelegate()

@@ -408,11 +408,11 @@ Err_Handler:
             ' A resume that arrives after the current work item was skipped is ignored. The run
             ' then stays in the Skipped state.
             If mvenmCurrentWorkItemState <> genmRPACentralWorkItemRunState.mgenmRPACentralWorkItemRunSkipped Then
-                Dim update As New loadJobsDelegate(AddressOf RaiseResume)
+                Dim objRunResume As New ResumeDelegate(AddressOf RaiseResume)
                 ' BeginInvoke runs RaiseResume on a thread-pool thread and returns at once, so
                 ' this handler does not wait for it. EndInvoke is never called, so errors inside
                 ' RaiseResume do not reach the Catch below.
-                update.BeginInvoke(Nothing, Nothing)
+                objRunResume.BeginInvoke(Nothing, Nothing)
             Else
                 If Not mobjDiag Is Nothing Then
                     If mobjDiag.IsTraceOn() Then mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod, "The previous Workitem (" & mintCurrentWorkItemID & ") was skipped. Ignoring this resume so a new WorkItem can be sent from RPAC", 0, 0, False, genmTraceLineColor.mgenmTraceLineColorNormal, True, False, intCurrThreadID)

@@ -106,17 +106,17 @@ Partial Public Class CFoxCentralMessenger
         Dim intCurrentThreadID As Integer = Thread.CurrentThread.ManagedThreadId
         Dim objBotRecord As FOXTechRPABot.CRecord = New FOXTechRPABot.CRecord
         Dim strKey As String = String.Empty
-        Dim strValue As String = String.Empty
+        Dim strType As String = String.Empty
         Dim intCount As Integer = 0
 
         Try
             If Not mobjDiag Is Nothing AndAlso mobjDiag.IsTraceOn = True Then mobjDiag.AddTraceEnter(System.Reflection.MethodBase.GetCurrentMethod(), , , intCurrentThreadID)
             If Not mobjBotRPACDiag Is Nothing AndAlso mobjBotRPACDiag.IsTraceOn = True Then mobjBotRPACDiag.AddTraceEnter(System.Reflection.MethodBase.GetCurrentMethod(), , , intCurrentThreadID)
-            ' strKey and strValue are set before each Add, so if a field fails they still name
+            ' strKey and strType are set before each Add, so if a field fails they still name
             ' that field for the error message.
             For Each objCentralField As FoxCentral.Integration.Models.CRecord In objCentralRecord
                 strKey = objCentralField.Key.ToString
-                strValue = objCentralField.Value.Type.ToString
+                strType = objCentralField.Value.Type.ToString
                 objBotRecord.FieldValueDictionary.Add(objCentralField.Key, objCentralField.Value.Value)
                 objBotRecord.FieldTypeDictionary.Add(objCentralField.Key, objCentralField.Value.Type)
                 If Not mobjDiag Is Nothing AndAlso mobjDiag.IsTraceOn = True Then mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "objCentralRecord[" & intCount & "] = Key(" & objCentralField.Key & "), Value(" & objCentralField.Value.Value.ToString & "), Type(" & objCentralField.Value.Type.ToString & ")", , , , , bNewLine:=True, intThreadId:=intCurrentThreadID)
@@ -127,7 +127,7 @@ Partial Public Class CFoxCentralMessenger
             ' takes the field key and the action number takes its type. CreateErrorMessage reads
             ' them that way for aetInvalidValueInfo.
             mstrAbortedActionName = strKey
-            mstrAbortedActionNo = strValue
+            mstrAbortedActionNo = strType
             ' Any failure throws away the part-built record and returns Nothing, so callers must
             ' check the result for Nothing. A Nothing input array ends up here too.
             If Not objBotRecord Is Nothing Then

@@ -34,7 +34,7 @@ Partial Public Class CFoxCentralMessenger
         'Start of the Function
 
         Dim intCurrentManagedID = Thread.CurrentThread.ManagedThreadId
-        Dim objConsole As RPACentralHelper.CBotflowViewModel = Nothing
+        Dim objBotflowInfo As RPACentralHelper.CBotflowViewModel = Nothing
         Try
             Try
 
@@ -145,10 +145,10 @@ Partial Public Class CFoxCentralMessenger
 
                 Dim strBotflowCompress As String = ""
                 Dim strDataSetJSON As String = ""
-                ' GetBotflow fills objConsole, strBotflowCompress and strDataSetJSON for this
+                ' GetBotflow fills objBotflowInfo, strBotflowCompress and strDataSetJSON for this
                 ' JobId. On failure the values stay as they were, which are the payload values
                 ' when tracing parsed them and otherwise empty strings.
-                If Not Me.mobjRPACentralHelper.GetBotflow(objPreTaskEvent.JobId, objConsole, strBotflowCompress, strDataSetJSON) Then
+                If Not Me.mobjRPACentralHelper.GetBotflow(objPreTaskEvent.JobId, objBotflowInfo, strBotflowCompress, strDataSetJSON) Then
                     If Not mobjDiag Is Nothing Then
                         If mobjDiag.IsTraceOn Then
                             mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, $"FAILED to get the botflow ({objPreTaskEvent.JobId})", 0, 0, False, genmTraceLineColor.LIGHTGRAY, True, False, intCurrentManagedID)
@@ -185,7 +185,7 @@ Partial Public Class CFoxCentralMessenger
                     ' LoadBotflow is raised even when both strings are empty. If no handler is
                     ' attached, RaiseEvent does nothing. A handler's exception is only traced, so
                     ' the input variables are still copied and completion is still reported.
-                    RaiseEvent LoadBotflow(strBotflow, strDataSetSchema, objConsole)
+                    RaiseEvent LoadBotflow(strBotflow, strDataSetSchema, objBotflowInfo)
                 Catch objException As Exception
                     If Not mobjDiag Is Nothing Then
                         If mobjDiag.IsTraceOn Then

@@ -74,7 +74,7 @@ Partial Public Class CFoxCentralMessenger
     ''' This is an Async Sub, so the sender cannot await it or see its exceptions. Every failure
     ''' must be caught here.
     ''' </summary>
-    Private Async Sub ReceiveRPACentralRestart(objSender As Object, objResetEvent As RestartEventArgs)
+    Private Async Sub ReceiveRPACentralRestart(objSender As Object, objRestartEvent As RestartEventArgs)
         Dim iThreadID As Integer = Thread.CurrentThread.ManagedThreadId
         Dim stCentralRPACWebServiceUrl As String = String.Empty
         ' If NewRpaHostingUrl or mstrFoxCentralBaseUrl is Nothing, the EndsWith calls throw. The
@@ -83,16 +83,16 @@ Partial Public Class CFoxCentralMessenger
             'raise an event only if the values on new url is different from existed state variable.            
             If mobjDiag?.IsTraceOn Then
                 mobjDiag.AddTraceEnter(MethodBase.GetCurrentMethod(), 0, genmTraceLineColor.genTLC_BLACK, iThreadID)
-                mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Bef -> " & "CompareOrdinal(" & mstrFoxCentralBaseUrl & ". " & objResetEvent.NewRpaHostingUrl & ")", 0, 0, False, genmTraceLineColor.genTLC_BLACK, True, False, iThreadID)
+                mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Bef -> " & "CompareOrdinal(" & mstrFoxCentralBaseUrl & ". " & objRestartEvent.NewRpaHostingUrl & ")", 0, 0, False, genmTraceLineColor.genTLC_BLACK, True, False, iThreadID)
             End If
             If mobjBotRPACDiag?.IsTraceOn Then
                 mobjBotRPACDiag.AddTraceEnter(MethodBase.GetCurrentMethod, 0, genmTraceLineColor.genTLC_BLACK, iThreadID)
-                mobjBotRPACDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Bef -> " & "CompareOrdinal(" & mstrFoxCentralBaseUrl & ". " & objResetEvent.NewRpaHostingUrl & ")", 0, 0, False, genmTraceLineColor.genTLC_BLACK, True, False, iThreadID)
+                mobjBotRPACDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Bef -> " & "CompareOrdinal(" & mstrFoxCentralBaseUrl & ". " & objRestartEvent.NewRpaHostingUrl & ")", 0, 0, False, genmTraceLineColor.genTLC_BLACK, True, False, iThreadID)
             End If
             ' The stored base URL is given the same trailing slash as the new URL before
             ' comparing, so a difference in the trailing slash alone raises no event. For example,
             ' "base" against "base/" becomes "base/" against "base/", which compares equal.
-            If objResetEvent.NewRpaHostingUrl.EndsWith("/") Then
+            If objRestartEvent.NewRpaHostingUrl.EndsWith("/") Then
                 If mstrFoxCentralBaseUrl.EndsWith("/") Then
                     stCentralRPACWebServiceUrl = mstrFoxCentralBaseUrl
                 Else
@@ -108,16 +108,16 @@ Partial Public Class CFoxCentralMessenger
             ' An ordinal comparison is case-sensitive, so URLs that differ only in letter case
             ' still raise UpdateFoxCentralBaseUrl. The event carries the new URL exactly as
             ' received, with its own trailing slash.
-            If String.CompareOrdinal(stCentralRPACWebServiceUrl, objResetEvent.NewRpaHostingUrl) <> 0 Then
+            If String.CompareOrdinal(stCentralRPACWebServiceUrl, objRestartEvent.NewRpaHostingUrl) <> 0 Then
                 ' Handlers run on a thread-pool thread, not the caller's thread. Any handler that
                 ' touches Windows Forms controls must marshal back to the UI thread. An exception
                 ' thrown by a handler comes back through the Await and goes to the outer Catch.
                 Await Task.Run(Sub()
-                                   RaiseEvent UpdateFoxCentralBaseUrl(objResetEvent.NewRpaHostingUrl)
+                                   RaiseEvent UpdateFoxCentralBaseUrl(objRestartEvent.NewRpaHostingUrl)
                                End Sub)
-                If mobjDiag?.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Aft -> " & "RaiseEvent UpdateFoxCentralBaseUrl(" & objResetEvent.NewRpaHostingUrl & ")", 0, 0, False, genmTraceLineColor.genTLC_BLACK, True, False, iThreadID)
+                If mobjDiag?.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Aft -> " & "RaiseEvent UpdateFoxCentralBaseUrl(" & objRestartEvent.NewRpaHostingUrl & ")", 0, 0, False, genmTraceLineColor.genTLC_BLACK, True, False, iThreadID)
             Else
-                If mobjDiag?.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Aft -> " & "CompareOrdinal(" & mstrFoxCentralBaseUrl & ". " & objResetEvent.NewRpaHostingUrl & ")" & " No Event Raised", 0, 0, False, genmTraceLineColor.genTLC_BLACK, True, False, iThreadID)
+                If mobjDiag?.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Aft -> " & "CompareOrdinal(" & mstrFoxCentralBaseUrl & ". " & objRestartEvent.NewRpaHostingUrl & ")" & " No Event Raised", 0, 0, False, genmTraceLineColor.genTLC_BLACK, True, False, iThreadID)
             End If
 
         Catch ex As Exception

@@ -38,7 +38,7 @@ Partial Public Class CFoxCentralMessenger
         Dim intWkrItmTraceThreadID As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
         ' Starts False. A non-error item is completed below only if a RunWorkItem handler sets
         ' this to True.
-        Dim bNoActiveStep As Boolean = False
+        Dim blnComplete As Boolean = False
 
         Try
             If Not mobjDiag Is Nothing Then
@@ -137,9 +137,9 @@ Partial Public Class CFoxCentralMessenger
                     End If
                 End If
                 Try
-                    ' bNoActiveStep is passed to the handlers along with the record and the item
+                    ' blnComplete is passed to the handlers along with the record and the item
                     ' ID. Its value after they return decides completion below.
-                    RaiseEvent RunWorkItem(mobjFOXTechRPARecord, objWorkItemEvent.WorkItemId, bNoActiveStep)
+                    RaiseEvent RunWorkItem(mobjFOXTechRPARecord, objWorkItemEvent.WorkItemId, blnComplete)
                 Catch ex As Exception
                     If Not mobjDiag Is Nothing Then
                         If mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", , , True, genmTraceLineColor.Red, , , intWkrItmTraceThreadID)
@@ -159,12 +159,12 @@ Partial Public Class CFoxCentralMessenger
                 ' BFCE-828 
                 Select Case mvenmCurrentWorkItemState
                     ' The state is read after the handlers return, since the run may have moved it
-                    ' to Error. Any other state completes the item only when bNoActiveStep came
+                    ' to Error. Any other state completes the item only when blnComplete came
                     ' back True; otherwise nothing is reported for the item here.
                     Case genmRPACentralWorkItemRunState.Error
                         ErrorWorkItem()
                     Case Else
-                        If bNoActiveStep = True Then
+                        If blnComplete = True Then
                             CompleteWorkItem()
                         End If
                 End Select

@@ -17,18 +17,18 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 	Public Async Sub DisconnectFromRPAClientAsync()
 		' Captured before the first Await, so every trace line of this call carries the starting
 		' thread ID even when the continuation resumes on another thread.
-		Dim mintManagedThreadID As Integer = Thread.CurrentThread.ManagedThreadId
+		Dim intThreadID As Integer = Thread.CurrentThread.ManagedThreadId
 		' Terminate the connection to the RPA Client
 		Try
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceEnter(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
-			If mobjBotRPACDiag IsNot Nothing AndAlso mobjBotRPACDiag.IsTraceOn Then mobjBotRPACDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> await mobjFoxCentralClient.CloseConnection()", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceEnter(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
+			If mobjBotRPACDiag IsNot Nothing AndAlso mobjBotRPACDiag.IsTraceOn Then mobjBotRPACDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> await mobjFoxCentralClient.CloseConnection()", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, intThreadID)
 			' An Async Sub cannot be awaited. A failure to close is only traced and never reaches
 			' the caller.
 			Await mobjFoxCentralClient.CloseConnection()
 		Catch ex As Exception
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, intThreadID)
 		Finally
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
 		End Try
 
 	End Sub
@@ -37,13 +37,13 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 	''' Use for Console App
 	''' </summary>
 	Public Async Sub ErrorWorkItem()
-		Dim mintManagedThreadID As Integer = Thread.CurrentThread.ManagedThreadId
+		Dim intThreadID As Integer = Thread.CurrentThread.ManagedThreadId
 
 		'-- Do error
 		Dim strErrorDescription As String = String.Empty
 		' Stays Nothing when there is no valid bot record, and Nothing is then sent to the server
 		' as the record list.
-		Dim mobjFoxCentralRecords As List(Of CRecord) = Nothing
+		Dim lstFoxCentralRecords As List(Of CRecord) = Nothing
 		'''' Automatically take R1 and C1
 		'''	Automatically call to the 2nd method
 		'''	Automatically call to CreateErrorMessage to get the error msg
@@ -52,7 +52,7 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 		' built from it carry the same message.
 		If mobjFOXTechRPARecord IsNot Nothing AndAlso mobjFOXTechRPARecord.IsValid Then
 			mobjFOXTechRPARecord.SetBotErrorMsgField(strErrorDescription)
-			mobjFoxCentralRecords = ConvertBotRecordToCentralRecord(mobjFOXTechRPARecord)
+			lstFoxCentralRecords = ConvertBotRecordToCentralRecord(mobjFOXTechRPARecord)
 		End If
 
 		'-- Update Skip button
@@ -61,14 +61,14 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 		' Only the server call is inside this Try. Building the message, converting the record and
 		' raising the event all run before it, outside any handler.
 		Try
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceEnter(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceEnter(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
 			' Do RPA Error
-			Await mobjFoxCentralClient.InvokeWorkItemErrored(mintCurrentWorkItemID, strErrorDescription, mobjFoxCentralRecords)
+			Await mobjFoxCentralClient.InvokeWorkItemErrored(mintCurrentWorkItemID, strErrorDescription, lstFoxCentralRecords)
 
 		Catch ex As Exception
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, intThreadID)
 		Finally
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
 		End Try
 	End Sub
 
@@ -76,7 +76,7 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 	''' Use for Console App
 	''' </summary>
 	Public Async Sub PauseWorkItem()
-		Dim mintManagedThreadID As Integer = Thread.CurrentThread.ManagedThreadId
+		Dim intThreadID As Integer = Thread.CurrentThread.ManagedThreadId
 		' The skip button is shown before the state changes and before the server is told, so it
 		' appears even if the pause call fails.
 		RaiseEvent ShowSkipRecordButton()
@@ -91,13 +91,13 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 		If mobjBotRPACDiag IsNot Nothing AndAlso mobjBotRPACDiag.IsTraceOn Then mobjBotRPACDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Aft -> Change mvenmCurrentWorkItemState(" & mvenmCurrentWorkItemState.ToString & ")", 1, 0, False, genmTraceLineColor.Client_Elapseds, True, False)
 
 		Try
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> mobjFoxCentralClient.InvokeWorkItemPaused(" & mintCurrentWorkItemID & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> mobjFoxCentralClient.InvokeWorkItemPaused(" & mintCurrentWorkItemID & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, intThreadID)
 			Await mobjFoxCentralClient.InvokeWorkItemPaused(mintCurrentWorkItemID)
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Aft -> mobjFoxCentralClient.InvokeWorkItemPaused(" & mintCurrentWorkItemID & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Aft -> mobjFoxCentralClient.InvokeWorkItemPaused(" & mintCurrentWorkItemID & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, intThreadID)
 		Catch ex As Exception
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, intThreadID)
 		Finally
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
 		End Try
 	End Sub
 
@@ -106,20 +106,20 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 	''' </summary>
 	''' <param name="intInstanceID"></param>
 	Public Async Function PreTaskCompleted(intInstanceID As Integer) As Task
-		Dim mintManagedThreadID As Integer = Thread.CurrentThread.ManagedThreadId
+		Dim intThreadID As Integer = Thread.CurrentThread.ManagedThreadId
 		' Returns a Task so callers can await the report. Every failure is caught, so the Task
 		' completes normally even when the server call fails.
 		Try
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceEnter(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
-			If mobjBotRPACDiag IsNot Nothing AndAlso mobjBotRPACDiag.IsTraceOn Then mobjBotRPACDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> Await mobjFoxCentralClient.InvokeJobInstancePreTaskCompleted(" & intInstanceID.ToString & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceEnter(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
+			If mobjBotRPACDiag IsNot Nothing AndAlso mobjBotRPACDiag.IsTraceOn Then mobjBotRPACDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> Await mobjFoxCentralClient.InvokeJobInstancePreTaskCompleted(" & intInstanceID.ToString & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, intThreadID)
 			'----- Run
 			Await mobjFoxCentralClient.InvokeJobInstancePreTaskCompleted(intInstanceID)
-			If mobjBotRPACDiag IsNot Nothing AndAlso mobjBotRPACDiag.IsTraceOn Then mobjBotRPACDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Aft -> Await mobjFoxCentralClient.InvokeJobInstancePreTaskCompleted(" & intInstanceID.ToString & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, mintManagedThreadID)
+			If mobjBotRPACDiag IsNot Nothing AndAlso mobjBotRPACDiag.IsTraceOn Then mobjBotRPACDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Aft -> Await mobjFoxCentralClient.InvokeJobInstancePreTaskCompleted(" & intInstanceID.ToString & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, intThreadID)
 
 		Catch ex As Exception
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, intThreadID)
 		Finally
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
 		End Try
 	End Function
 
@@ -128,19 +128,19 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 	''' </summary>
 	''' <param name="intInstanceID"></param>
 	Public Async Sub PreTaskStarted(intInstanceID As Integer)
-		Dim mintManagedThreadID As Integer = Thread.CurrentThread.ManagedThreadId
+		Dim intThreadID As Integer = Thread.CurrentThread.ManagedThreadId
 		' As an Async Sub this cannot be awaited. Nothing here orders it against a later
 		' PreTaskCompleted call for the same instance.
 		Try
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceEnter(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
-			If mobjBotRPACDiag IsNot Nothing AndAlso mobjBotRPACDiag.IsTraceOn Then mobjBotRPACDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> Await mobjFoxCentralClient.InvokeJobInstancePreTaskStarted(" & intInstanceID.ToString & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceEnter(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
+			If mobjBotRPACDiag IsNot Nothing AndAlso mobjBotRPACDiag.IsTraceOn Then mobjBotRPACDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> Await mobjFoxCentralClient.InvokeJobInstancePreTaskStarted(" & intInstanceID.ToString & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, intThreadID)
 			'----- Run
 			Await mobjFoxCentralClient.InvokeJobInstancePreTaskStarted(intInstanceID)
 
 		Catch ex As Exception
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, intThreadID)
 		Finally
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
 		End Try
 	End Sub
 
@@ -148,18 +148,18 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 	''' Use for Console App
 	''' </summary>
 	Public Async Sub ResumeWorkItem()
-		Dim mintManagedThreadID As Integer = Thread.CurrentThread.ManagedThreadId
+		Dim intThreadID As Integer = Thread.CurrentThread.ManagedThreadId
 		Try
 			' Hidden before the server is told, and it stays hidden if InvokeWorkItemResumed
 			' fails.
 			RaiseEvent HideSkipRecordButton()
 
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> mobjFoxCentralClient.InvokeWorkItemResumed(" & mintCurrentWorkItemID & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Bef -> mobjFoxCentralClient.InvokeWorkItemResumed(" & mintCurrentWorkItemID & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, intThreadID)
 			Try
 				Await mobjFoxCentralClient.InvokeWorkItemResumed(mintCurrentWorkItemID)
-				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Aft -> mobjFoxCentralClient.InvokeWorkItemResumed(" & mintCurrentWorkItemID & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, mintManagedThreadID)
+				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Aft -> mobjFoxCentralClient.InvokeWorkItemResumed(" & mintCurrentWorkItemID & ")", 0, 0, False, genmTraceLineColor.Client_Elapseds, True, False, intThreadID)
 			Catch ex As Exception
-				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, mintManagedThreadID)
+				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", 0, 0, True, genmTraceLineColor.Client_Normal_Errors, True, False, intThreadID)
 				' Leaves without calling ReceiveResume, so the local resume runs only after the
 				' server accepted the resume. No exit trace is written on this path.
 				Exit Sub
@@ -168,7 +168,7 @@ Partial Public Class CFoxCentralMessenger : Implements IDisposable
 			' exception here falls to the outer Catch.
 			ReceiveResume(Me, New EventArgs())
 		Catch ex As Exception
-			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, mintManagedThreadID)
+			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceExit(Reflection.MethodBase.GetCurrentMethod, 0, genmTraceLineColor.Client_Elapseds, intThreadID)
 		End Try
 	End Sub
 End Class

@@ -80,7 +80,7 @@ Public Module modFoxtrotMain
     mobjProject.OpenBotflow(strBotflow)
   End Sub
 
-  Private Sub RunWorkItem(ByRef objRecord As FOXTechRPABot.CRecord, ByVal intInstanceID As Integer, ByRef blnComplete As Boolean)
+  Private Sub RunWorkItem(ByRef objRecord As FOXTechRPABot.CRecord, ByVal intWorkItemID As Integer, ByRef blnComplete As Boolean)
     mobjRecord = objRecord
     blnComplete = mobjRun.RunRecord(objRecord.FieldValueDictionary)
   End Sub

@@ -1135,7 +1135,7 @@ namespace RPAStarter
             int intThreadID = Thread.CurrentThread.ManagedThreadId;
             int intPos = 0 ;
             int intPos2 = 0;
-            string strAppDirectory = string.Empty;
+            string strLogFilePath = string.Empty;
             try
             {
                 // The program's name and its arguments: the path Mono puts first holds slashes.
@@ -1161,14 +1161,14 @@ namespace RPAStarter
                         // "RPAStarterLog_3_250102_031500.txt". The "hh" format is a 12-hour clock,
                         // so morning and afternoon runs at the same clock time produce the same
                         // name.
-                        strAppDirectory = Path.Combine(mstrCommand.Substring(intPos2 + 1).Trim(), "RPAStarterLog_" + mstrSessionID + "_" + DateTime.Now.ToString("yyMMdd_hhmmss") + ".txt" );
+                        strLogFilePath = Path.Combine(mstrCommand.Substring(intPos2 + 1).Trim(), "RPAStarterLog_" + mstrSessionID + "_" + DateTime.Now.ToString("yyMMdd_hhmmss") + ".txt" );
                         if (mobjDiag != null)
                         {
                             // Tracing is switched on only on this path. The other branches switch
                             // it off.
                             mobjDiag.IsTraceOn = true;
                             mobjDiag.SilentMode = true;
-                            mobjDiag.StartTrace(false, ref strAppDirectory, true);
+                            mobjDiag.StartTrace(false, ref strLogFilePath, true);
                         }
                         if (mobjDiag != null)
                         {
@@ -1177,7 +1177,7 @@ namespace RPAStarter
                                 mobjDiag.AddTraceItem(MethodInfo.GetCurrentMethod(), "Login -> '" + mstrSessionID + "'", 0, 0, false, genmTraceLineColor.RegularTrace, true, false, intThreadID);
                                 mobjDiag.AddTraceItem(MethodInfo.GetCurrentMethod(), "mstrSessionID -> '" + mstrSessionID + "'", 0, 0, false, genmTraceLineColor.RegularTrace, true, false, intThreadID);
                                 mobjDiag.AddTraceItem(MethodInfo.GetCurrentMethod(), "mstrCommand -> '" + mstrCommand, 0, 0, false, genmTraceLineColor.RegularTrace, true, false, intThreadID);
-                                mobjDiag.AddTraceItem(MethodInfo.GetCurrentMethod(), "strAppDirectory -> '" + strAppDirectory + "'", 0, 0, false, genmTraceLineColor.RegularTrace, true, false, intThreadID);
+                                mobjDiag.AddTraceItem(MethodInfo.GetCurrentMethod(), "strLogFilePath -> '" + strLogFilePath + "'", 0, 0, false, genmTraceLineColor.RegularTrace, true, false, intThreadID);
                             }
                         }
                         // Get the session id to be used to find out the users name
@@ -1422,7 +1422,6 @@ namespace RPAStarter
                     }
                     return blnIsRunning;
                 }
-                CWin32APIHelper cWin32APIHelper = new CWin32APIHelper();
                 foreach (Process current in localByName)
                 {
                     if (current.SessionId == Process.GetCurrentProcess().SessionId || current.MainWindowTitle.StartsWith(" Cytemex Bot") )
@@ -1646,7 +1645,7 @@ namespace RPAStarter
         {
             int intThreadID = Thread.CurrentThread.ManagedThreadId;
             int intTimeOut = 0;
-            string strResponse = string.Empty;
+            string strMessage = string.Empty;
             bool bCommandExcuted = false;
             CPipeClient myClient = new CPipeClient( mobjDiag);
             try
@@ -1661,10 +1660,10 @@ namespace RPAStarter
                 // SetCorrectConnectionToRPAC checks for this exact sentinel after
                 // AskBotToConnectToRPAC.
                 mstrStarterToBotResult = "***unknown***";
-                strResponse = GetMsgStringFromEnum(venmCommand);
+                strMessage = GetMsgStringFromEnum(venmCommand);
                 if (mobjDiag != null)
                 {
-                    if (mobjDiag.IsTraceOn)mobjDiag.AddTraceItem(MethodInfo.GetCurrentMethod(), "Bef Execute Command -> " + venmCommand.ToString() + " String Message -> " + strResponse, 0, 0, false, genmTraceLineColor.RegularTrace, true, false, mintThreadID);
+                    if (mobjDiag.IsTraceOn)mobjDiag.AddTraceItem(MethodInfo.GetCurrentMethod(), "Bef Execute Command -> " + venmCommand.ToString() + " String Message -> " + strMessage, 0, 0, false, genmTraceLineColor.RegularTrace, true, false, mintThreadID);
                 }
                 // A wait of 0 means the default of 5000 ms. Any other value is taken as whole
                 // seconds. For example, 10 gives 10000 ms and 2 gives 2000 ms.
@@ -1678,16 +1677,16 @@ namespace RPAStarter
                     // User set the time out limit, convert seconds to milli
                     intTimeOut = intMaxWaitInSecs * 1000;
                 }
-                string strReturn = string.Empty;
+                string strReply = string.Empty;
                 // The bot's pipe is named after the process id recorded for the running bot. While
                 // mintCurrentRunningProcess is 0 the name is "LISTENERBOT0". When the process id
                 // is 4312 the name is "LISTENERBOT4312". The id is set by HandlePreTaskEvent when
                 // it launches the bot, or from the process id the bot returns with a "Connected"
                 // reply.
-                strReturn = myClient.Send(strResponse, "LISTENERBOT" + mintCurrentRunningProcess.ToString(), intTimeOut, 1000);
+                strReply = myClient.Send(strMessage, "LISTENERBOT" + mintCurrentRunningProcess.ToString(), intTimeOut, 1000);
                 // The synchronous reply goes through the same dispatcher as messages the bot
                 // pushes to the listener pipe, so both paths update the same fields.
-                this.HandleBotMessage(strReturn);
+                this.HandleBotMessage(strReply);
                 bCommandExcuted = true;
             }
             catch (Exception expected)
@@ -1840,19 +1839,17 @@ namespace RPAStarter
                     // created.
                     mobjServiceRPACentralMessenger.InvokeJobInstancePreTaskStarted(intInstanceID);
 
-                    string strRPAExeApp = mstrRPAExePath;
-                 
                     // Example for machine PC01 in session 3: "/BOT /SERVER PC01 /SESSIONID 3".
                     strCommand = "/BOT /SERVER " + Environment.MachineName + " /" + mstrCMDLINE_RPA_SESSIONID + " " + mstrSessionID;
                     
                     if (mobjDiag != null)
                     {
-                        if (mobjDiag.IsTraceOn)mobjDiag.AddTraceItem(MethodInfo.GetCurrentMethod(), "Bef Start Process strCommandLine -> " + strCommand + " RPAExePath -> " + strRPAExeApp + "WorkingDirectory -> " + AppDomain.CurrentDomain.BaseDirectory, 0, 0, false, genmTraceLineColor.RegularTrace, true, false, mintThreadID);
+                        if (mobjDiag.IsTraceOn)mobjDiag.AddTraceItem(MethodInfo.GetCurrentMethod(), "Bef Start Process strCommandLine -> " + strCommand + " RPAExePath -> " + mstrRPAExePath + "WorkingDirectory -> " + AppDomain.CurrentDomain.BaseDirectory, 0, 0, false, genmTraceLineColor.RegularTrace, true, false, mintThreadID);
                     }
                     Process p = new Process();
                     ProcessStartInfo start = new ProcessStartInfo();
 
-                    start.FileName = strRPAExeApp;
+                    start.FileName = mstrRPAExePath;
                     start.Arguments = strCommand;
                     start.UseShellExecute = true;
                     start.RedirectStandardOutput = false;
