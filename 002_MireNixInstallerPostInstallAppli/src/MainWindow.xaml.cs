@@ -23,23 +23,23 @@ namespace MireNix.Installer.PostInstallApplication
             string logSource = ConfigurationManager.AppSettings["LogSource"];
             string serviceName = ConfigurationManager.AppSettings["ServiceName"];
 
-            ServiceController forensicService = ServiceController
+            ServiceController rpaCentralService = ServiceController
                 .GetServices()
                 .FirstOrDefault(s => s.ServiceName == serviceName);
 
             // Acts only on a stopped service; a missing name or a running, pending or paused
             // service leaves it untouched and logs nothing.
-            if (forensicService == null || forensicService.Status != ServiceControllerStatus.Stopped) return;
+            if (rpaCentralService == null || rpaCentralService.Status != ServiceControllerStatus.Stopped) return;
 
             LogMessage(logSource, "RPA Central service installed. ", EventLogEntryType.Information);
 
             try
             {
                 LogMessage(logSource, "Starting RPA Central service... ", EventLogEntryType.Information);
-                forensicService.Start();
+                rpaCentralService.Start();
                 // Throws if the service is not running within one minute, so the success entry is
                 // written only after it runs.
-                forensicService.WaitForStatus(ServiceControllerStatus.Running, new TimeSpan(0, 1, 0));
+                rpaCentralService.WaitForStatus(ServiceControllerStatus.Running, new TimeSpan(0, 1, 0));
                 LogMessage(logSource, "RPA Central service started successfully", EventLogEntryType.SuccessAudit);
             }
             catch (Exception e)
@@ -48,7 +48,7 @@ namespace MireNix.Installer.PostInstallApplication
             }
             finally
             {
-                forensicService.Close();
+                rpaCentralService.Close();
             }
         }
 

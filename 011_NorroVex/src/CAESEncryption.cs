@@ -87,7 +87,7 @@ namespace NorroVex
 
         public string Decrypt(string strEncrypted)
         {
-            string strStringToDecrypt = "";
+            string strDecrypted = "";
             try
             {
                 using (var objAES = new AesCryptoServiceProvider())
@@ -112,7 +112,7 @@ namespace NorroVex
                         {
                             using (var cryptoStream = new CryptoStream(memoryStream, cryptoTransform, CryptoStreamMode.Read))
                             {
-                                var decryptedContentLength = new byte[buffer.Length];
+                                var decryptedBytes = new byte[buffer.Length];
                                 int decryptedByteCount = 0;
                                 using (var objBinaryReader = new BinaryReader(cryptoStream))
                                 {
@@ -121,25 +121,25 @@ namespace NorroVex
                                     // the plaintext shorter than that: a 48-byte buffer is a
                                     // 16-byte IV plus 32 ciphertext bytes, which gives at most 31
                                     // plaintext bytes.
-                                    decryptedByteCount = objBinaryReader.Read(decryptedContentLength, objAES.IV.Length, buffer.Length - objAES.IV.Length);
+                                    decryptedByteCount = objBinaryReader.Read(decryptedBytes, objAES.IV.Length, buffer.Length - objAES.IV.Length);
                                 }
 
                                 // Decoding starts at the same IV.Length offset used by the read
                                 // above, so these offsets must change together.
-                                strStringToDecrypt = Encoding.Default.GetString(decryptedContentLength, objAES.IV.Length, decryptedByteCount);
+                                strDecrypted = Encoding.Default.GetString(decryptedBytes, objAES.IV.Length, decryptedByteCount);
                             }
                         }
                     }
                 }
 
-                return strStringToDecrypt;
+                return strDecrypted;
             }
             catch (Exception ex)
             {
                 // Any failure gives an empty string, so callers cannot tell an error from empty
                 // plaintext.
                 Debug.Print(MethodBase.GetCurrentMethod().ToString() + " -> Error: [" + ex.ToString() + "]");
-                return strStringToDecrypt;
+                return strDecrypted;
             }
             finally
             {

@@ -56,8 +56,8 @@ namespace NorroVex
                     mblnDiag = true;
                     mobjDiag = new CDiag();
                     mobjDiag.IsTraceOn = true;
-                    string strVersion = "";                   
-                    mobjDiag.StartTrace(false, ref strVersion, true);
+                    string strLogFilePath = "";                   
+                    mobjDiag.StartTrace(false, ref strLogFilePath, true);
                 }
                 else if (!value)
                 {
@@ -91,10 +91,10 @@ namespace NorroVex
                 }
                 try
                 {
-                    string strPath = "";
+                    string strError = "";
                     // If CWin32Helper failed to construct, mobjWin32Helper is null and this call
                     // throws before the null check below; the catch then leaves tracing off.
-                    string strPrefsFile = mobjWin32Helper.FinishPath(mobjWin32Helper.GetDefaultPrefsPath(ref strPath, false),
+                    string strPrefsFile = mobjWin32Helper.FinishPath(mobjWin32Helper.GetDefaultPrefsPath(ref strError, false),
                                                                        "FTSessionControl.cfg");
                     if (mobjWin32Helper != null)
                     {

@@ -33,10 +33,10 @@ namespace NorroVex
                     mblnDiag = true;
                     mobjDiag = new CDiag();
                     mobjDiag.IsTraceOn = true;
-                    string strErrMsg = "";
+                    string strLogFilePath = "";
 
                     // Start Trace
-                    mobjDiag.StartTrace(false, ref strErrMsg, true);
+                    mobjDiag.StartTrace(false, ref strLogFilePath, true);
                 }
                 else
                 {
@@ -119,8 +119,8 @@ namespace NorroVex
                 try
                 {
                     // Get path of FoxTALK Session Control setup file
-                    string strDefaultPath = "";
-                    string _strPathOfPreferencesIni = mobjWin32Helper.FinishPath(mobjWin32Helper.GetDefaultPrefsPath(ref strDefaultPath, false), "FTSessionControl.cfg");
+                    string strError = "";
+                    string _strPathOfPreferencesIni = mobjWin32Helper.FinishPath(mobjWin32Helper.GetDefaultPrefsPath(ref strError, false), "FTSessionControl.cfg");
 
                     if (mobjDiag != null && mobjWin32Helper != null)
                     {

@@ -193,7 +193,7 @@ namespace NorroVex
             int intIndentSpaces = 0;
             string strNew = string.Empty;
             string strAppend = string.Empty;
-            int intAddedIndentSpaces = -1;
+            int intLogThreadId = -1;
             try
             {
                 if (!mblnTraceOn)
@@ -210,11 +210,11 @@ namespace NorroVex
                 // -1 means use the calling thread's managed id. It is printed in a 3-wide column.
                 if (intThreadID == -1)
                 {
-                    intAddedIndentSpaces = Thread.CurrentThread.ManagedThreadId;
+                    intLogThreadId = Thread.CurrentThread.ManagedThreadId;
                 }
                 else
                 {
-                    intAddedIndentSpaces = intThreadID;
+                    intLogThreadId = intThreadID;
                 }
                 if (File.Exists(mstrLogPath))
                 {
@@ -227,7 +227,7 @@ namespace NorroVex
                     // 12 in Module.dll starts "[7     ][03/05/2024 14:09:042][12 ][Module.dll
                     // ]". The last time part is milliseconds, not seconds. Longer values are not
                     // truncated, so they push the columns out of line.
-                    strLogText = Environment.NewLine + "[" + PadRightSpaces(mintLineNumber.ToString(), 6) + "][" + PadLeftZeroes(DateTime.Now.Month.ToString(), 2) + "/" + PadLeftZeroes(DateTime.Now.Day.ToString(), 2) + "/" + PadLeftZeroes(DateTime.Now.Year.ToString(), 4) + " " + PadLeftZeroes(DateTime.Now.Hour.ToString(), 2) + ":" + PadLeftZeroes(DateTime.Now.Minute.ToString(), 2) + ":" + PadLeftZeroes(DateTime.Now.Millisecond.ToString(), 3) + "][" + PadRightSpaces(intAddedIndentSpaces.ToString(), 3) + "][" + PadRightSpaces(objMethodBase.Module.Name, 15) + "][" + PadRightSpaces(objMethodBase.Name, 34) + "][" + strIndentSpaces + strDetail + "]";
+                    strLogText = Environment.NewLine + "[" + PadRightSpaces(mintLineNumber.ToString(), 6) + "][" + PadLeftZeroes(DateTime.Now.Month.ToString(), 2) + "/" + PadLeftZeroes(DateTime.Now.Day.ToString(), 2) + "/" + PadLeftZeroes(DateTime.Now.Year.ToString(), 4) + " " + PadLeftZeroes(DateTime.Now.Hour.ToString(), 2) + ":" + PadLeftZeroes(DateTime.Now.Minute.ToString(), 2) + ":" + PadLeftZeroes(DateTime.Now.Millisecond.ToString(), 3) + "][" + PadRightSpaces(intLogThreadId.ToString(), 3) + "][" + PadRightSpaces(objMethodBase.Module.Name, 15) + "][" + PadRightSpaces(objMethodBase.Name, 34) + "][" + strIndentSpaces + strDetail + "]";
                     // Each line is encrypted separately and appended, so the file is a series of
                     // encrypted chunks, not a single ciphertext.
                     File.AppendAllText(mstrLogPath, mobjEncryption.Encrypt(strLogText));
@@ -256,7 +256,7 @@ namespace NorroVex
                 AddTraceItem(MethodInfo.GetCurrentMethod(), strLHSItem + " " + new string('.', 15 - strLHSItem.Length) + " :  " + strRHSItem, 0, 0, false);
                 strLHSItem = "OS Version";
                 OperatingSystem objOSInfo = System.Environment.OSVersion;
-                strRHSItem = objOSInfo.VersionString.ToString();
+                strRHSItem = objOSInfo.VersionString;
                 AddTraceItem(MethodInfo.GetCurrentMethod(), strLHSItem + " : " + strRHSItem, 0, 0, false);
                 AddTraceItem(MethodInfo.GetCurrentMethod(), "••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••••", 0, 0, false);
             }

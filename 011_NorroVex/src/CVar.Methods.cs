@@ -256,16 +256,16 @@ namespace NorroVex
                 switch (this.mobjVariableValue.GetType().FullName)
                 {
                     case "System.Boolean":
-                        this.mobjVariableValue = Convert.ToBoolean(false);
+                        this.mobjVariableValue = false;
                         break;
                     case "System.String":
-                        this.mobjVariableValue = Convert.ToString("");
+                        this.mobjVariableValue = "";
                         break;
                     case "System.Int16":
                         this.mobjVariableValue = Convert.ToInt16(0);
                         break;
                     case "System.Int32":
-                        this.mobjVariableValue = Convert.ToInt32(0);
+                        this.mobjVariableValue = 0;
                         break;
                     case "System.Double":
                         this.mobjVariableValue = Convert.ToDouble(0);
@@ -273,7 +273,7 @@ namespace NorroVex
                     case "System.DateTime":
                         // A cleared date takes the current time rather than a fixed value, so two
                         // clears give different values.
-                        this.mobjVariableValue = Convert.ToDateTime(DateTime.Now);
+                        this.mobjVariableValue = DateTime.Now;
                         break;
                     case "System.Single":
                         this.mobjVariableValue = Convert.ToSingle(0);
@@ -282,7 +282,7 @@ namespace NorroVex
                         this.mobjVariableValue = Convert.ToByte(0);
                         break;
                     default:
-                        this.mobjVariableValue = Convert.ToString("");
+                        this.mobjVariableValue = "";
                         break;
                 }
             }
@@ -565,7 +565,7 @@ namespace NorroVex
                         // Null and DBNull count as false, the same as an empty input.
                         if (varValue == null || varValue.GetType().FullName == "System.DBNull")
                         {
-                            varValue =  Convert.ToBoolean(false);
+                            varValue =  false;
                         }
                         // Any numeric text is true when it is non-zero. So "2" and "-1" give true
                         // and "0" gives false.
@@ -599,7 +599,7 @@ namespace NorroVex
                     case genmVariableDataType.Str:
                         if (varValue == null || varValue.GetType().FullName == "System.DBNull")
                         {
-                            varValue = Convert.ToString("");
+                            varValue = "";
                         }
                         this.mvenmVariableDataType = CVar.genmVariableDataType.Str;
                         this.mobjVariableValue = Convert.ToString(varValue);
@@ -624,11 +624,11 @@ namespace NorroVex
                     case genmVariableDataType.Lng:
                         if (varValue == null || varValue.GetType().FullName == "System.DBNull")
                         {
-                            varValue =  Convert.ToInt32(0);
+                            varValue =  0;
                         }
                         if (!double.TryParse(Convert.ToString(varValue), out dblTestValue))
                         {
-                            varValue = Convert.ToInt32(0);
+                            varValue = 0;
                         }
                         
                         this.mvenmVariableDataType = CVar.genmVariableDataType.Lng;
@@ -649,7 +649,7 @@ namespace NorroVex
                     case genmVariableDataType.Dat:
                         if (varValue == null || varValue.GetType().FullName == "System.DBNull")
                         {
-                            varValue =  Convert.ToDateTime(DateTime.Now);
+                            varValue =  DateTime.Now;
                         }
                         DateTime dtmTestValue;
                         // Unparsable dates become the current time rather than an error. Parsing
@@ -657,7 +657,7 @@ namespace NorroVex
                         // under System.
                         if (!DateTime.TryParse(Convert.ToString(varValue), out dtmTestValue))
                         {
-                            varValue = Convert.ToDateTime(DateTime.Now);
+                            varValue = DateTime.Now;
                         }
                         
                         this.mvenmVariableDataType = CVar.genmVariableDataType.Dat;
@@ -689,7 +689,7 @@ namespace NorroVex
                     case genmVariableDataType.File:
                         if (varValue == null || varValue.GetType().FullName == "System.DBNull")
                         {
-                            varValue =  Convert.ToString("");
+                            varValue =  "";
                         }
                         // File values are stored as type Str, so DataType reports Str afterwards
                         // and the File label in DataTypeAsString is not seen for values set
@@ -700,7 +700,7 @@ namespace NorroVex
                     default:
                         if (varValue == null || varValue.GetType().FullName == "System.DBNull")
                         {
-                            varValue =  Convert.ToString("");
+                            varValue =  "";
                         }
                         // Image, Unknown and any undefined type all store the value as text and
                         // set the type to Unknown.

@@ -250,23 +250,23 @@ namespace NorroVex
                 switch (mobjVariableValue.GetType().FullName)
                 {
                     case "System.Boolean":
-                        return Convert.ToBoolean(false);
+                        return false;
                     case "System.String":
-                        return Convert.ToString("");
+                        return "";
                     case "System.Int16":
                         return Convert.ToInt16(0);
                     case "System.Int32":
-                        return Convert.ToInt32(0);
+                        return 0;
                     case "System.Double":
                         return Convert.ToDouble(0);
                     case "System.DateTime":
-                        return Convert.ToDateTime(DateTime.Now);
+                        return DateTime.Now;
                     case "System.Single":
                         return Convert.ToSingle(0);
                     case "System.Byte":
                         return Convert.ToByte(0);
                     default:
-                        return Convert.ToString("");
+                        return "";
                 }
             }
         }

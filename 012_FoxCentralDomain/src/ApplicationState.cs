@@ -1,4 +1,5 @@
 using System.ComponentModel;
+using FoxCentral.Domain.Constants;
 
 namespace FoxCentral.Domain
 {
@@ -16,6 +17,6 @@ namespace FoxCentral.Domain
         /// <summary>
         /// Defaults to 120 when a new row is created and no value is given.
         /// </summary>
-        public int AuditLogRetentionPeriod { get; set; } = 120;
+        public int AuditLogRetentionPeriod { get; set; } = ApplicationStates.DefaultAuditLogRetentionPeriod;
     }
 }

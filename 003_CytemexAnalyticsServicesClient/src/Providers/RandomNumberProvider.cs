@@ -40,8 +40,8 @@ namespace Cytemex.Analytics.Services.Client.Providers
         public int GenerateRandomNumber(int minimumNumber, int maximumNumber)
         {
             this.logger.LogDebug(string.Format("Generating random number between {0} and {1}", minimumNumber, maximumNumber));
-            Guard.ArgumentIsPositiveNumber(nameof(minimumNumber), minimumNumber);
-            Guard.ArgumentIsPositiveNumber(nameof(maximumNumber), maximumNumber);
+            Guard.ArgumentIsNotNegative(nameof(minimumNumber), minimumNumber);
+            Guard.ArgumentIsNotNegative(nameof(maximumNumber), maximumNumber);
 
             if (minimumNumber == maximumNumber || maximumNumber < minimumNumber)
             {

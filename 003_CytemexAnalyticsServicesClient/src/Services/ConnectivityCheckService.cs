@@ -10,26 +10,26 @@ namespace Cytemex.Analytics.Services.Client.Services
     /// <inheritdoc />
     public class ConnectivityCheckService : IConnectivityCheckService
     {
-        private readonly IEventHubHttpClient eventHubTcpClient;
-        private readonly IBlobStorageHttpClient blobStorageTcpClient;
+        private readonly IEventHubHttpClient eventHubHttpClient;
+        private readonly IBlobStorageHttpClient blobStorageHttpClient;
         private readonly INasSdkHttpClient nasSdkHttpClient;
 
         /// <summary>
         ///  Initializes an instance of <see cref="ConnectivityCheckService"/>.
         /// </summary>
-        /// <param name="eventHubTcpClient"><see cref="IEventHubHttpClient"/> instance.</param>
-        /// <param name="blobStorageTcpClient"><see cref="IBlobStorageHttpClient"/> instance.</param>
+        /// <param name="eventHubHttpClient"><see cref="IEventHubHttpClient"/> instance.</param>
+        /// <param name="blobStorageHttpClient"><see cref="IBlobStorageHttpClient"/> instance.</param>
         /// <param name="nasSdkHttpClient"><see cref="INasSdkHttpClient"/> instance.</param>
         /// <param name="loggerFactory"><see cref="ILoggerFactory"/> instance.</param>
-        public ConnectivityCheckService(IEventHubHttpClient eventHubTcpClient, IBlobStorageHttpClient blobStorageTcpClient, INasSdkHttpClient nasSdkHttpClient, ILoggerFactory loggerFactory)
+        public ConnectivityCheckService(IEventHubHttpClient eventHubHttpClient, IBlobStorageHttpClient blobStorageHttpClient, INasSdkHttpClient nasSdkHttpClient, ILoggerFactory loggerFactory)
         {
-            Guard.ArgumentNotNull(nameof(eventHubTcpClient), eventHubTcpClient);
-            Guard.ArgumentNotNull(nameof(blobStorageTcpClient), blobStorageTcpClient);
+            Guard.ArgumentNotNull(nameof(eventHubHttpClient), eventHubHttpClient);
+            Guard.ArgumentNotNull(nameof(blobStorageHttpClient), blobStorageHttpClient);
             Guard.ArgumentNotNull(nameof(nasSdkHttpClient), nasSdkHttpClient);
             Guard.ArgumentNotNull(nameof(loggerFactory), loggerFactory);
 
-            this.eventHubTcpClient = eventHubTcpClient;
-            this.blobStorageTcpClient = blobStorageTcpClient;
+            this.eventHubHttpClient = eventHubHttpClient;
+            this.blobStorageHttpClient = blobStorageHttpClient;
             this.nasSdkHttpClient = nasSdkHttpClient;
 
             this.LoggerFactory = loggerFactory;
@@ -55,8 +55,8 @@ namespace Cytemex.Analytics.Services.Client.Services
             this.Log.LogInformation("Starting connectivity check '{0}'", requestId.ToString("D"));
             // All three checks are started before any is awaited, so they run at the same time.
             Task<bool> nasApiConnectivityTask = this.nasSdkHttpClient.CheckNasApiConnectivity(requestId, isolationId, clientId);
-            Task<bool> blobStorageConnectivityTask = this.blobStorageTcpClient.CheckBlobStorageConnectivity();
-            Task<bool> eventHubConnectivityTask = this.eventHubTcpClient.CheckEventHubConnectivity();
+            Task<bool> blobStorageConnectivityTask = this.blobStorageHttpClient.CheckBlobStorageConnectivity();
+            Task<bool> eventHubConnectivityTask = this.eventHubHttpClient.CheckEventHubConnectivity();
 
             // If any check throws, WhenAll rethrows and no results are returned.
             await Task.WhenAll(nasApiConnectivityTask, blobStorageConnectivityTask, eventHubConnectivityTask).ConfigureAwait(false);

@@ -214,14 +214,14 @@ namespace Cytemex.Analytics.Services.Client.Services
             {
                 // Drains everything queued at this moment; envelopes added during the write may
                 // also be taken.
-                while (WriteQueue.TryTake(out TalonDataEnvelope i))
+                while (WriteQueue.TryTake(out TalonDataEnvelope envelope))
                 {
                     this.logger.LogDebug("Encrypting queued data");
-                    string encryptedJson = eventDataEncryptionService.Encrypt(i.ToJson());
+                    string encryptedJson = eventDataEncryptionService.Encrypt(envelope.ToJson());
 
                     // The strategy returning true means a new file is needed; the first record
                     // always opens a file.
-                    if (this.IsLogFileAvailable(file, encryptedJson) || file == null)
+                    if (this.IsNewLogFileRequired(file, encryptedJson) || file == null)
                     {
                         fileStream?.Dispose();
 
@@ -252,10 +252,10 @@ namespace Cytemex.Analytics.Services.Client.Services
         }
 
         /// <summary>
-        /// Despite the name, this returns true when a new file must be started, based on the
-        /// configured size in MB and a batch limit of 90.
+        /// Returns true when a new file must be started, based on the configured size in MB and a
+        /// batch limit of 90.
         /// </summary>
-        private bool IsLogFileAvailable(FileInfo currentFile, string data)
+        private bool IsNewLogFileRequired(FileInfo currentFile, string data)
         {
             this.logger.LogDebug("Checking if log file is available");
             INewLogFileRequiredStrategy logFileStrategy = new BatchedNewLogFileRequiredStrategy(currentFile, this.fileSizeCalculatorService, this.systemClock, this.loggerFactory, this.TalonConfiguration.SdkSettings.LogFileSizeInMB, 90);

@@ -90,8 +90,8 @@ namespace Cytemex.Analytics.Services.Client.Services
             // The SAS query string is joined to the account address, so every request from this
             // client carries the token's permissions.
             var client = new CloudBlobClient(new Uri(pathUri, uri.Query), proxyDelegateHandlerFactory.GetHandler());
-            var testContainer = client.GetContainerReference(container);
-            var blob = testContainer.GetBlockBlobReference(fileName);
+            var blobContainer = client.GetContainerReference(container);
+            var blob = blobContainer.GetBlockBlobReference(fileName);
             blob.Properties.ContentType = "application/json";
             blob.Properties.ContentEncoding = "gzip";
             // Metadata.Add throws on a duplicate key, which is fine here only because the blob

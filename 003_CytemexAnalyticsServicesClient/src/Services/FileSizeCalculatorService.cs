@@ -18,7 +18,7 @@ namespace Cytemex.Analytics.Services.Client.Services
         {
             // The int overload widens to long and delegates, so both overloads share one
             // conversion.
-            Guard.ArgumentIsPositiveNumber(nameof(numberOfBytes), (long)numberOfBytes);
+            Guard.ArgumentIsNotNegative(nameof(numberOfBytes), numberOfBytes);
 
             return this.SizeInMB((long)numberOfBytes);
         }
@@ -30,7 +30,7 @@ namespace Cytemex.Analytics.Services.Client.Services
         /// <returns>The size in mb's.</returns>
         public double SizeInMB(long numberOfBytes)
         {
-            Guard.ArgumentIsPositiveNumber(nameof(numberOfBytes), numberOfBytes);
+            Guard.ArgumentIsNotNegative(nameof(numberOfBytes), numberOfBytes);
 
             // Only zero gets past the guard to reach this branch, provided the guard rejects
             // negative values.

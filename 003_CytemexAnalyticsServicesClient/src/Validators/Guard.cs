@@ -53,9 +53,9 @@ namespace Cytemex.Analytics.Services.Client.Validators
         }
 
         /// <summary>
-        /// Despite the name, zero passes; only negative values throw.
+        /// Zero passes; only negative values throw.
         /// </summary>
-        internal static void ArgumentIsPositiveNumber(string argumentName, long value)
+        internal static void ArgumentIsNotNegative(string argumentName, long value)
         {
             if (value < 0)
             {
@@ -63,7 +63,7 @@ namespace Cytemex.Analytics.Services.Client.Validators
             }
         }
 
-        internal static void ArgumentIsPositiveNumber(string argumentName, double value)
+        internal static void ArgumentIsNotNegative(string argumentName, double value)
         {
             if (value < 0)
             {

@@ -63,7 +63,7 @@ namespace MireNix.ServiceManager.Helpers
             {
                 // A null property value throws here.
                 var value = prop.GetValue(targetObj)!.ToString();
-                updatedTargets.Add(prop.Name, value!.ToString());
+                updatedTargets.Add(prop.Name, value!);
             }
             return updatedTargets;
         }

@@ -25,9 +25,9 @@ public class ServiceControllerWrapper : IServiceControllerWrapper
     /// changes are not picked up.
     /// </summary>
     [SupportedOSPlatform("windows")]
-    public ServiceControllerWrapper(IServiceManagerConfigurationProvider configProvder)
+    public ServiceControllerWrapper(IServiceManagerConfigurationProvider configProvider)
     {
-        this.BaseServiceController = new ServiceController(configProvder.GetServiceManageConfiguration().ServiceName);
+        this.BaseServiceController = new ServiceController(configProvider.GetServiceManageConfiguration().ServiceName);
     }
 
     /// <summary>

@@ -84,7 +84,6 @@ public class AnalyticsConfigurationRepository : IAnalyticsConfigurationRepositor
             throw new InvalidOperationException();
         }
 
-        var baseKeyPath = $@"{Wow6432Node}\{this.registryConfig.Manufacturer}\{this.registryConfig.AppName}";
-        return baseKeyPath;
+        return $@"{Wow6432Node}\{this.registryConfig.Manufacturer}\{this.registryConfig.AppName}";
     }
 }

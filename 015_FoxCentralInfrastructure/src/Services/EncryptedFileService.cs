@@ -340,14 +340,14 @@ namespace FoxCentral.Infrastructure.Services
             else
             {
                 //Otherwise, make a new one.
-                FileContent GLOBAL_FILE_CONTENT_OBJ = new FileContent { Id = contentId };
+                FileContent fileContentStub = new FileContent { Id = contentId };
                 // A stub with only the key is attached so that the row does not have to be loaded
                 // first.
-                foxCentralContext.FileContent.Attach(GLOBAL_FILE_CONTENT_OBJ);
-                foxCentralContext.Entry(GLOBAL_FILE_CONTENT_OBJ).Property(fc => fc.Bytes).CurrentValue = protectedFileContent;
+                foxCentralContext.FileContent.Attach(fileContentStub);
+                foxCentralContext.Entry(fileContentStub).Property(fc => fc.Bytes).CurrentValue = protectedFileContent;
                 // Marking only Bytes as modified makes the UPDATE touch that single column,
                 // leaving the other columns of the stub at their default values unwritten.
-                foxCentralContext.Entry(GLOBAL_FILE_CONTENT_OBJ).Property(fc => fc.Bytes).IsModified = true;
+                foxCentralContext.Entry(fileContentStub).Property(fc => fc.Bytes).IsModified = true;
             }
 
             // The content is saved before the jobs are touched. The job changes are tracked edits
@@ -532,11 +532,10 @@ namespace FoxCentral.Infrastructure.Services
 
             // Deleted versions are skipped. When several versions share the content, the highest
             // number wins.
-            BotflowVersion? previousVersion = await foxCentralContext.BotflowVersions
+            return await foxCentralContext.BotflowVersions
                 .Where(v => v.ProjectId == projectId && v.ContentId == contentId && !v.IsDeleted)
                 .OrderByDescending(v => v.VersionNumber)
                 .FirstOrDefaultAsync();
-            return previousVersion;
         }
         /// <summary>
         /// needs file name, content, and userId from controller since userEmail isnt in the file

@@ -65,8 +65,7 @@ namespace Cytemex.Analytics.Services.Client.Providers.Keys
                 if (!string.IsNullOrWhiteSpace(keyString))
                 {
                     this.logger.LogInformation("Found existing keys");
-                    var reKeys = JsonConvert.DeserializeObject<NASKey>(keyString);
-                    return reKeys;
+                    return JsonConvert.DeserializeObject<NASKey>(keyString);
                 }
 
                 this.logger.LogInformation("Creating new keys");
@@ -82,8 +81,7 @@ namespace Cytemex.Analytics.Services.Client.Providers.Keys
                 if (!string.IsNullOrWhiteSpace(keyString))
                 {
                     this.logger.LogInformation("Found existing keys");
-                    var altKeys = JsonConvert.DeserializeObject<NASKey>(keyString);
-                    return altKeys;
+                    return JsonConvert.DeserializeObject<NASKey>(keyString);
                 }
 
                 this.logger.LogInformation("Trying to write keys");
@@ -126,8 +124,7 @@ namespace Cytemex.Analytics.Services.Client.Providers.Keys
                 this.logger.LogInformation("Key found");
 
                 // Deserialize keys
-                var deserialized = JsonConvert.DeserializeObject<NASKey>(latestKeys);
-                return deserialized;
+                return JsonConvert.DeserializeObject<NASKey>(latestKeys);
             }
             finally
             {

@@ -26,8 +26,8 @@ namespace Cytemex.Analytics.Services.Client.Strategies.LogFiles
             Guard.ArgumentNotNull(nameof(fileSizeCalculatorService), fileSizeCalculatorService);
             Guard.ArgumentNotNull(nameof(systemClock), systemClock);
 
-            Guard.ArgumentIsPositiveNumber(nameof(maxFileSizeInMB), maxFileSizeInMB);
-            Guard.ArgumentIsPositiveNumber(nameof(fileLifeTimeThresholdInSeconds), fileLifeTimeThresholdInSeconds);
+            Guard.ArgumentIsNotNegative(nameof(maxFileSizeInMB), maxFileSizeInMB);
+            Guard.ArgumentIsNotNegative(nameof(fileLifeTimeThresholdInSeconds), fileLifeTimeThresholdInSeconds);
 
             this.currentFile = currentFile;
             this.fileSizeCalculatorService = fileSizeCalculatorService;

@@ -17,7 +17,7 @@ namespace Cytemex.Analytics.Services.Client.Strategies.Resilience
         public static IExtendedRetryPolicy GetRetryPolicy(int attempt = 3)
         {
             // A zero or negative attempt count is rejected before any policy is built.
-            Guard.ArgumentIsPositiveNumber(nameof(attempt), attempt);
+            Guard.ArgumentIsNotNegative(nameof(attempt), attempt);
 
             // Backoff grows exponentially from a 3 second base, for at most the given number of
             // attempts.

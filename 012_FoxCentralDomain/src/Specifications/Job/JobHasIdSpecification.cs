@@ -17,7 +17,7 @@ namespace FoxCentral.Domain.Specifications.Job
         }
 
         public override Expression<Func<FoxCentral.Domain.Job, bool>> ToExpression() =>
-            (proj) =>
-                proj.Id.Equals(id);
+            (job) =>
+                job.Id.Equals(id);
     }
 }

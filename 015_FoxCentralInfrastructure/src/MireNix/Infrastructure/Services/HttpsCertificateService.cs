@@ -18,6 +18,7 @@ using System.Xml.Linq;
 using Microsoft.Extensions.Logging;
 using Microsoft.AspNetCore.Http;
 using FoxCentral.Domain.Dtos;
+using FoxCentral.Domain.Constants;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Configuration;
 
@@ -295,12 +296,12 @@ namespace FoxCentral.Infrastructure.Services
             cert = cert ?? throw new ArgumentNullException(nameof(cert));
             // Validation runs DNS lookups and a domain query for each certificate, so mapping a
             // large store is slow.
-            var x = ValidateCertificate(cert, out List<string> validationErrors);
-            var validityDto = new CertificateDto
+            var isValid = ValidateCertificate(cert, out List<string> validationErrors);
+            return new CertificateDto
             {
                 Thumbprint = cert.Thumbprint,
                 SubjectAlternativeName = GetSubjectAlternativeName(cert),
-                IsValid = x,
+                IsValid = isValid,
                 FriendlyName = cert.FriendlyName,
                 ValidFrom = cert.NotBefore,
                 ValidTo = cert.NotAfter,
@@ -308,7 +309,6 @@ namespace FoxCentral.Infrastructure.Services
                 EnhancedKeyUsage = GetEnhancedKeyUsages(cert),
                 ValidationErrors = validationErrors
             };
-            return validityDto;
         }
 
         private List<string> GetEnhancedKeyUsages(X509Certificate2 cert)
@@ -385,7 +385,7 @@ namespace FoxCentral.Infrastructure.Services
 
             // Only 443 or 8080 to 65535 are accepted. For example, 80 and 8079 are rejected, 8080
             // passes.
-            if (port != 443 && (port < 8080 || port > 65535))
+            if (port != Certificates.DefaultPort && (port < Certificates.OverflowPortMin || port > 65535))
                 return false;
 
             try
