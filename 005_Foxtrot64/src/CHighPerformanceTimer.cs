@@ -45,7 +45,7 @@ namespace Foxtrot64
 				StopTimer();
 				// Example at 10,000,000 counts/s (stored as 1e11): 5,000,000 counts / 1e11 * 10000
 				// = 0.5 s, and * 1000 gives 500 ms.
-				Calculate_ElapsedTime = (double)((double)((double)(mlngStopTime - mlngStartTime) / (double)mlngFrequency) * 10000);
+				Calculate_ElapsedTime = (double)(mlngStopTime - mlngStartTime) / mlngFrequency * 10000;
 				Calculate_ElapsedTime = Calculate_ElapsedTime * 1000;
 				return Calculate_ElapsedTime;
 			}
