@@ -48,7 +48,8 @@ public class ScheduleAndRunTests : IClassFixture<LicensedHostFixture>
     public async Task WeeklySchedule_WithExactRuns_EndsOnItsLastRun()
     {
         var jobId = await PublishedJobBotflows.CreatePublishedAsync(fixture, admin, "Weekly", withInput: false);
-        var wednesday = DateTimeOffset.UtcNow.Date.AddDays(7 + (3 - (int)DateTimeOffset.UtcNow.DayOfWeek + 7) % 7);
+        var today = DateTimeOffset.UtcNow.Date;
+        var wednesday = today.AddDays(7 + ((int)DayOfWeek.Wednesday - (int)today.DayOfWeek + 7) % 7);
         var start = new DateTimeOffset(wednesday.AddHours(10), TimeSpan.Zero);
 
         async Task<DateTimeOffset> EndDate(string daysOfWeek)
