@@ -87,10 +87,13 @@ namespace Cytemex.Analytics.Services.Client.Clients
             
             // Only the final attempt's response is checked here; earlier responses the policy
             // retried past are not seen.
-            if (!httpResponseMessage.IsSuccessStatusCode)
+            using (httpResponseMessage)
             {
-                logger.LogError("Failed to send event hub message: " + httpResponseMessage.ReasonPhrase);
-                throw new ApiException("Failed to send event hub message", (int)httpResponseMessage.StatusCode, httpResponseMessage.ReasonPhrase, null, null);
+                if (!httpResponseMessage.IsSuccessStatusCode)
+                {
+                    logger.LogError("Failed to send event hub message: " + httpResponseMessage.ReasonPhrase);
+                    throw new ApiException("Failed to send event hub message", (int)httpResponseMessage.StatusCode, httpResponseMessage.ReasonPhrase, null, null);
+                }
             }
         }
     }
