@@ -105,11 +105,12 @@ namespace Cytemex.Analytics.Services.Client.Providers.Keys
                     return keys;
                 }
 
-                string currentKeys;
+                string currentKeys = latestKeys;
                 // Another writer overwrote the value. The loop waits until two reads agree and
                 // stops early if either read is blank.
                 do
                 {
+                    latestKeys = currentKeys;
                     this.logger.LogInformation("Waiting for stable read of keys");
                     await this.WaitMilliseconds().ConfigureAwait(continueOnCapturedContext: false);
 
