@@ -14,10 +14,10 @@ namespace Cytemex.Analytics.Services.Client.Providers
     {
         private const int ExecutionLimit = 10;
         /// <summary>
-        /// A single static generator is shared by all instances. Because the finalizer disposes it,
-        /// collecting any one instance can dispose it for all the others.
+        /// Each instance owns its own generator, which the finalizer disposes when that instance
+        /// is collected.
         /// </summary>
-        private static readonly RNGCryptoServiceProvider CryptoServiceProvider = new RNGCryptoServiceProvider();
+        private readonly RNGCryptoServiceProvider CryptoServiceProvider = new RNGCryptoServiceProvider();
         private readonly ILogger<RandomNumberProvider> logger;
 
         /// <summary>
