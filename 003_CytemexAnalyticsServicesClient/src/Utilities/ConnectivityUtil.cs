@@ -98,7 +98,7 @@ namespace Cytemex.Analytics.Services.Client.Utilities
             this.Log?.LogInformation("Binding configuration");
             // This binding has no scope, so each resolution calls the lambda and returns this same
             // config object.
-            this.Container.Bind<ITalonConfiguration>().ToMethod(context => config);
+            this.Container.Rebind<ITalonConfiguration>().ToMethod(context => config);
 
             // Connectivity check
             this.Log?.LogInformation("Retrieving ConnectivityCheckService instance");
