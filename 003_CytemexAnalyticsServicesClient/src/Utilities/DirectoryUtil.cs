@@ -13,9 +13,9 @@ namespace Cytemex.Analytics.Services.Client.Utilities
         /// </returns>
         public static FileSystemAccessRule GetFileSysAccessRule()
         {
-            // Grants the builtin Users group full control, inherited by child files and folders,
+            // Grants the builtin Users group modify rights (no permission or ownership changes), inherited by child files and folders,
             // while NoPropagateInherit stops that rule going past the first level of children.
-            return new FileSystemAccessRule(new SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, null), FileSystemRights.FullControl, InheritanceFlags.ObjectInherit | InheritanceFlags.ContainerInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow);
+            return new FileSystemAccessRule(new SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, null), FileSystemRights.Modify, InheritanceFlags.ObjectInherit | InheritanceFlags.ContainerInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow);
         }
     }
 }
