@@ -59,7 +59,7 @@ namespace FoxCentral.Web.Analytics
             productInformation = productInformation ?? throw new ArgumentNullException(nameof(productInformation));
             storageProvider = storageProvider ?? throw new ArgumentNullException(nameof(storageProvider));
             configuration = configuration ?? throw new ArgumentNullException(nameof(configuration));
-            loggerFactory = loggerFactory ?? throw new ArgumentNullException(nameof(loggerFactory));
+            loggerFactory = loggerFactory ?? this.loggerFactory;
 
             // Initialization happens on the static service, so it affects every wrapper created by
             // the factory.
