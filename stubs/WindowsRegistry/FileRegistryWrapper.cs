@@ -34,6 +34,25 @@ public class FileRegistryWrapper : IRegistryWrapper
         }
     }
 
+    public bool DeleteKeyValue(string keyPath, string valueName)
+    {
+        CheckNames(keyPath, valueName);
+        lock (StoreLock)
+        {
+            var store = ReadStore();
+            var key = FindKey(store, keyPath);
+            var values = key == null ? null : store[key]!.AsObject();
+            var name = values?.Select(v => v.Key).FirstOrDefault(v => string.Equals(v, valueName, StringComparison.OrdinalIgnoreCase));
+            if (name == null)
+            {
+                return false;
+            }
+            values!.Remove(name);
+            WriteStore(store);
+            return true;
+        }
+    }
+
     public bool DeleteKeyTree(string keyPath)
     {
         if (string.IsNullOrWhiteSpace(keyPath))

@@ -14,6 +14,15 @@ namespace FoxCentral.Infrastructure.Common.Wrappers
         public bool DeleteKeyValue(string keyPath);
 
         /// <summary>
+        /// Deletes the value name registered for that key path.
+        /// Returns <see langword="true"/> if successful.
+        /// </summary>
+        /// <param name="keyPath">The registry key path.</param>
+        /// <param name="valueName">The value name under the key path.</param>
+        /// <returns>Whether it has been removed or not.</returns>
+        public bool DeleteKeyValue(string keyPath, string valueName);
+
+        /// <summary>
         /// Deletes the registry key tree at the provided location.
         /// Returns <see langword="true"/> if successful.
         /// </summary>

@@ -28,6 +28,27 @@ public class RegistryWrapper : IRegistryWrapper
     }
     
     [SupportedOSPlatform("windows")]
+    public bool DeleteKeyValue(string keyPath, string valueName)
+    {
+        if (string.IsNullOrWhiteSpace(keyPath)) throw new ArgumentNullException(nameof(keyPath));
+
+        if (string.IsNullOrWhiteSpace(valueName)) throw new ArgumentNullException(nameof(valueName));
+
+        try
+        {
+            // A missing key or value, or any registry error, yields false.
+            using var key = Registry.LocalMachine.OpenSubKey(keyPath, true)!;
+            key.DeleteValue(valueName);
+
+            return true;
+        }
+        catch (Exception)
+        {
+            return false;
+        }
+    }
+
+    [SupportedOSPlatform("windows")]
     public bool DeleteKeyTree(string keyPath)
     {
         if (string.IsNullOrWhiteSpace(keyPath))

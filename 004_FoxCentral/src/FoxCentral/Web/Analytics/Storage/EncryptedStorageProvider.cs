@@ -58,8 +58,8 @@ namespace FoxCentral.Web.Analytics.Storage
                 throw new ArgumentException("keyName cannot be empty", nameof(keyName));
             }
 
-            // Passes only the key name, not the base Analytics path used by GetValue and SetValue.
-            var result = this.registryWrapper.DeleteKeyValue(keyName);
+            // Uses the same base Analytics path as GetValue and SetValue.
+            var result = this.registryWrapper.DeleteKeyValue(this.GetRpaBaseRegistryKeyPath(), keyName);
 
             if (result == false)
             {
