@@ -381,6 +381,7 @@ public class JobBotflowsController : ControllerBase
     }
 
     [HttpPost("{jobBotflowId}/publish")]
+    [Authorize(Policy = "DesignerOrAdmin")]
     [Authorize(Policy = "NotBotEdition")]
     [ProducesResponseType(200)]
     [ProducesResponseType(404)]
@@ -723,6 +724,7 @@ public class JobBotflowsController : ControllerBase
     }
 
     [HttpPut("update-allow-concurrent-instances")]
+    [Authorize(Policy = "DesignerOrAdmin")]
     [ProducesResponseType(200)]
     [ProducesResponseType(400)]
     [ProducesResponseType(404)]
