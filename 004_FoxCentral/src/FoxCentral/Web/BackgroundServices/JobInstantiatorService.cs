@@ -101,11 +101,12 @@ public class JobInstantiatorService : BackgroundService
                     // determine if jobs should be instanced for active, pending jobs
                     using var scope = services.CreateScope();
                     var workCoordinator = scope.ServiceProvider.GetRequiredService<IWorkCoordinator>();
+                    var passStartTime = DateTimeOffset.UtcNow;
                     await workCoordinator.InstanceActivePendingJobs(this.LastRunTime);
                     // Updated only after InstanceActivePendingJobs returns; on an exception the
                     // same window start is reused next pass, so a coordinator that is not
                     // idempotent could instance twice.
-                    this.LastRunTime = DateTimeOffset.UtcNow;
+                    this.LastRunTime = passStartTime;
                 }
             }
             catch (Exception ex)

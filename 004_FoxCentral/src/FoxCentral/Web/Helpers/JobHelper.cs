@@ -51,9 +51,10 @@ namespace FoxCentral.Web.Helpers
                 var nextExecution = scheduleHelper.GetNextExecution(schedule, lastCheckTime);
 
                 // The next execution must fall within the window from lastCheckTime to now; with
-                // no next execution, or one still in the future, nothing fires and the last
+                // no next execution, one still in the future, or the run that already fired (the
+                // next window starts when this pass started), nothing fires and the last
                 // execution date stays unchanged.
-                bool nextExecutionExists = nextExecution.HasValue && nextExecution >= lastCheckTime && nextExecution <= now;
+                bool nextExecutionExists = nextExecution.HasValue && nextExecution >= lastCheckTime && nextExecution <= now && nextExecution != schedule.LastExecutionDate;
                 if (nextExecutionExists)
                 {
                     // Check to see if the botflow already has Queued, Running or Paused instance
