@@ -1311,6 +1311,7 @@ namespace FoxCentral.Web.Coordinators
             catch (Exception ex)
             {
                 logger.LogError("WorkCoordinator, QueueNonDatasetInstance, Error -> " + ex.Message);
+                throw;
             }
 
         }
