@@ -125,6 +125,7 @@ namespace FoxCentral.Web.Helpers
                         LastName = curUser.Surname,
                         Email = curUser.EmailAddress,
                         Username = GetUserNameFromUserPrincipal(curUser),
+                        IsValid = true
                     };
                 }
             }
