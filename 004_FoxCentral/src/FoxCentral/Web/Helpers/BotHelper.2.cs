@@ -46,9 +46,10 @@ public class BotHelper : IBotHelper
 
     public string GetOfflineStatus(DateTimeOffset lastSeen)
     {
-        // lastSeen minus now is negative for a past time; the "hh" and "mm" parts are printed
-        // without a sign and drop whole days, so 26h30m shows as "02h30m".
-        return $"Offline for {(lastSeen.ToUniversalTime() - DateTime.UtcNow).ToString("hh\\hmm\\m")}";
+        // lastSeen minus now is negative for a past time; the duration is printed without a sign
+        // and whole days count as hours, so 26h30m shows as "26h30m".
+        var offlineFor = (lastSeen.ToUniversalTime() - DateTime.UtcNow).Duration();
+        return $"Offline for {(long)offlineFor.TotalHours:00}h{offlineFor.Minutes:00}m";
     }
 
     public bool ShouldSkipBotMachineNameValidation(IPAddress botIpAddress)
