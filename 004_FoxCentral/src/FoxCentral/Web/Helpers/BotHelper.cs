@@ -157,8 +157,8 @@ namespace FoxCentral.Web.Helpers
         [ExcludeFromCodeCoverage]
         public async Task<bool> IsLocalMachineIp(IPAddress ipAddress)
         {
-            // Loopback and IPv6 link-local addresses count as local without a DNS lookup.
-            if (IPAddress.IsLoopback(ipAddress) || ipAddress.IsIPv6LinkLocal)
+            // Loopback addresses count as local without a DNS lookup.
+            if (IPAddress.IsLoopback(ipAddress))
             {
                 return true;
             }
