@@ -74,7 +74,7 @@ namespace FoxCentral.Web.Helpers
             // Newest first: FirstOrDefault gives the latest event and LastOrDefault gives the
             // earliest. Events with equal times keep their input order, because OrderByDescending
             // is stable.
-            var workEvents = workItemWithEvents.WorkEvents.ToList().OrderByDescending(ev => ev.FoxEvent.EventTime);
+            var workEvents = workItemWithEvents.WorkEvents.ToList().OrderByDescending(ev => ev.FoxEvent?.EventTime);
 
             // A Failure anywhere in the history is what tells a failed termination from a plain
             // termination further down.
@@ -94,7 +94,7 @@ namespace FoxCentral.Web.Helpers
                 // The failure events already keep the newest-first order, so this sort only
                 // repeats it. The message comes from the latest failure. Example: failures at
                 // 10:00 and 10:05 give the 10:05 message.
-                var mostRecentEvent = terminatedWorkEvents.OrderByDescending(ev => ev.FoxEvent.EventTime).FirstOrDefault();
+                var mostRecentEvent = terminatedWorkEvents.OrderByDescending(ev => ev.FoxEvent?.EventTime).FirstOrDefault();
                 // The message is worked out here for the Terminate and Failure cases and is
                 // ignored by the rest.
                 message = mostRecentEvent.FoxEvent?.Message;
