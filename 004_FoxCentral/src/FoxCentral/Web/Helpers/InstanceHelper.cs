@@ -61,20 +61,34 @@ public class InstanceHelper : IInstanceHelper
             // input gives an empty string.
             if (csvBuilder.Length == 0)
             {
-                // Keys and values that contain a comma are wrapped in double quotes. Quotes
-                // already inside a field are not escaped.
+                // Keys and values that contain a comma, a double quote or a line break are wrapped
+                // in double quotes, and quotes already inside a field are doubled.
                 string headerLineStr = string.Join(',', record.Where(cRecord => !cRecord.AddedByBot || includeAddedFields)
-                                                              .Select(cRecord => cRecord.Key.ToString()!.Contains(',') ? $"\"{cRecord.Key}\"" : cRecord.Key));
+                                                              .Select(cRecord => EscapeCsvField(cRecord.Key)));
                 csvBuilder.AppendLine(headerLineStr);
             }
 
             // The filter must match the one used for the header, or the columns will not line up.
             string recordLineStr = string.Join(',', record.Where(cRecord => !cRecord.AddedByBot || includeAddedFields)
-                                                           .Select(cRecord => cRecord.Value.Value.ToString()!.Contains(',') ? $"\"{cRecord.Value.Value}\"" : cRecord.Value.Value));
+                                                           .Select(cRecord => EscapeCsvField(cRecord.Value.Value)));
             csvBuilder.AppendLine(recordLineStr);
         }
 
         return csvBuilder.ToString();
+    }
+
+    /// <summary>
+    /// Formats a value as a CSV field, quoting it when it holds a comma, quote or line break.
+    /// </summary>
+    private static string EscapeCsvField(object field)
+    {
+        string text = field.ToString()!;
+        if (text.Contains(',') || text.Contains('"') || text.Contains('\n') || text.Contains('\r'))
+        {
+            return $"\"{text.Replace("\"", "\"\"")}\"";
+        }
+
+        return text;
     }
 
     public InstanceStatus GetInstanceStatus(JobInstance instance)
