@@ -241,7 +241,7 @@ public class JobBotflowHelper : BaseContextFactory, IJobBotflowHelper
     /// <summary>
     /// Checks the runtime type of the value, as produced by JSON deserialisation where whole
     /// numbers arrive as long. An omitted optional variable passes; a null for a required one fails
-    /// every case, and for String it would throw on ToString.
+    /// every case.
     /// </summary>
     private bool ValidateInput(CVariable cVarInput, object inputValue, out string errorMessage)
     {
@@ -291,7 +291,7 @@ public class JobBotflowHelper : BaseContextFactory, IJobBotflowHelper
 
                 break;
             case CVariableDataType.String:
-                if (string.IsNullOrWhiteSpace(inputValue.ToString()))
+                if (string.IsNullOrWhiteSpace(inputValue?.ToString()))
                 {
                     errorMessage = "A string value must be provided";
                     return false;
