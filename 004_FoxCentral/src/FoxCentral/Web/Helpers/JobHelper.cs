@@ -433,7 +433,7 @@ namespace FoxCentral.Web.Helpers
         public string GetCompletionDateDisplay(JobInstance? instanceWithEvents)
         {
             // Takes the first Completed event in collection order, not the latest by time.
-            var lastCompletedEvent = instanceWithEvents.JobInstanceEvents
+            var lastCompletedEvent = instanceWithEvents?.JobInstanceEvents
                 .Where(ev => ev.Status == JobInstanceEventType.Completed)
                 .Select(ev => (DateTimeOffset?)ev.FoxEvent.EventTime)
                 .FirstOrDefault();
