@@ -124,7 +124,8 @@ namespace FoxCentral.Web.Mappers
                 InputVariable = cVariable.InputVariable,
                 Name = cVariable.Name,
                 Notes = cVariable.Notes,
-                OutputVariable = cVariable.OutputVariable
+                OutputVariable = cVariable.OutputVariable,
+                InputVarRequired = cVariable.InputVarRequired
             };
             
             // Check the string since the GetValue() method may not return null if the Value is of type null
