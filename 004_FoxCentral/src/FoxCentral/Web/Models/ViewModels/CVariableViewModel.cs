@@ -98,7 +98,7 @@ namespace FoxCentral.Web.Models.ViewModels
 
         private void DoubleParse(string input)
         {
-            Convert.ToDouble(input);
+            double.Parse(input);
         }
 
         private void IntParse(string input)
