@@ -48,10 +48,9 @@ namespace FoxCentral.Web.Models.ViewModels
         {
             get
             {
-                // "Z" here is a literal character, not a conversion, so the local time is shown
-                // with a Z suffix whatever its offset; for example 10:00 at +02:00 renders as
-                // "…T10:00:00.000Z".
-                return StartDate.ToString("yyyy-MM-ddTHH:mm:ss.fffZ");
+                // "Z" here is a literal character, so the time is converted to UTC first; for
+                // example 10:00 at +02:00 renders as "…T08:00:00.000Z".
+                return StartDate.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fffZ");
             }
             set
             {
@@ -72,7 +71,7 @@ namespace FoxCentral.Web.Models.ViewModels
             {
                 // No end date renders as an empty string so the input stays blank.
                 if (!EndDate.HasValue) return "";
-                return EndDate.Value.ToString("yyyy-MM-ddTHH:mm:ss.fffZ");
+                return EndDate.Value.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fffZ");
             }
             set
             {
