@@ -377,11 +377,13 @@ namespace FoxCentral.Web.Services
                             return true;
                         }
 
-                        // if none of the job instance events has a status code of Running or Queued, the instance is treated as active
+                        // if the latest of the job instance events has a status code of Running or Queued, the instance is treated as active
                         var latestJobInstanceEvent = jobInstanceEvents
+                            .OrderByDescending(e => e.Id)
+                            .Take(1)
                             .Any(e => e.Status == JobInstanceEventType.Running
                             || e.Status == JobInstanceEventType.Queued);
-                        if (!latestJobInstanceEvent)
+                        if (latestJobInstanceEvent)
                         {
                             return true;
                         }
@@ -658,6 +660,7 @@ namespace FoxCentral.Web.Services
         {
             // This blocks the calling thread synchronously until no other request holds the lock.
             SaveToFileLock.Wait();
+            var saveFileLockHeld = true;
             try
             {
                 // Checked again under the lock because another request may have finished the
@@ -665,6 +668,7 @@ namespace FoxCentral.Web.Services
                 if (botDownloadHelper.DoesBotMsiFileExist())
                 {
                     ReleaseSaveFileLock();
+                    saveFileLockHeld = false;
                     await DownloadFromLocalFile(httpResponse);
                     return;
                 }
@@ -675,6 +679,7 @@ namespace FoxCentral.Web.Services
                 if (botDownloadHelper.IsBotMsiFileBeingDownloaded())
                 {
                     ReleaseSaveFileLock();
+                    saveFileLockHeld = false;
                     await DownloadFromCdn(httpResponse);
                     return;
                 }
@@ -731,7 +736,11 @@ namespace FoxCentral.Web.Services
                         );
                         var saveToFileTaskResult = fs.WriteAsync(buffer, 0, bytesRead);
                         await Task.WhenAll(saveToHttpResponseTaskResult, saveToFileTaskResult);
-                        ReleaseSaveFileLock();
+                        if (saveFileLockHeld)
+                        {
+                            ReleaseSaveFileLock();
+                            saveFileLockHeld = false;
+                        }
                     }
                 }
 
@@ -758,9 +767,12 @@ namespace FoxCentral.Web.Services
             }
             finally
             {
-                // ReleaseSaveFileLock may already have run on an early-return path. The guard in
-                // that helper makes this repeat call harmless.
-                ReleaseSaveFileLock();
+                // ReleaseSaveFileLock may already have run on an earlier path. The local flag
+                // ensures the lock is released only if this request still holds it.
+                if (saveFileLockHeld)
+                {
+                    ReleaseSaveFileLock();
+                }
             }
         }
 
