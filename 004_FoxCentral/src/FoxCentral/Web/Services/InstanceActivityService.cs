@@ -140,10 +140,12 @@ namespace FoxCentral.Web.Services
                 // page so that GetInstanceActivityDtos maps only those items.
                 instance.WorkItems = workItems;
 
-                // Instance status is computed from instance.WorkItems, which here holds only the
-                // loaded page. The count and activity check that feed the status therefore see the
-                // page, not the whole instance, while TotalCount below uses the database count.
-                var activities = await GetInstanceActivityDtos(instance);
+                // Instance status is computed from the database count and an activity check over
+                // all of the instance's work items, not just the loaded page.
+                var instanceHasActivity = await dbContext.WorkItems
+                    .Where(workItemHasInstanceIdSpec.ToExpression())
+                    .AnyAsync(wi => wi.WorkEvents.Any());
+                var activities = await GetInstanceActivityDtos(instance, totalWorkItemCount, instanceHasActivity);
 
                 var result = new InstanceActivityPageResultDto
                 {
@@ -204,7 +206,14 @@ namespace FoxCentral.Web.Services
         /// <remarks>
         /// Each activity includes a status determined by the instance status and, where a known bot is assigned, that bot's name and status.
         /// </remarks>
-        private async Task<IList<InstanceActivityDto>> GetInstanceActivityDtos(JobInstance instance)
+        private Task<IList<InstanceActivityDto>> GetInstanceActivityDtos(JobInstance instance)
+        {
+            // An instance with no work items, or none with events, counts as having no activity.
+            var instanceHasActivity = instance.WorkItems.Any(workItem => workItem.WorkEvents.Any());
+            return GetInstanceActivityDtos(instance, instance.WorkItems.Count, instanceHasActivity);
+        }
+
+        private async Task<IList<InstanceActivityDto>> GetInstanceActivityDtos(JobInstance instance, int workItemCount, bool instanceHasActivity)
         {
             // Every bot is loaded with its activity and keyed by Id, so each work item's bot
             // lookup is a dictionary hit rather than a query per item.
@@ -212,10 +221,7 @@ namespace FoxCentral.Web.Services
                 .Include(b => b.BotActivity)
                 .ToDictionaryAsync(b => b.Id);
 
-            // An instance with no work items, or none with events, counts as having no activity.
-            var instanceHasActivity   = instance.WorkItems.Any(workItem => workItem.WorkEvents.Any());
-
-            var instanceStatus = instanceHelper.GetStatusForDatasetInstance(instance, instance.WorkItems.Count, instanceHasActivity);
+            var instanceStatus = instanceHelper.GetStatusForDatasetInstance(instance, workItemCount, instanceHasActivity);
 
             // A missing or blank status stops the whole request instead of producing activities
             // with an empty status.
