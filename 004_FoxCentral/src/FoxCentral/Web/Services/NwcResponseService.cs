@@ -146,7 +146,7 @@ public class NwcResponseService : INwcResponseService
         int numFailed = failedWorkEvents.Count(x => x.Status == WorkEventType.Failed);
         var message = new NwcFailureMessage
         {
-            Error = $"Job run failed to complete with {numCancelled} work item(s) finished early, {numFinishedEarly} work item(s) cancelled, and {numFailed} work item(s) failed"
+            Error = $"Job run failed to complete with {numFinishedEarly} work item(s) finished early, {numCancelled} work item(s) cancelled, and {numFailed} work item(s) failed"
         };
         NwcCallbackEvent failureEvent = await nwcClient.PostFailedJobInstanceResult(callbackUri, correlationId, message);
 
