@@ -51,7 +51,7 @@ public class StateManagerClient : IStateManagerClient
     public IStateManagerClient AddConnectedEnabledBot(Bot bot)
     {
         ValidateBotForCounting(bot);
-        StateDelta.AddedConnectedBots.Add(bot);
+        StateDelta.AddedConnectedEnabledBots.Add(bot);
         return this;
     }
 
