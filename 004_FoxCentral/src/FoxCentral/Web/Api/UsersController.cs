@@ -7,6 +7,7 @@ using FoxCentral.Web.Models.ViewModels;
 using FoxCentral.Web.Services;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
+using Microsoft.Extensions.DependencyInjection;
 using Newtonsoft.Json;
 using System.Diagnostics.CodeAnalysis;
 
@@ -248,6 +249,10 @@ namespace FoxCentral.Web.Api
                 // bad request
                 return BadRequest();
             }
+            else if (!await CanAccessUserPrefs(id))
+            {
+                return Forbid();
+            }
 
             try
             {
@@ -279,6 +284,10 @@ namespace FoxCentral.Web.Api
             else
             {
                 id = userPrefsDto.UserId.Value;
+                if (!await CanAccessUserPrefs(id))
+                {
+                    return Forbid();
+                }
             }
 
             // check if prefs are valid
@@ -300,6 +309,18 @@ namespace FoxCentral.Web.Api
             {
                 return BadRequest();
             }
+        }
+
+        private async Task<bool> CanAccessUserPrefs(int id)
+        {
+            var currentUserId = (await userService.GetUserByUsername(User.Identity.Name))?.Id;
+            if (currentUserId == id)
+            {
+                return true;
+            }
+
+            var authorizationService = HttpContext.RequestServices.GetRequiredService<IAuthorizationService>();
+            return (await authorizationService.AuthorizeAsync(User, "Administrator")).Succeeded;
         }
     }
 }
