@@ -66,10 +66,9 @@ public class SelectListService<TEntity>
         List<TEntity> data = await DataQuery(DataSource);
         if (PreProcessorSteps != null)
         {
-            while (PreProcessorSteps.Any())
+            foreach (var step in PreProcessorSteps)
             {
-                data = PreProcessorSteps.First()(data);
-                PreProcessorSteps.RemoveFirst();
+                data = step(data);
             }
         }
 
@@ -81,10 +80,9 @@ public class SelectListService<TEntity>
 
         if (PostProcessorSteps != null)
         {
-            while (PostProcessorSteps.Any())
+            foreach (var step in PostProcessorSteps)
             {
-                selectItems = PostProcessorSteps.First()(selectItems);
-                PostProcessorSteps.RemoveFirst();
+                selectItems = step(selectItems);
             }
         }
 
