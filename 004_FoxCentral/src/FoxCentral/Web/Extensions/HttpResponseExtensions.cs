@@ -14,11 +14,11 @@ namespace FoxCentral.Web.Extensions
         {
             // Headers that are already set are left alone, so a caller can override any of these
             // values.
-            if (!response.Headers.ContainsKey(HttpRequestHeader.CacheControl.ToString()))
+            if (!response.Headers.ContainsKey("Cache-Control"))
             {
-                // ToString() on the enum gives "CacheControl" with no hyphen, so this header name
-                // is not the standard Cache-Control.
-                response.Headers.Append(HttpRequestHeader.CacheControl.ToString(),
+                // The header name is written out, as ToString() on the enum gives "CacheControl"
+                // with no hyphen.
+                response.Headers.Append("Cache-Control",
                     "no-store, no-cache, must-revalidate, proxy-revalidate");
             }
 
