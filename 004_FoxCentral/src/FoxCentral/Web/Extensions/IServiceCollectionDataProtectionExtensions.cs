@@ -141,8 +141,8 @@ namespace FoxCentral.Web.Extensions
     }
 
     /// <summary>
-    /// Returns false on any error or when the database cannot be reached; only the dbo schema is
-    /// searched.
+    /// Throws when the database cannot be reached or the query fails on SQL Server; only the dbo
+    /// schema is searched.
     /// </summary>
     private static bool CheckIfJobsTableExists(DbContext dbContext)
     {
@@ -166,8 +166,17 @@ namespace FoxCentral.Web.Extensions
           command.Parameters.Add(tableNameParameter);
           tableExists = command.ExecuteScalar() != null;
         }
+        else
+        {
+          throw new InvalidOperationException("Cannot connect to the database");
+        }
       }
-      catch (Exception) { }
+      // PostgreSQL has no sys.tables, so there the query fails and reads as no Jobs table.
+      catch (System.Data.Common.DbException) when (dbContext.Database.IsNpgsql()) { }
+      catch (Exception ex)
+      {
+        throw new InvalidOperationException("Unable to determine whether the Jobs table exists", ex);
+      }
 
       return tableExists;
     }
