@@ -119,7 +119,6 @@ namespace FoxCentral.Web
                     {
                         builder.SetIsOriginAllowed(host => true)
                             .WithMethods("GET")
-                            .AllowCredentials()
                             .AllowAnyHeader();
                     });
 
