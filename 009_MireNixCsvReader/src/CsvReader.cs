@@ -57,10 +57,10 @@ namespace MireNix.CsvReader
                         }
                         else if (currentCharacter == (char)DoubleQuotes)
                         {
-                            // A doubled quote appends a single quote and consumes the second,
-                            // whether or not a quoted cell is open, so it never toggles the quote
-                            // state.
-                            if (peek == DoubleQuotes)
+                            // Inside a quoted cell, a doubled quote appends a single quote and
+                            // consumes the second, so it never toggles the quote state. Outside
+                            // one, a quote opens the cell, so "" gives an empty cell.
+                            if (isQuote && peek == DoubleQuotes)
                             {
                                 stringBuilder.Append(currentCharacter);
                                 stream.Read();
