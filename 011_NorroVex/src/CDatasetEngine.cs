@@ -122,12 +122,15 @@ namespace NorroVex
                     string strError = "";
                     string _strPathOfPreferencesIni = mobjWin32Helper.FinishPath(mobjWin32Helper.GetDefaultPrefsPath(ref strError, false), "FTSessionControl.cfg");
 
-                    if (mobjDiag != null && mobjWin32Helper != null)
+                    if (mobjWin32Helper != null)
                     {
                         if (File.Exists(_strPathOfPreferencesIni))
                         {
-                            Diag = Convert.ToBoolean(Convert.ToInt32(mobjWin32Helper.GetPrivateProfileString
-                                ("LOG", "NorroVex", Convert.ToInt32(false).ToString(), _strPathOfPreferencesIni)));
+                            if (Convert.ToBoolean(Convert.ToInt32(mobjWin32Helper.GetPrivateProfileString
+                                ("LOG", "NorroVex", Convert.ToInt32(false).ToString(), _strPathOfPreferencesIni))))
+                            {
+                                Diag = true;
+                            }
                         }
                     }
                 }
@@ -301,7 +304,8 @@ namespace NorroVex
             int intInstance = Thread.CurrentThread.ManagedThreadId;
             List<CRecord[]> lstRecordSet = null;
             bool blnSucceeded = true;
-            // The array length is the 3 bot columns plus one slot for each enabled schema field.
+            // The array length is the 3 bot columns plus one slot for each enabled schema field and
+            // for each other column past the schema fields.
             // For example, 4 schema fields with 3 enabled give 6 slots.
             int intValueCount = mintADDEDFIELDCOUNT;
             int intCurValueCount = 0;
@@ -354,6 +358,7 @@ namespace NorroVex
                                 int i = 0;
                                 int j = 0;
 
+                                intValueCount += mdtDataset.Columns.Count - mintADDEDFIELDCOUNT - mobjCurDSSchema.FieldDefinitions.Count;
                                 lstRecordSet = new List<CRecord[]>();
 
                                 for (i = 0; i < mdtDataset.Rows.Count; i++)
@@ -603,7 +608,8 @@ namespace NorroVex
                                 int j = 0;
 
                                 // The array length follows the same rule as in GetAllRecords: 3
-                                // plus the number of enabled schema fields.
+                                // plus the number of enabled schema fields and other columns past them.
+                                intValueCount += mdtDataset.Columns.Count - mintADDEDFIELDCOUNT - mobjCurDSSchema.FieldDefinitions.Count;
                                 aryRecord = new CRecord[intValueCount];
                                 // Set only once the headers pass. On the earlier failure paths the
                                 // caller's value is left as it was.
@@ -918,6 +924,9 @@ namespace NorroVex
             }
             catch (Exception ex)
             {
+                strErrorMsg = ex.Message;
+                blnSucceeded = false;
+
                 if ((mobjDiag != null) && (mobjDiag.IsTraceOn))
                 {
                     mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod(), "Error: [" + ex.ToString() + "]",
@@ -1519,7 +1528,6 @@ namespace NorroVex
                                             lstTmpDataValues.Add(new DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day).ToString());
                                             break;
 
-                                        case genmFTDataTypes.Single:
                                         case genmFTDataTypes.Double:
                                         case genmFTDataTypes.Decimal:
                                         case genmFTDataTypes.Float:
@@ -1527,6 +1535,7 @@ namespace NorroVex
                                             break;
 
                                         case genmFTDataTypes.Integer:
+                                        case genmFTDataTypes.Single:
                                         case genmFTDataTypes.Long:
                                         case genmFTDataTypes.Numeric:
                                             lstTmpDataValues.Add("0");
