@@ -106,7 +106,7 @@ namespace NorroVex
 
         /// <summary>
         /// Marks the object disposed, then empties and drops the field list. Any later use of
-        /// FieldDefinitions sees null. The list is cleared on the finalizer path as well.
+        /// FieldDefinitions sees null. The list is cleared only on the Dispose path, not by the finalizer.
         /// </summary>
         protected virtual void Dispose(bool blnDisposing)
         {
@@ -117,7 +117,7 @@ namespace NorroVex
                 {
                 }
                 this.mblnDisposedValue = true;
-                if (this.mlstFieldDefinitions != null)
+                if (blnDisposing && this.mlstFieldDefinitions != null)
                 {
                     this.mlstFieldDefinitions.Clear();
                 }
