@@ -325,7 +325,7 @@ namespace NorroVex
                     // The value is copied as text and parsed again, so it goes through the same
                     // conversion rules as any other SetValue call. Dates come back through their
                     // string form.
-                    this.SetValue(Convert.ToString(objSourceVariable.Value()));
+                    this.SetValue(Convert.ToString(objSourceVariable.Value(true)));
                     this.InstantSave = objSourceVariable.InstantSave;
                     this.InputVariable = objSourceVariable.InputVariable;
                     this.OutputVariable = objSourceVariable.OutputVariable;
