@@ -395,7 +395,7 @@ namespace NorroVex
                 else
                 {
                     // A path that starts with a backslash must also have one at index 2. The
-                    // segment checks below run on the last two characters only.
+                    // segment checks below run on the text after the leading backslash.
                     strChar = strPath.Substring(2, 1);
                     if (!strChar.StartsWith(@"\"))
                     {
@@ -403,12 +403,12 @@ namespace NorroVex
                     }
 
                     strDrivePath = strPath.Substring(1, 2);
-                    strFolders = strPath.Substring(strPath.Length - 2);
+                    strFolders = strPath.Substring(1);
                     intIndex = strFolders.IndexOf(@"\");
                     if (intIndex > 0)
                     {
-                        strPart1 = strFolders.Substring(0, intIndex - 1);
-                        strPart2 = strFolders.Substring(strFolders.Length - intIndex);
+                        strPart1 = strFolders.Substring(0, intIndex);
+                        strPart2 = strFolders.Substring(intIndex + 1);
                         if (strPart1.Length > 0)
                         {
                             if (strPart2.Length > 0)
@@ -416,7 +416,7 @@ namespace NorroVex
                                 intIndex = strPart2.IndexOf(@"\");
                                 if (intIndex > 0)
                                 {
-                                    strPart2 = strPart2.Substring(0, intIndex - 1);
+                                    strPart2 = strPart2.Substring(0, intIndex);
                                     if (strPart2.Length == 0)
                                     {
                                         return blnReturn;
@@ -453,8 +453,8 @@ namespace NorroVex
                         intIndex = strFolders.IndexOf(@"\");
                         if (intIndex > 0)
                         {
-                            strFolder = strFolders.Substring(0, intIndex - 1);
-                            strFolders = strFolders.Substring(strFolders.Length - intIndex);
+                            strFolder = strFolders.Substring(0, intIndex);
+                            strFolders = strFolders.Substring(intIndex + 1);
                         }
                         else
                         {
@@ -472,7 +472,7 @@ namespace NorroVex
                         {
                             return blnReturn;
                         }
-                    } while (strFolders.Length == 0);
+                    } while (strFolders.Length > 0);
                 }
                 blnReturn = true;
             }
