@@ -39,8 +39,7 @@ namespace FoxCentral.ServiceHost
         [SupportedOSPlatform("windows")]
         public RpaWindowsService(IHost host, LoggerConfiguration logConfiguration)
         {
-            // This constructor leaves hostFunc null, and OnStart invokes hostFunc, so starting a
-            // service made this way fails.
+            // This constructor leaves hostFunc null, so OnStart starts the given host.
             this.host = host ?? throw new ArgumentNullException(nameof(host));
             logConfiguration = logConfiguration ?? throw new ArgumentNullException(nameof(logConfiguration));
 
@@ -82,7 +81,7 @@ namespace FoxCentral.ServiceHost
         {
             OnStarting(args);
 
-            host = this.hostFunc.Invoke();
+            host = this.hostFunc != null ? this.hostFunc.Invoke() : host;
 
             // Blocks OnStart until the host has started; the extra time requested in OnStarting
             // covers this wait.
@@ -110,7 +109,14 @@ namespace FoxCentral.ServiceHost
 
             startTimer.Restart();
             // Must come before the blocking host start, or the SCM may give up on a slow startup.
-            RequestAdditionalTime(MaxStartupTimeDelay);
+            try
+            {
+                RequestAdditionalTime(MaxStartupTimeDelay);
+            }
+            catch (InvalidOperationException)
+            {
+                // Not running under the service manager, so there is no pending start to extend.
+            }
             Log("RPA Central Web Service Host is starting with args: " + (args.Length > 0 ? string.Join(' ', args) : "<none>") + Environment.NewLine + "120 seconds of additional startup time requested.");
         }
 
