@@ -287,11 +287,10 @@ namespace RalvaLia
                     // ------------------------------------------------------------------------------------------
                 }
 
-                // Exact ThreadState comparisons: a thread whose state has extra flags set (for
-                // example Background combined with Stopped) does not match these values and falls
-                // through to the wait loop. Since the worker is started with IsBackground = true,
-                // this matters here.
-                if (mobjThread == null || ((mobjThread != null) && ((mobjThread.ThreadState == ThreadState.Unstarted) || (mobjThread.ThreadState == ThreadState.Aborted) || (mobjThread.ThreadState == ThreadState.Stopped))))
+                // ThreadState is tested by flag: a thread whose state has extra flags set (for
+                // example Background combined with Stopped) must still match these values. Since
+                // the worker is started with IsBackground = true, this matters here.
+                if (mobjThread == null || ((mobjThread != null) && ((mobjThread.ThreadState & (ThreadState.Unstarted | ThreadState.Aborted | ThreadState.Stopped)) != 0)))
                 {
                     // Never Mind - Thread was not Started
                     return;
@@ -318,12 +317,12 @@ namespace RalvaLia
                     {
                         break;
                     }
-                } while ((mobjThread.ThreadState != ThreadState.Stopped) && (mobjThread.ThreadState != ThreadState.Aborted));
+                } while ((mobjThread.ThreadState & (ThreadState.Stopped | ThreadState.Aborted)) == 0);
 
                 // Reached only when the 3000 ms grace period ran out. The thread is then aborted
                 // and given a further 50 ms to reach a final state; StopThread returns whether or
                 // not it gets there.
-                if ((mobjThread.ThreadState != ThreadState.Stopped) && (mobjThread.ThreadState != ThreadState.Aborted))
+                if ((mobjThread.ThreadState & (ThreadState.Stopped | ThreadState.Aborted)) == 0)
                 {
                     // Kill the Thread (this works ok)
                     mobjThread.Abort();
@@ -339,7 +338,7 @@ namespace RalvaLia
                         {
                             break;
                         }
-                    } while ((mobjThread.ThreadState != ThreadState.Stopped) && (mobjThread.ThreadState != ThreadState.Aborted));
+                    } while ((mobjThread.ThreadState & (ThreadState.Stopped | ThreadState.Aborted)) == 0);
                 }
 
             }
