@@ -366,4 +366,13 @@ ErrorHandler:
         Call MyPrintErr(System.Reflection.MethodBase.GetCurrentMethod, Err.Number, Err.Description)
         Resume Next
     End Sub
+
+    Private Sub ucUnpublishedBar_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+        On Error Resume Next
+
+        If mobjUnpublishedMsgFont IsNot Nothing Then mobjUnpublishedMsgFont.Dispose()
+        If mobjPublishFont IsNot Nothing Then mobjPublishFont.Dispose()
+        mobjUnpublishedMsgFont = Nothing
+        mobjPublishFont = Nothing
+    End Sub
 End Class
