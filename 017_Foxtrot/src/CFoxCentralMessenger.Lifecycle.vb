@@ -502,11 +502,11 @@ Err_Handler:
                 intWaitTime += 1000
                 If intWaitTime >= 5000 Then
                     GetConnectionState = "DISCONNECTED"
-                    Exit Do
+                    Exit Function
                 End If
             Loop
 
-            ' The client's state is read again after the wait, so the returned text is whatever
+            ' When the wait ends without timing out, the client's state is read again, so the returned text is whatever
             ' the client reports at this moment, upper-cased, e.g. CONNECTED or DISCONNECTED.
             GetConnectionState = mobjFoxCentralClient.ConnectionState.ToString().ToUpper()
             If Not mobjBotRPACDiag Is Nothing Then
