@@ -54,7 +54,7 @@ Partial Public Class CFoxCentralMessenger
 			objWorkItemFields = ConvertBotRecordToCentralRecord(mobjFOXTechRPARecord)
 			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Bef -> mobjFoxCentralClient.InvokeWorkItemSkipped(" & mintCurrentWorkItemID & ")", 0, 0, False, FOXEnum.genmTraceLineColor.Black, True, False, intThreadID)
 			Try
-				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Sending " & objWorkItemFields.Count & " fields back to RPA Central", 0, 0, False, FOXEnum.genmTraceLineColor.Black, True, False, intThreadID)
+				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Sending " & objWorkItemFields?.Count & " fields back to RPA Central", 0, 0, False, FOXEnum.genmTraceLineColor.Black, True, False, intThreadID)
 				Await mobjFoxCentralClient.InvokeWorkItemSkipped(mintCurrentWorkItemID, objWorkItemFields)
 				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Aft -> mobjFoxCentralClient.InvokeWorkItemSkipped(" & mintCurrentWorkItemID & ")", 0, 0, False, FOXEnum.genmTraceLineColor.Black, True, False, intThreadID)
 			Catch exError As Exception
@@ -112,7 +112,7 @@ Partial Public Class CFoxCentralMessenger
 			' Complete the work item
 			If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Bef -> mobjFoxCentralClient.InvokeWorkItemCompleted(" & mintCurrentWorkItemID & ")", 0, 0, False, FOXEnum.genmTraceLineColor.Black, True, False, intThreadID)
 			Try
-				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Sending " & objWorkItemFields.Count & " fields back to RPA Central", 0, 0, False, FOXEnum.genmTraceLineColor.Black, True, False, intThreadID)
+				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Sending " & objWorkItemFields?.Count & " fields back to RPA Central", 0, 0, False, FOXEnum.genmTraceLineColor.Black, True, False, intThreadID)
 				Await mobjFoxCentralClient.InvokeWorkItemCompleted(mintCurrentWorkItemID, objWorkItemFields)
 			Catch exError As Exception
 				If mobjDiag IsNot Nothing AndAlso mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Error = '" & exError.ToString & "'", 0, 0, True, FOXEnum.genmTraceLineColor.Red, True, False, intThreadID)

@@ -88,13 +88,14 @@ Partial Public Class CFoxCentralMessenger
                 If Not mobjDiag Is Nothing AndAlso mobjDiag.IsTraceOn Then
                     mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "-----------------Building field to send back to RPA Central-------------------", , , , , bNewLine:=True, intThreadId:=intCurrentThreadID)
                     mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "Key -> " & objCRecord.Key, , , , , bNewLine:=True, intThreadId:=intCurrentThreadID)
-                    mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "Value -> " & objCRecord.Value.Value.ToString, , , , , bNewLine:=True, intThreadId:=intCurrentThreadID)
+                    mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "Value -> " & Convert.ToString(objCRecord.Value.Value), , , , , bNewLine:=True, intThreadId:=intCurrentThreadID)
                     mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "Type -> " & objCRecord.Value.Type, , , , , bNewLine:=True, intThreadId:=intCurrentThreadID)
                     mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "------------------------------------------------------------------------------", , , , , bNewLine:=True, intThreadId:=intCurrentThreadID)
                 End If
                 lstCRecords.Add(objCRecord)
             Next
         Catch ex As Exception
+            lstCRecords = Nothing
             If Not mobjDiag Is Nothing AndAlso mobjDiag.IsTraceOn = True Then mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "Error = '" & ex.ToString & "'", , , True, genmTraceLineColor.tlcError, bNewLine:=True, intThreadId:=intCurrentThreadID)
         Finally
             If Not mobjDiag Is Nothing AndAlso mobjDiag.IsTraceOn = True Then mobjDiag.AddTraceExit(System.Reflection.MethodBase.GetCurrentMethod(), , , intCurrentThreadID)
@@ -119,7 +120,7 @@ Partial Public Class CFoxCentralMessenger
                 strType = objCentralField.Value.Type.ToString
                 objBotRecord.FieldValueDictionary.Add(objCentralField.Key, objCentralField.Value.Value)
                 objBotRecord.FieldTypeDictionary.Add(objCentralField.Key, objCentralField.Value.Type)
-                If Not mobjDiag Is Nothing AndAlso mobjDiag.IsTraceOn = True Then mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "objCentralRecord[" & intCount & "] = Key(" & objCentralField.Key & "), Value(" & objCentralField.Value.Value.ToString & "), Type(" & objCentralField.Value.Type.ToString & ")", , , , , bNewLine:=True, intThreadId:=intCurrentThreadID)
+                If Not mobjDiag Is Nothing AndAlso mobjDiag.IsTraceOn = True Then mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod(), "objCentralRecord[" & intCount & "] = Key(" & objCentralField.Key & "), Value(" & Convert.ToString(objCentralField.Value.Value) & "), Type(" & objCentralField.Value.Type.ToString & ")", , , , , bNewLine:=True, intThreadId:=intCurrentThreadID)
                 intCount += 1
             Next
         Catch ex As Exception
@@ -169,7 +170,9 @@ Partial Public Class CFoxCentralMessenger
         ' With no task name the message falls back to line and action, or to the action alone.
         ' With neither of those, only the error part is kept.
         If mstrAbortedTaskName.Length > 0 Then
-            If mstrAbortedActionNo.Length > 0 Then
+            If mstrAbortedActionError = genmActionErrorType.aetInvalidValueInfo.ToString Then
+                strMsg = strMsg & "  In task '" & mstrAbortedTaskName & "'."
+            ElseIf mstrAbortedActionNo.Length > 0 Then
                 strMsg = strMsg & "In task '" & mstrAbortedTaskName & "' line " & mstrAbortedActionNo
                 If mstrAbortedActionName.Length > 0 Then
                     strMsg = strMsg & ", action '" & mstrAbortedActionName & "'."
