@@ -117,11 +117,12 @@ Partial Public Class CFoxCentralMessenger
                 If Not mobjDiag Is Nothing Then
                     If mobjDiag.IsTraceOn Then
                         mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod(), "Checking the Botflow Payload from the pretask", 0, 0, False, genmTraceLineColor.LIGHTGRAY, True, False, -1)
-                        mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod(), "Botflow payload " & IIf(String.IsNullOrWhiteSpace(objPreTaskEvent.ProjectFileJson), "is empty!", "has a length of: " & objPreTaskEvent.ProjectFileJson.Length), 0, 0, False, genmTraceLineColor.LIGHTGRAY, True, False, -1)
+                        mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod(), "Botflow payload " & If(String.IsNullOrWhiteSpace(objPreTaskEvent.ProjectFileJson), "is empty!", "has a length of: " & objPreTaskEvent.ProjectFileJson.Length), 0, 0, False, genmTraceLineColor.LIGHTGRAY, True, False, -1)
                         mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Parsing the Botflow Payload as a JSON", 0, 0, False, genmTraceLineColor.LIGHTGRAY, True, False, -1)
-                        ' An empty or malformed ProjectFileJson makes Parse throw. The outer Catch
-                        ' then skips everything below, including the completion notice and hiding
-                        ' the skip-record button.
+                        ' An empty or malformed ProjectFileJson makes Parse throw. That error is
+                        ' only traced, and the botflow is still fetched, loaded and completion
+                        ' reported below.
+                        Try
                         Dim objJson = JObject.Parse(objPreTaskEvent.ProjectFileJson)
                         'Does it have a botflow?
                         If objJson.ContainsKey("Botflow") Then
@@ -140,6 +141,9 @@ Partial Public Class CFoxCentralMessenger
                         Else
                             mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "The Botflow Payload DOES NOT have a dataset schema value", 0, 0, False, genmTraceLineColor.LIGHTGRAY, True, False, -1)
                         End If
+                        Catch objException As Exception
+                            mobjDiag.AddTraceItem(MethodBase.GetCurrentMethod, "Error = '" & objException.ToString & "'", 0, 0, True, genmTraceLineColor.RED, True, False, intCurrentManagedID)
+                        End Try
                     End If
                 End If
 
