@@ -144,8 +144,10 @@ Partial Public Class CFoxCentralMessenger
                     If Not mobjDiag Is Nothing Then
                         If mobjDiag.IsTraceOn Then mobjDiag.AddTraceItem(System.Reflection.MethodBase.GetCurrentMethod, "Error = '" & ex.ToString & "'", , , True, genmTraceLineColor.Red, , , intWkrItmTraceThreadID)
                     End If
-                    ' A handler exception ends processing here. Neither ErrorWorkItem nor
-                    ' CompleteWorkItem is called, and the error is traced only to mobjDiag.
+                    ' A handler exception ends processing here. The item is put in Error and
+                    ' reported through ErrorWorkItem, and the error is traced only to mobjDiag.
+                    mvenmCurrentWorkItemState = genmRPACentralWorkItemRunState.Error
+                    ErrorWorkItem()
                     Return
                 End Try
 
