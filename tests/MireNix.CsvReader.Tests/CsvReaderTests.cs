@@ -22,12 +22,14 @@ namespace MireNix.CsvReader.Tests
         [Fact]
         public void ReadsQuotedFieldsAcrossCrLfAndLfRows()
         {
-            var rows = Read("Name,Note\r\n\"Doe, Jane\",\"said \"\"hi\"\"\"\nBob,");
+            var rows = Read("Name,Note\r\n\"Doe, Jane\",\"said \"\"hi\"\"\"\nBob,\n\"\",x");
 
             Assert.Equal(new[] { "Name", "Note" }, rows[0]);
             Assert.Equal(new[] { "Doe, Jane", "said \"hi\"" }, rows[1]);
             Assert.Equal(new[] { "Bob", "" }, rows[2]);
-            Assert.Equal(3, rows.Length);
+            // An empty quoted cell is empty, not a quote.
+            Assert.Equal(new[] { "", "x" }, rows[3]);
+            Assert.Equal(4, rows.Length);
         }
 
         [Fact]

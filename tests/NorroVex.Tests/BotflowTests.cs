@@ -118,6 +118,19 @@ namespace NorroVex.Tests
         }
 
         [Fact]
+        public void ColumnsPastTheSchemaAreReadWithTheRecord()
+        {
+            File.WriteAllText(csv, "Id,Name,Note\n1,Alice,first\n");
+            var engine = new CDatasetEngine();
+            string error = "";
+            bool bad = false;
+
+            Assert.True(engine.InitDataset(csv, Payload, ref error), error);
+            Assert.Equal("first", engine.GetAllRecords(ref error).Single().Single(r => r.Key == "Note").Value.Value);
+            Assert.Equal("first", engine.GetNextRecord(ref bad, ref error).Single(r => r.Key == "Note").Value.Value);
+        }
+
+        [Fact]
         public void ValidationReportsHeaderAndTypeMismatches()
         {
             var engine = new CDatasetEngine();
@@ -162,6 +175,26 @@ namespace NorroVex.Tests
 
             v.SetValue("c:\\data.csv", CVar.genmVariableDataType.File);
             Assert.Equal(CVar.genmVariableDataType.Str, v.DataType);
+        }
+
+        [Fact]
+        public void CopyKeepsADecimalUnderADecimalCommaCulture()
+        {
+            var culture = System.Globalization.CultureInfo.CurrentCulture;
+            System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try
+            {
+                var source = new CVar();
+                source.SetValue("1.5", CVar.genmVariableDataType.Dbl);
+                var copy = new CVar();
+
+                Assert.True(copy.Copy(source));
+                Assert.Equal(1.5, copy.Value());
+            }
+            finally
+            {
+                System.Globalization.CultureInfo.CurrentCulture = culture;
+            }
         }
 
         [Fact]
