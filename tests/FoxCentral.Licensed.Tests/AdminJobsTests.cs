@@ -116,10 +116,15 @@ public class AdminJobsTests : IClassFixture<LicensedHostFixture>
     public async Task RolePolicies_RefuseUsersWithoutTheRole()
     {
         await fixture.AddUserAsync("pia", UserRole.Participant);
-        await fixture.AddUserAsync("carl", UserRole.Designer, enabled: false);
+        var carlId = await fixture.AddUserAsync("carl", UserRole.Designer, enabled: false);
         var participant = fixture.CreateClient(@"RPADEV\pia");
 
         Assert.Equal(HttpStatusCode.Forbidden, (await participant.GetAsync("/api/users")).StatusCode);
+        Assert.Equal(HttpStatusCode.Forbidden, (await participant.PostAsync("/api/jobbotflows/1/publish?published=true", null)).StatusCode);
+        Assert.Equal(HttpStatusCode.Forbidden, (await participant.PutAsync("/api/jobbotflows/update-allow-concurrent-instances", Json(new { botflowId = 1, allowConcurrentInstances = true }))).StatusCode);
+        // Another user's preferences are neither read nor written.
+        Assert.Equal(HttpStatusCode.Forbidden, (await participant.GetAsync($"/api/users/prefs?userId={carlId}")).StatusCode);
+        Assert.Equal(HttpStatusCode.Forbidden, (await participant.PutAsync("/api/users/prefs", Json(new { userId = carlId, userPrefs = "{}" }))).StatusCode);
         Assert.Equal(HttpStatusCode.Forbidden, (await participant.PostAsync("/api/botflows/Refused", Json(new { }))).StatusCode);
         Assert.Equal(HttpStatusCode.Forbidden, (await participant.PutAsync("/api/applicationinfo/set-audit-log-retention-period", Json(new { retentionPeriod = 1 }))).StatusCode);
         Assert.Equal(HttpStatusCode.Forbidden, (await fixture.CreateClient(@"RPADEV\carl").PostAsync("/api/auditlog", Json(new { type = 1, name = "x" }))).StatusCode);

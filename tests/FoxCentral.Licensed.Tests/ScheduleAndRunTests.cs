@@ -82,6 +82,18 @@ public class ScheduleAndRunTests : IClassFixture<LicensedHostFixture>
         Assert.True((int)onBot["instanceId"] > (int)run["instanceId"]);
         Assert.Equal(HttpStatusCode.NotFound, (await admin.PostAsync("/api/jobbotflows/999999/run", Botflows.Json(new JObject()))).StatusCode);
     }
+
+    [Fact]
+    public async Task BotRole_LeavesUnattended_OnlyOnceTheLatestRunHasEnded()
+    {
+        var jobId = await PublishedJobBotflows.CreatePublishedAsync(fixture, admin, "Role", withInput: false);
+        var attended = new { id = PublishedJobBotflows.BotId, botRole = (int)BotRoleType.Attended };
+        var run = await Botflows.Read(await admin.PostAsync($"/api/jobbotflows/{jobId}/run", Botflows.Json(new JObject())));
+
+        Assert.Equal(HttpStatusCode.BadRequest, (await admin.PutAsJsonAsync("/api/bots/Botrole", attended)).StatusCode);
+        Assert.True((await admin.PostAsync($"/api/instances/{(int)run["instanceId"]}/terminate", null)).IsSuccessStatusCode);
+        Assert.Equal(HttpStatusCode.OK, (await admin.PutAsJsonAsync("/api/bots/Botrole", attended)).StatusCode);
+    }
 }
 
 /// <summary>A published job-botflow with one enabled bot, made through /api/jobbotflows and /api/botflows.</summary>
