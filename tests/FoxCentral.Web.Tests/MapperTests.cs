@@ -39,6 +39,18 @@ public class MapperTests
     }
 
     [Fact]
+    public void ARequiredVariableStaysRequired_AndNeedsAValue()
+    {
+        var variable = CVariableMapper.MapCVarToCVariable(Var("Amount", CVar.genmVariableDataType.Dbl, true));
+
+        Assert.True(CVariableMapper.MapCVariableToCVar(variable).InputVarRequired);
+        Assert.True(variable.ToInputVariable().InputVarRequired);
+        Assert.True(variable.ToOutputVariable().InputVarRequired);
+        var missing = new CVariableViewModel { DataType = CVariableDataType.Decimal, InputVarRequired = true };
+        Assert.NotEmpty(missing.Validate(new System.ComponentModel.DataAnnotations.ValidationContext(missing)));
+    }
+
+    [Fact]
     public void CVarsMapToJobSchemaWithRequiredStringsAndDateFormat()
     {
         var cVarMapper = Container.Resolve<IMapper<CVar, JSchema>>();

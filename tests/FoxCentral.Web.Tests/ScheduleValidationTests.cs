@@ -67,4 +67,17 @@ public class ScheduleValidationTests
 
         Assert.Null(Helper.GetNextExecution(hourly, DateTimeOffset.UtcNow));
     }
+
+    [Fact]
+    public void FormDatesAreShownInUtc()
+    {
+        var form = new FoxCentral.Web.Models.ViewModels.ScheduleViewModel
+        {
+            StartDate = new DateTimeOffset(2030, 1, 2, 10, 0, 0, TimeSpan.FromHours(2)),
+            EndDate = new DateTimeOffset(2030, 2, 2, 10, 0, 0, TimeSpan.FromHours(2)),
+        };
+
+        Assert.Equal("2030-01-02T08:00:00.000Z", form.StartDateStringInput);
+        Assert.Equal("2030-02-02T08:00:00.000Z", form.EndDateStringInput);
+    }
 }
