@@ -17,7 +17,7 @@ namespace Cytemex.Analytics.Services.Client.Providers
         /// Each instance owns its own generator, which the finalizer disposes when that instance
         /// is collected.
         /// </summary>
-        private readonly RNGCryptoServiceProvider CryptoServiceProvider = new RNGCryptoServiceProvider();
+        private readonly RNGCryptoServiceProvider cryptoServiceProvider = new RNGCryptoServiceProvider();
         private readonly ILogger<RandomNumberProvider> logger;
 
         /// <summary>
@@ -34,7 +34,7 @@ namespace Cytemex.Analytics.Services.Client.Providers
 
         ~RandomNumberProvider()
         {
-            CryptoServiceProvider.Dispose();
+            cryptoServiceProvider.Dispose();
         }
 
         public int GenerateRandomNumber(int minimumNumber, int maximumNumber)
@@ -61,7 +61,7 @@ namespace Cytemex.Analytics.Services.Client.Providers
             {
                 executionCount++;
                 this.logger.LogDebug(string.Format("Trying to generate random number. Execution {0} of {1}", executionCount, ExecutionLimit));
-                CryptoServiceProvider.GetBytes(randomBytes);
+                cryptoServiceProvider.GetBytes(randomBytes);
             }
             while (!TryConvertToRandomInteger(randomBytes, out randomNumber) && executionCount < ExecutionLimit);
 
