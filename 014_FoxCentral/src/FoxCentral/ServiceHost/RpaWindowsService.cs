@@ -81,7 +81,7 @@ namespace FoxCentral.ServiceHost
         {
             OnStarting(args);
 
-            host = this.hostFunc != null ? this.hostFunc.Invoke() : host;
+            host = this.hostFunc?.Invoke() ?? host;
 
             // Blocks OnStart until the host has started; the extra time requested in OnStarting
             // covers this wait.
