@@ -54,6 +54,10 @@ Public Class CFoxCentralMessengerTests
 
   Private ReadOnly mobjRunning As New ManualResetEventSlim
 
+  Private Sub FailRun(ByRef objRecord As FOXTechRPABot.CRecord, ByVal intInstanceID As Integer, ByRef blnComplete As Boolean)
+    Throw New InvalidOperationException("The run failed")
+  End Sub
+
   <Fact>
   Public Sub ReceivedWorkItemIsReportedStartedAndCompleted()
     Using objHub As New CTestFoxHub, objMessenger As CFoxCentralMessenger = StartBot(objHub)
@@ -65,6 +69,16 @@ Public Class CFoxCentralMessengerTests
       Dim objRecords As JArray = CType(objCompleted(3), JArray)
       Assert.Equal("Ann", objRecords.Where(Function(r) r.Value(Of String)("key") = "Name").First()("value").Value(Of String)("value"))
       Assert.True(objRecords.Where(Function(r) r.Value(Of String)("key") = "PROCESSED").First()("value").Value(Of Boolean)("value"))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub ARunThatThrowsIsReportedErrored()
+    Using objHub As New CTestFoxHub, objMessenger As CFoxCentralMessenger = StartBot(objHub)
+      AddHandler objMessenger.RunWorkItem, AddressOf FailRun
+      objHub.Send("ReceiveWorkItem", WorkItem(6), "6WI-S")
+
+      Assert.Equal(6, objHub.NextCall("WorkItemErrored")(0).Value(Of Integer)())
     End Using
   End Sub
 
