@@ -378,12 +378,9 @@ namespace FoxCentral.Web.Services
                         }
 
                         // if the latest of the job instance events has a status code of Running or Queued, the instance is treated as active
-                        var latestEventIsRunningOrQueued = jobInstanceEvents
-                            .OrderByDescending(e => e.Id)
-                            .Take(1)
-                            .Any(e => e.Status == JobInstanceEventType.Running
-                            || e.Status == JobInstanceEventType.Queued);
-                        if (latestEventIsRunningOrQueued)
+                        var latestEventStatus = jobInstanceEvents.MaxBy(e => e.Id)!.Status;
+                        if (latestEventStatus == JobInstanceEventType.Running
+                            || latestEventStatus == JobInstanceEventType.Queued)
                         {
                             return true;
                         }
