@@ -41,13 +41,17 @@ public class FileRegistryWrapper : IRegistryWrapper
         {
             var store = ReadStore();
             var key = FindKey(store, keyPath);
-            var values = key == null ? null : store[key]!.AsObject();
-            var name = values?.Select(v => v.Key).FirstOrDefault(v => string.Equals(v, valueName, StringComparison.OrdinalIgnoreCase));
+            if (key == null)
+            {
+                return false;
+            }
+            var values = store[key]!.AsObject();
+            var name = FindValueName(values, valueName);
             if (name == null)
             {
                 return false;
             }
-            values!.Remove(name);
+            values.Remove(name);
             WriteStore(store);
             return true;
         }
@@ -131,7 +135,7 @@ public class FileRegistryWrapper : IRegistryWrapper
                 return null;
             }
             var values = store[key]!.AsObject();
-            var name = values.Select(v => v.Key).FirstOrDefault(v => string.Equals(v, valueName, StringComparison.OrdinalIgnoreCase));
+            var name = FindValueName(values, valueName);
             return name == null ? null : values[name];
         }
     }
@@ -144,7 +148,7 @@ public class FileRegistryWrapper : IRegistryWrapper
             var store = ReadStore();
             var key = FindKey(store, keyPath) ?? Normalize(keyPath);
             var values = store[key]?.AsObject() ?? new JsonObject();
-            var name = values.Select(v => v.Key).FirstOrDefault(v => string.Equals(v, valueName, StringComparison.OrdinalIgnoreCase)) ?? valueName;
+            var name = FindValueName(values, valueName) ?? valueName;
             values[name] = value;
             store[key] = values;
             WriteStore(store);
@@ -167,6 +171,11 @@ public class FileRegistryWrapper : IRegistryWrapper
     {
         var wanted = Normalize(keyPath);
         return store.Select(k => k.Key).FirstOrDefault(k => string.Equals(k, wanted, StringComparison.OrdinalIgnoreCase));
+    }
+
+    private static string? FindValueName(JsonObject values, string valueName)
+    {
+        return values.Select(v => v.Key).FirstOrDefault(v => string.Equals(v, valueName, StringComparison.OrdinalIgnoreCase));
     }
 
     private static bool IsBelow(string key, string parent)

@@ -37,7 +37,11 @@ public class RegistryWrapper : IRegistryWrapper
         try
         {
             // A missing key or value, or any registry error, yields false.
-            using var key = Registry.LocalMachine.OpenSubKey(keyPath, true)!;
+            using var key = Registry.LocalMachine.OpenSubKey(keyPath, true);
+            if (key == null)
+            {
+                return false;
+            }
             key.DeleteValue(valueName);
 
             return true;
