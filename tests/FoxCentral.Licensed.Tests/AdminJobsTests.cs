@@ -178,6 +178,10 @@ public class AdminJobsTests : IClassFixture<LicensedHostFixture>
         Assert.Equal("s3cret", (string)decrypted["password"]);
         Assert.Equal("1234", (string)decrypted["additionalFields"][0]["value"]);
         Assert.NotEqual("s3cret", InDb(db => db.Credentials.Single(c => c.Id == credentialId).Password));
+        // Another signed-in user can't read them under the admin's id.
+        var otto = fixture.CreateClient(@"RPADEV\otto");
+        Assert.Equal(HttpStatusCode.Forbidden, (await otto.GetAsync($"/api/credentials/GetDecryptedCredentialByCredentialId/{adminId}/{credentialId}")).StatusCode);
+        Assert.Equal(HttpStatusCode.Forbidden, (await otto.GetAsync($"/api/credentials/GetDecryptedCredentialByCredentialName/{adminId}/mailbox")).StatusCode);
 
         var updated = await admin.PutAsync($"/api/credentials/UpdateCredential/{adminId}/{credentialId}", Json(new
         {

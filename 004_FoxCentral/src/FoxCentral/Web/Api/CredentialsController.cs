@@ -267,6 +267,12 @@ namespace FoxCentral.Web.Api
           return this.NotFound("RPA Central User was not found.");
         }
 
+        // The role and access below are the signed-in user's, so the id must be theirs.
+        if (user.UserName != this.User.Identity?.Name)
+        {
+          return this.StatusCode(StatusCodes.Status403Forbidden, "Access Denied.");
+        }
+
         var baseQuery = foxCentralContext.Credentials.Where(c => c.Id == CredentialId);
 
         switch (user.Role)
@@ -342,6 +348,12 @@ namespace FoxCentral.Web.Api
           logger.LogInformation("RPA Central User(FoxCentralUser) with id = {UserId} was not found.",
             UserId);
           return this.NotFound("RPA Central User was not found.");
+        }
+
+        // The role and access below are the signed-in user's, so the id must be theirs.
+        if (user.UserName != this.User.Identity?.Name)
+        {
+          return this.StatusCode(StatusCodes.Status403Forbidden, "Access Denied.");
         }
 
         this.logger.LogInformation("GetDecryptedCredentialByCredentialName: request for '{CredentialName}' by {UserName} (Role: {Role})",
