@@ -78,6 +78,26 @@ namespace Cytemex.Analytics.Tests
         }
 
         [Fact]
+        public async Task A_failed_write_leaves_the_writer_running_for_the_next_events()
+        {
+            var folder = Folder(await Initialize());
+            var client = WelbeVoServices.GetClient();
+            // A file where the folder goes makes the first write fail.
+            Directory.Delete(Directory.CreateDirectory(folder).FullName, true);
+            File.WriteAllText(folder, "");
+            client.RecordEvent(new TestEvent("Lost"));
+            client.RecordEvent(new TestEvent("Started"));
+            await Task.Delay(1000);
+            File.Delete(folder);
+
+            client.RecordEvent(new TestEvent("Stopped"));
+            await WrittenFile(folder);
+            var result = await client.Flush();
+
+            Assert.Equal((1, 0), (result.FlushedFileCount, result.RemainingFileCount));
+        }
+
+        [Fact]
         public async Task GetNebulaAccessCode_fetches_stores_and_reuses_the_token_of_its_isolation()
         {
             var isolation = await Initialize();

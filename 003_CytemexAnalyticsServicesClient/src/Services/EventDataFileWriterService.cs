@@ -118,6 +118,8 @@ namespace Cytemex.Analytics.Services.Client.Services
             {
                 this.logger.LogInformation("Event Writer Acquiring flush lock");
                 await flushLock.WaitAsync().ConfigureAwait(false);
+                // Replaced before the write is signalled, so an earlier write can't complete it.
+                queueWrittenCompletionSource = new TaskCompletionSource<object>();
                 forceWriteCompletionSource.TrySetResult(null);
                 // Completes once the background loop has finished a write that began after this
                 // flush was signalled.
@@ -125,9 +127,6 @@ namespace Cytemex.Analytics.Services.Client.Services
             }
             finally
             {
-                // Replaced in finally so the next Flush waits for a new write, even if this wait
-                // threw.
-                queueWrittenCompletionSource = new TaskCompletionSource<object>();
                 flushLock.Release();
                 this.logger.LogInformation("Event Writer Released flush lock");
             }
@@ -148,18 +147,26 @@ namespace Cytemex.Analytics.Services.Client.Services
                     : "Force task triggered";
                 this.logger.LogDebug(message);
 
-                this.logger.LogInformation("Writing event data");
-                WriteEventData();
-                this.logger.LogInformation("Successfully wrote event data");
-                // Wakes any Flush that is waiting.
-                queueWrittenCompletionSource.TrySetResult(null);
-
-                // Signals are replaced only after the write, so a signal set during the write is
-                // dropped with its old instance, while its envelopes are still drained by that
-                // write or the next.
+                // Signals are replaced before the write, so a signal set during the write starts
+                // the next one; the Flush waiting now is woken by this write.
                 bufferFullCompletionSource = new TaskCompletionSource<object>();
                 delayWriteRequestCompletionSource = new TaskCompletionSource<object>();
                 forceWriteCompletionSource = new TaskCompletionSource<object>();
+                var queueWritten = queueWrittenCompletionSource;
+
+                this.logger.LogInformation("Writing event data");
+                try
+                {
+                    WriteEventData();
+                    this.logger.LogInformation("Successfully wrote event data");
+                }
+                catch (Exception ex)
+                {
+                    // A failed write ends neither this loop nor the Flush waiting on it.
+                    this.logger.LogError(ex, "Failed to write event data");
+                }
+                // Wakes any Flush that is waiting.
+                queueWritten.TrySetResult(null);
             }
         }
 
