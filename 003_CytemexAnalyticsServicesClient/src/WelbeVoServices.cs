@@ -430,6 +430,9 @@ namespace Cytemex.Analytics.Services.Client
 
             for (var i = 0; i < numberOfConsistentReads; i++)
             {
+                await WaitMilliseconds().ConfigureAwait(false);
+                currentRead = NebulaAccessToken;
+
                 if (currentRead != null)
                 {
                     // Compares against the read taken before the loop, so any change seen since
@@ -440,9 +443,6 @@ namespace Cytemex.Analytics.Services.Client
                         throw new ConcurrentUpdateException("access token has been updated by another process.");
                     }
                 }
-
-                await WaitMilliseconds().ConfigureAwait(false);
-                currentRead = NebulaAccessToken;
             }
 
             // Only the final write happens without a check, so two processes finishing their reads
