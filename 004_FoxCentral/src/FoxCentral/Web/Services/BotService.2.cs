@@ -299,7 +299,8 @@ public partial class BotService : IBotService
 
     /// <summary>
     /// Fetches the installer into the temp path when no final copy exists, reads its version and
-    /// deletes the file. Returns FoxCentralVersion.None when no file is available.
+    /// deletes the temp copy; the final copy stays for downloads. Returns FoxCentralVersion.None
+    /// when no file is available.
     /// </summary>
     public async Task<Version> GetLatestBotVersion()
     {
@@ -314,7 +315,6 @@ public partial class BotService : IBotService
         if (_botDownloadHelper.DoesBotMsiFileExist())
         {
             version = await comp.ExtractVersion(new Uri(_botDownloadHelper.GetBotMsiFilePath()));
-            _botDownloadHelper.RemoveBotMsiFile();
         }
 
         else if (_botDownloadHelper.DoesTempBotMsiFileExist())
