@@ -24,7 +24,7 @@ public class
     {
         return new ViewModelSelectListService<Domain.JobData, IJobViewModel>(
             selectListService                //? JobData select service
-          , IsSelected                          //? how are data sets compared to the job view model's bot flow file id
+          , IsSelected                          //? how are data sets compared to the job view model's data set id
         );
     }
 
@@ -36,6 +36,6 @@ public class
         IJobViewModel viewModel)
     {
         return select.Value
-            == viewModel.BotFlowFileId.ToString();
+            == viewModel.DataSetId.ToString();
     }
 }
