@@ -32,4 +32,10 @@ public class DatabaseHelperTests
 
         Assert.Equal("RPACentralWeb connection string is not in the correct format.", result.RpacWebDBConnectionError);
     }
+
+    [Fact]
+    public async Task MalformedString_FailsTheConnectionCheck()
+    {
+        Assert.False((await DatabaseHelper.ValidateSqlConnectionNoLog("not a connection string")).Success);
+    }
 }

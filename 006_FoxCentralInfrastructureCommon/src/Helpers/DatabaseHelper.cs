@@ -166,10 +166,10 @@ namespace FoxCentral.Infrastructure.Common.Helpers
                 throw new ArgumentException("'connectionString' cannot be null or whitespace.", nameof(connectionString));
             }
 
-            using DbConnection connection = postgreSql ? new NpgsqlConnection(connectionString) : new SqlConnection(connectionString);
-
             try
             {
+                // Made inside the try, so a malformed string comes back as an unsuccessful result.
+                using DbConnection connection = postgreSql ? new NpgsqlConnection(connectionString) : new SqlConnection(connectionString);
                 await connection.OpenAsync();
                 // once we have made sure the connection string is valid and we can connect to the database,
                 // let's check if we have all permissions needed
