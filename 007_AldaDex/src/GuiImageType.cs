@@ -4,8 +4,7 @@ namespace AldaDex
     
     
     /// <summary>
-    /// Image format codes passed across COM as plain integers; PNG and GIF both map to 2, so a
-    /// received 2 cannot tell them apart.
+    /// Image format codes passed across COM as plain integers, one code for each format.
     /// </summary>
     [Guid("CF30F0BC-0E51-4D10-AECC-3C2701F652C8")]
     public enum GuiImageType
@@ -17,6 +16,6 @@ namespace AldaDex
         
         PNG = 2,
         
-        GIF = 2,
+        GIF = 3,
     }
 }
