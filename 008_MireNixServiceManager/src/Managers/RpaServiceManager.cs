@@ -68,11 +68,9 @@ public class RpaServiceManager : IServiceManager
 
         var timeout = TimeSpan.FromMilliseconds(config.ServiceTimeoutMilliseconds);
 
-        // Stop sits outside the try, so an exception from it reaches the caller.
-        service.Stop();
-
         try
         {
+            service.Stop();
             service.WaitForStatus(ServiceControllerStatus.Stopped, timeout);
         }
         catch (Exception ex)
