@@ -69,6 +69,22 @@ public class ScheduleValidationTests
     }
 
     [Fact]
+    public void ANewScheduleRunsInStepsFromItsStart_BeforeItsFirstRun()
+    {
+        var now = DateTimeOffset.UtcNow;
+        var start = new DateTimeOffset(now.Year, now.Month, now.Day, now.Hour, now.Minute, 7, TimeSpan.Zero).AddMinutes(-62);
+        var schedule = Helper.CreateSchedule(new FoxCentral.Web.Models.Dtos.ScheduleDto
+        {
+            StartDate = start, IsRecurring = true, Interval = 15, IntervalType = RecurrenceInterval.Minutes,
+            UntilType = RecurrenceType.UntilNow, TimeZoneId = "UTC",
+        }, 1);
+
+        var next = Helper.GetNextExecution(schedule, now);
+
+        Assert.Equal(TimeSpan.Zero, TimeSpan.FromTicks((next.Value - start).Ticks % TimeSpan.FromMinutes(15).Ticks));
+    }
+
+    [Fact]
     public void FormDatesAreShownInUtc()
     {
         var form = new FoxCentral.Web.Models.ViewModels.ScheduleViewModel

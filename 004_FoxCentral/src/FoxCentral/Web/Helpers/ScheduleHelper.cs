@@ -474,7 +474,7 @@ namespace FoxCentral.Web.Helpers
                 DaysOfWeek = scheduleDto.DaysOfWeek,
                 IsConfigured = scheduleDto.IsConfigured,
                 TimeZoneId = scheduleDto.TimeZoneId,
-                LastExecutionDate = new DateTimeOffset(1900, 1, 1, 0, 0, 0, TimeSpan.Zero)
+                LastExecutionDate = null
             };
         }
 
