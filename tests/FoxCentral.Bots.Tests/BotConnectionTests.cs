@@ -27,9 +27,11 @@ public class BotConnectionTests : IClassFixture<BotHostFixture>
         var again = await fixture.ConnectBot();
         var client = fixture.Client();
 
+        // The second connection takes the first one's place once the hub's work has run (the
+        // bot is briefly not connected while its entry is swapped).
+        await BotHostFixture.Until(async () => (string)(await fixture.Bots())[0]["status"] == "Ready");
         var bots = await fixture.Bots();
         var id = (int)Assert.Single(bots)["id"];
-        Assert.Equal("Ready", (string)bots[0]["status"]);
         Assert.Equal(BotHostFixture.BotUser, (string)bots[0]["userName"]);
         // The detail is the signed-in user's bot on that machine: the admin has none there.
         Assert.Equal(HttpStatusCode.NotFound, (await client.GetAsync("api/bots/detail?machineName=" + Environment.MachineName)).StatusCode);

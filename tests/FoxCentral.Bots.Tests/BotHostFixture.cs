@@ -83,11 +83,14 @@ public class BotHostFixture : LicensedHostFixture
     /// <summary>Waits (up to 20 s) until the condition holds: the hub's work runs after its replies.</summary>
     public static async Task Until(Func<Task<bool>> condition)
     {
-        for (var i = 0; i < 200 && !await condition(); i++)
+        for (var i = 0; i < 200; i++, await Task.Delay(100))
         {
-            await Task.Delay(100);
+            if (await condition())
+            {
+                return;
+            }
         }
-        Assert.True(await condition());
+        Assert.Fail("The condition did not hold within 20 s.");
     }
 
     /// <summary>Changes the host's database directly, as the test's own setup.</summary>
