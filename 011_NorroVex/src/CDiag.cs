@@ -226,7 +226,9 @@ namespace NorroVex
                     // Pads each field to a fixed width for alignment. Example: line 7 from thread
                     // 12 in Module.dll starts "[7     ][03/05/2024 14:09:05.042][12 ][Module.dll
                     // ]". Longer values are not truncated, so they push the columns out of line.
-                    strLogText = Environment.NewLine + "[" + PadRightSpaces(mintLineNumber.ToString(), 6) + "][" + PadLeftZeroes(DateTime.Now.Month.ToString(), 2) + "/" + PadLeftZeroes(DateTime.Now.Day.ToString(), 2) + "/" + PadLeftZeroes(DateTime.Now.Year.ToString(), 4) + " " + PadLeftZeroes(DateTime.Now.Hour.ToString(), 2) + ":" + PadLeftZeroes(DateTime.Now.Minute.ToString(), 2) + ":" + PadLeftZeroes(DateTime.Now.Second.ToString(), 2) + "." + PadLeftZeroes(DateTime.Now.Millisecond.ToString(), 3) + "][" + PadRightSpaces(intLogThreadId.ToString(), 3) + "][" + PadRightSpaces(objMethodBase.Module.Name, 15) + "][" + PadRightSpaces(objMethodBase.Name, 34) + "][" + strIndentSpaces + strDetail + "]";
+                    // The clock is read once, so the parts of the time agree with each other.
+                    DateTime dtmNow = DateTime.Now;
+                    strLogText = Environment.NewLine + "[" + PadRightSpaces(mintLineNumber.ToString(), 6) + "][" + PadLeftZeroes(dtmNow.Month.ToString(), 2) + "/" + PadLeftZeroes(dtmNow.Day.ToString(), 2) + "/" + PadLeftZeroes(dtmNow.Year.ToString(), 4) + " " + PadLeftZeroes(dtmNow.Hour.ToString(), 2) + ":" + PadLeftZeroes(dtmNow.Minute.ToString(), 2) + ":" + PadLeftZeroes(dtmNow.Second.ToString(), 2) + "." + PadLeftZeroes(dtmNow.Millisecond.ToString(), 3) + "][" + PadRightSpaces(intLogThreadId.ToString(), 3) + "][" + PadRightSpaces(objMethodBase.Module.Name, 15) + "][" + PadRightSpaces(objMethodBase.Name, 34) + "][" + strIndentSpaces + strDetail + "]";
                     // Each line is encrypted separately and appended, so the file is a series of
                     // encrypted chunks, not a single ciphertext.
                     File.AppendAllText(mstrLogPath, mobjEncryption.Encrypt(strLogText));
